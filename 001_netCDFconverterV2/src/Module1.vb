@@ -1285,7 +1285,7 @@ Module Module1
                             ' per-dekad keys built with justify2digitstr(i). Each such key sets
                             ' one Dekad_Column entry and switches on the dekad flag.
                             For i = 1 To 36
-                                If aHolder(0).ToLower = "dek" & justify2digitstr(i) & "col" Then
+                                If aHolder(0).ToLower = "dek" & DateFunctions.justify2digitstr(i) & "col" Then
                                     LatestRD2_D = GetParamValue(aHolder(0).ToLower, aHolder, "ire filedetails")
                                     If LatestRD2_D <> Nothing Then
                                         Try

@@ -673,7 +673,7 @@ Public Class GISFunctionsAccess
             End If
 
             CurrentProcess = "Interpolating Grid for " & System.IO.Path.GetFileName(outputfile)
-            interpolator.interpolate(akrigfile_e, minstns, maxstns, maxdist, maxeffectivedist, forcedLongRangeValue, fuzz_factor, pow_wt, missingvalue_from, missingvalue_to, totnumstns, filehead, stnYXZarray, stnlist, aBilHead, crossvalarray, allstatsfile, appendtoexistingfile, statfilename, int_algorithm, WriteInterpStats, statsoutputfile, ulx, uly, lrx, lry)
+            interpolator.Interpolate_Grid(akrigfile_e, minstns, maxstns, maxdist, maxeffectivedist, forcedLongRangeValue, fuzz_factor, pow_wt, missingvalue_from, missingvalue_to, totnumstns, filehead, stnYXZarray, stnlist, aBilHead, crossvalarray, allstatsfile, appendtoexistingfile, statfilename, int_algorithm, WriteInterpStats, statsoutputfile, ulx, uly, lrx, lry)
 
             MapIO.writeArrayToBilFile(outputfile, akrigfile_e, aBilHead)
         Else

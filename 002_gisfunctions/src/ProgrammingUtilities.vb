@@ -312,62 +312,66 @@ Public Class ProgrammingUtilities
 
     Shared Function Convert1DArrayTo2DArray(ByVal a1DArray() As Byte, ByVal ahdr As gisTypes.BilHeader) As Byte(,)
 
-        Dim row As Integer, col As Integer
+        Dim row As Integer, col As Integer, result As Byte(,)
 
-        ' Assigning through the function name sets the return value. The input is read row-major,
+        ' The input is read row-major,
         ' ncols values per row, so a1DArray needs at least nrows * ncols elements.
-        ReDim Convert1DArrayTo2DArray(ahdr.ncols - 1, ahdr.nrows - 1)
+        ReDim result(ahdr.ncols - 1, ahdr.nrows - 1)
 
         For row = 0 To ahdr.nrows - 1
             For col = 0 To ahdr.ncols - 1
-                Convert1DArrayTo2DArray(row, col) = a1DArray(row * ahdr.ncols + col)
+                result(row, col) = a1DArray(row * ahdr.ncols + col)
             Next
         Next
 
+        Return result
     End Function
 
     Shared Function Convert1DArrayTo2DArray(ByVal a1DArray() As Short, ByVal ahdr As gisTypes.BilHeader) As Short(,)
 
-        Dim row As Integer, col As Integer
+        Dim row As Integer, col As Integer, result As Short(,)
 
-        ReDim Convert1DArrayTo2DArray(ahdr.ncols - 1, ahdr.nrows - 1)
+        ReDim result(ahdr.ncols - 1, ahdr.nrows - 1)
 
         For row = 0 To ahdr.nrows - 1
             For col = 0 To ahdr.ncols - 1
-                Convert1DArrayTo2DArray(row, col) = a1DArray(row * ahdr.ncols + col)
+                result(row, col) = a1DArray(row * ahdr.ncols + col)
             Next
         Next
 
+        Return result
     End Function
 
     Shared Function Convert1DArrayTo2DArray(ByVal a1DArray() As Integer, ByVal ahdr As gisTypes.BilHeader) As Integer(,)
 
-        Dim row As Integer, col As Integer
+        Dim row As Integer, col As Integer, result As Integer(,)
 
-        ReDim Convert1DArrayTo2DArray(ahdr.ncols - 1, ahdr.nrows - 1)
+        ReDim result(ahdr.ncols - 1, ahdr.nrows - 1)
 
         For row = 0 To ahdr.nrows - 1
             For col = 0 To ahdr.ncols - 1
-                Convert1DArrayTo2DArray(row, col) = a1DArray(row * ahdr.ncols + col)
+                result(row, col) = a1DArray(row * ahdr.ncols + col)
             Next
         Next
 
+        Return result
     End Function
 
     Shared Function Convert1DArrayTo2DArray(ByVal a1DArray() As Single, ByVal ahdr As gisTypes.BilHeader) As Single(,)
 
-        Dim row As Integer, col As Integer
+        Dim row As Integer, col As Integer, result As Single(,)
 
-        ReDim Convert1DArrayTo2DArray(ahdr.ncols - 1, ahdr.nrows - 1)
+        ReDim result(ahdr.ncols - 1, ahdr.nrows - 1)
 
         For row = 0 To ahdr.nrows - 1
             For col = 0 To ahdr.ncols - 1
                 ' This overload stores each value at (col, row), matching the (ncols, nrows) shape
                 ' allocated above.
-                Convert1DArrayTo2DArray(col, row) = a1DArray(row * ahdr.ncols + col)
+                result(col, row) = a1DArray(row * ahdr.ncols + col)
             Next
         Next
 
+        Return result
     End Function
 
     Shared Function getnumlines(ByVal afile As String) As Integer
