@@ -375,7 +375,7 @@ Public Class GISFunctionsAccess
         CurrentProcess = "Creating Monthly CoInterp Grid"
         ' The second output array receives the per-cell values that are written as the monthly
         ' ratio grid.
-        interpolator.Cointerpolate(grid_e, ratioarray, minstns, maxstns, maxdist, maxeffectivedist, forcedLongRangeValue, maxratio, fuzz_factor, pow_wt, missingvalue_from, missingvalue_to, totnumstns, filehead, stnYXZarray, decadalstnlist, partial_gridfile, totnumstnstatsoutputfile, stngridarray, outputallstatsfile, appendtoexistingfile, crossvalarray, stncrossvalarray, CStr(inttype), int_algo_month, CStr(WriteCoInterpStats), CBool(ulx), uly, lrx, lry, -9999, True, 10, 30)
+        interpolator.Cointerpolate(grid_e, ratioarray, minstns, maxstns, maxdist, maxeffectivedist, forcedLongRangeValue, maxratio, fuzz_factor, pow_wt, missingvalue_from, missingvalue_to, totnumstns, filehead, stnYXZarray, decadalstnlist, partial_gridfile, totnumstnstatsoutputfile, stngridarray, outputallstatsfile, appendtoexistingfile, crossvalarray, stncrossvalarray, "", CStr(inttype), int_algo_month, WriteCoInterpStats, ulx, uly, lrx, lry, True, 10, 30)
 
         If ulx <> lrx And uly <> lry Then
             If WriteMonthlyGrids Then
@@ -528,7 +528,7 @@ Public Class GISFunctionsAccess
         CurrentProcess = "Creating Monthly CoInterp Grid"
         ' All corners are -9999 here, so the monthly grid keeps the full extent that outputarray
         ' was sized for.
-        interpolator.Cointerpolate(grid_e, ratioarray, minstns, maxstns, maxdist, maxeffectivedist, forcedLongRangeValue, maxratio, fuzz_factor, pow_wt, missingvalue_from, missingvalue_to, totnumstns, filehead, stnYXZarray, decadalstnlist, partial_gridfile, totnumstnstatsoutputfile, stngridarray, outputallstatsfile, appendtoexistingfile, crossvalarray, stncrossvalarray, CStr(inttype), int_algo_month, CStr(WriteCoInterpStats), False, -9999, -9999, -9999, -9999, True, 10, 30)
+        interpolator.Cointerpolate(grid_e, ratioarray, minstns, maxstns, maxdist, maxeffectivedist, forcedLongRangeValue, maxratio, fuzz_factor, pow_wt, missingvalue_from, missingvalue_to, totnumstns, filehead, stnYXZarray, decadalstnlist, partial_gridfile, totnumstnstatsoutputfile, stngridarray, outputallstatsfile, appendtoexistingfile, crossvalarray, stncrossvalarray, "", CStr(inttype), int_algo_month, WriteCoInterpStats, -9999, -9999, -9999, -9999, True, 10, 30)
 
         If WriteMonthlyGrids Then
             MapIO.writeArrayToBilFile(monthlygridoutputfile, grid_e, aBilHead)
@@ -644,16 +644,16 @@ Public Class GISFunctionsAccess
                         ' Example with pixel size 0.1: stations with x from 30 to 35 and y from
                         ' -10 to -5 give ulxmap 29.8, an east bound of 35.2, ulymap -4.8 and a
                         ' south bound of -10.2.
-                        If aBilHead.ulxmap - (2 * aBilHead.xdim) > stnYXZarray(h, 1) - (2 * aBilHead.xdim) Then
+                        If aBilHead.ulxmap > stnYXZarray(h, 1) - (2 * aBilHead.xdim) Then
                             aBilHead.ulxmap = stnYXZarray(h, 1) - (2 * aBilHead.xdim)
                         End If
-                        If aBilHead.ulymap + (2 * aBilHead.ydim) < stnYXZarray(h, 2) + (2 * aBilHead.ydim) Then
+                        If aBilHead.ulymap < stnYXZarray(h, 2) + (2 * aBilHead.ydim) Then
                             aBilHead.ulymap = stnYXZarray(h, 2) + (2 * aBilHead.ydim)
                         End If
-                        If minlon + (2 * aBilHead.xdim) < stnYXZarray(h, 1) + (2 * aBilHead.xdim) Then
+                        If minlon < stnYXZarray(h, 1) + (2 * aBilHead.xdim) Then
                             minlon = stnYXZarray(h, 1) + (2 * aBilHead.xdim)
                         End If
-                        If minlat - (2 * aBilHead.ydim) > stnYXZarray(h, 2) - (2 * aBilHead.ydim) Then
+                        If minlat > stnYXZarray(h, 2) - (2 * aBilHead.ydim) Then
                             minlat = stnYXZarray(h, 2) - (2 * aBilHead.ydim)
                         End If
                     Next
