@@ -291,18 +291,20 @@ Public Class GISFunctionsAccess
         Dim array1Dto3d(,) As Double
         ' The three per-dekad station arrays are stacked end to end. With 4 stations, dekad 1
         ' fills columns 1 to 4, dekad 2 columns 5 to 8 and dekad 3 columns 9 to 12. Only rows 1
-        ' and 2 are copied, and row 0 and column 0 stay zero.
+        ' and 2 are copied, and row 0 and column 0 stay zero. Each dekad holds only the stations
+        ' its run kept (none outside the window or on a missing background), and the columns of
+        ' the stations it dropped stay zero.
         ReDim array1Dto3d(0 To 2, 0 To totnumstns * 3)
 
-        For i As Integer = 1 To totnumstns
+        For i As Integer = 1 To stngridarray1.GetUpperBound(1)
             array1Dto3d(1, i) = stngridarray1(1, i)
             array1Dto3d(2, i) = stngridarray1(2, i)
         Next
-        For i As Integer = totnumstns + 1 To totnumstns * 2
+        For i As Integer = totnumstns + 1 To totnumstns + stngridarray2.GetUpperBound(1)
             array1Dto3d(1, i) = stngridarray2(1, i - totnumstns)
             array1Dto3d(2, i) = stngridarray2(2, i - totnumstns)
         Next
-        For i As Integer = totnumstns * 2 + 1 To totnumstns * 3
+        For i As Integer = totnumstns * 2 + 1 To totnumstns * 2 + stngridarray3.GetUpperBound(1)
             array1Dto3d(1, i) = stngridarray3(1, i - 2 * totnumstns)
             array1Dto3d(2, i) = stngridarray3(2, i - 2 * totnumstns)
         Next
