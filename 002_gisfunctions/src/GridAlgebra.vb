@@ -2216,8 +2216,8 @@ Public Class GridAlgebra
             End If
             ' A right-hand side that is a readable grid file records its path in VarFileName.
             ' A later Save(name) without a file name then writes to that same path.
+            parts(1) = parts(1).Trim
             If System.IO.File.Exists(parts(1)) Then
-                parts(1) = parts(1).Trim
                 If MapIO.ReadBilOrFloat_Headerfile(parts(1)).ncols <> 0 Then
                     UsedVariables(varindex).VarFileName = parts(1)
                 End If

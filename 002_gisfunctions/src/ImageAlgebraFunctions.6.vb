@@ -115,6 +115,7 @@ Partial Public Class ImageAlgebraFunctions
                 Case "range"
                     Dim buildInputarray() As Single
                     For i = 0 To outimage.GetUpperBound(0)
+                        buildInputarray = Nothing
                         For j = 1 To filleditemcount
                             If Not (fillimages(j).arr(i) >= MissingValueFrom AndAlso fillimages(j).arr(i) <= MissingValueTo) Then
                                 ' The array grows by one slot per valid value, and the current
@@ -166,6 +167,7 @@ Partial Public Class ImageAlgebraFunctions
                 Case "stddev"
                     Dim buildInputarray() As Single
                     For i = 0 To outimage.GetUpperBound(0)
+                        buildInputarray = Nothing
                         For j = 1 To filleditemcount
                             If Not (fillimages(j).arr(i) >= MissingValueFrom AndAlso fillimages(j).arr(i) <= MissingValueTo) Then
                                 ReDim Preserve buildInputarray(imagecounts(i))
@@ -184,6 +186,7 @@ Partial Public Class ImageAlgebraFunctions
                 Case "median"
                     Dim buildInputarray() As Single
                     For i = 0 To outimage.GetUpperBound(0)
+                        buildInputarray = Nothing
                         For j = 1 To filleditemcount
                             If Not (fillimages(j).arr(i) >= MissingValueFrom AndAlso fillimages(j).arr(i) <= MissingValueTo) Then
                                 ReDim Preserve buildInputarray(imagecounts(i))
@@ -201,6 +204,7 @@ Partial Public Class ImageAlgebraFunctions
                 Case "percentile"
                     Dim buildInputarray() As Single
                     For i = 0 To outimage.GetUpperBound(0)
+                        buildInputarray = Nothing
                         For j = 1 To filleditemcount
                             If Not (fillimages(j).arr(i) >= MissingValueFrom AndAlso fillimages(j).arr(i) <= MissingValueTo) Then
                                 ReDim Preserve buildInputarray(imagecounts(i))
@@ -218,6 +222,7 @@ Partial Public Class ImageAlgebraFunctions
                 Case "mode"
                     Dim buildinputarray() As Short
                     For i = 0 To outimage.GetUpperBound(0)
+                        buildinputarray = Nothing
                         For j = 1 To filleditemcount
                             If Not (fillimages(j).arr(i) >= MissingValueFrom AndAlso fillimages(j).arr(i) <= MissingValueTo) Then
                                 ReDim Preserve buildinputarray(imagecounts(i))
@@ -459,6 +464,7 @@ Partial Public Class ImageAlgebraFunctions
             minimumnumber = Math.Round((100 - MaxAllowedMissingPercentage) * filledcount / 100, 0, MidpointRounding.AwayFromZero)
 
             For i = 0 To outimage.GetUpperBound(0)
+                fillimage = Nothing
                 Dim r As Single
                 For j = 1 To filledcount
                     If Not (fillimages(j).arr(i) >= MissingValueFrom AndAlso fillimages(j).arr(i) <= MissingValueTo) Then

@@ -148,14 +148,13 @@ Public Shared Function ImagePercentileToQuantity(ByVal imagenamelist() As String
         Dim CellArray() As Single = Nothing
 
         For cellcount As Integer = 0 To outimage.GetUpperBound(0)
-
+            CellArray = Nothing
             For filecount As Integer = 1 To ImageCount
                 If (ImageArray(filecount).arr(cellcount) < MissingValueFrom OrElse ImageArray(filecount).arr(cellcount) > MissingValueTo) Then
 
-                    ' CellArray is shared across cells but resized with Preserve to the running
-                    ' count, so after this loop its length equals this cell's valid count whenever
-                    ' at least one value was valid. outimageNvld is Short, so a cell's count
-                    ' cannot exceed 32767.
+                    ' CellArray is emptied for each cell and grows to the running count, so it
+                    ' holds exactly this cell's valid values. outimageNvld is Short, so a cell's
+                    ' count cannot exceed 32767.
                     ReDim Preserve CellArray(outimageNvld(cellcount))
                     CellArray(outimageNvld(cellcount)) = ImageArray(filecount).arr(cellcount)
                     outimageNvld(cellcount) += 1
@@ -241,7 +240,7 @@ Public Shared Function ImagePercentileToQuantity(ByVal imagenamelist() As String
             Dim CellArray() As Single = Nothing
 
             For cellcount As Integer = 0 To outimage.GetUpperBound(0)
-
+                CellArray = Nothing
                 For filecount As Integer = 1 To ImageCount
                     If (ImageArray(filecount).arr(cellcount) < MissingValueFrom OrElse ImageArray(filecount).arr(cellcount) > MissingValueTo) Then
 
@@ -318,7 +317,7 @@ Public Shared Function ImageQuantityToPercentile(ByVal imagenamelist() As String
         Dim CellArray() As Single = Nothing
 
         For cellcount As Integer = 0 To outimage.GetUpperBound(0)
-
+            CellArray = Nothing
             For filecount As Integer = 1 To ImageCount
                 If (ImageArray(filecount).arr(cellcount) < MissingValueFrom OrElse ImageArray(filecount).arr(cellcount) > MissingValueTo) Then
 

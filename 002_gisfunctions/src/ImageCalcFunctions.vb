@@ -80,7 +80,7 @@ Public Class ImageCalcFunctions
                     'row goes down, col goes right
                     'ul pt of tmpHdr geo is ul pt of file geo
                     'xcorrd + Xoffset, y coord + yoffset
-                    If col + Xoffset < 0 Or row + Yoffset < 0 Or col + Xoffset > inputImageHdr.ncols Or row + Yoffset > inputImageHdr.nrows Then
+                    If col + Xoffset < 0 Or row + Yoffset < 0 Or col + Xoffset >= inputImageHdr.ncols Or row + Yoffset >= inputImageHdr.nrows Then
                         subsetImage(col, row) = defaultvalue
                     Else
                         subsetImage(col, row) = tmpimage(col + Xoffset, row + Yoffset)
@@ -163,7 +163,7 @@ Public Class ImageCalcFunctions
                     'row goes down, col goes right
                     'ul pt of tmpHdr geo is ul pt of file geo
                     'xcorrd + Xoffset, y coord + yoffset
-                    If col + Xoffset < 0 Or row + Yoffset < 0 Or col + Xoffset > inputImageHdr.ncols Or row + Yoffset > inputImageHdr.nrows Then
+                    If col + Xoffset < 0 Or row + Yoffset < 0 Or col + Xoffset >= inputImageHdr.ncols Or row + Yoffset >= inputImageHdr.nrows Then
                         subsetImage(col, row) = defaultvalue
                     Else
                         subsetImage(col, row) = tmpimage(col + Xoffset, row + Yoffset)

@@ -784,7 +784,7 @@ Public Class ScalarAlgebra
 
                 ' The entry already exists here, so an expression can use its own name. Example:
                 ' "x = x+1" for a new x gives 1, and repeating it gives 2.
-                Me.UsedVariables(varIndex).VarValue = ProcessAlgebraExpr(templist(1))
+                Me.UsedVariables(varIndex).VarValue = ProcessAlgebraExpr(templist(1).Trim)
             End If
             ' The whole line is lowercased, so only names stored in lowercase can match. "show"
             ' anywhere in the line counts, including on assignment lines.
