@@ -318,6 +318,28 @@ Public Class AlgebraTests
         Assert.Equal(3, hdr.ncols)
     End Sub
 
+    <Fact>
+    Public Sub PairArithmeticOnMisalignedFilesShowsAMessageAndComputesNothing()
+        Dim a As String = WriteGrid("p1", 3, 4, 4, 4), b As String = WriteGrid("p2", 2, 2, 2)
+        Dim result() As Single = Nothing, hdr As gisTypes.BilHeader
+        Dim forms = RunClosingForms(Sub() ImageAlgebraFunctions.ImageAdd(a, b, result, hdr, -9999, -9999))
+        Assert.Single(forms)
+        Assert.Equal(New Single() {0, 0, 0}, result)
+        Assert.Equal(0, hdr.ncols)
+    End Sub
+
+    ' Ranges 1..2 -> 10 and 2.5..4 -> 20 on a 16-bit grid: bounds are rounded to integers (2.5 to
+    ' 2), the first matching range wins, and values outside every range are kept.
+    <Fact>
+    Public Sub ImageReclassReplacesValuesInRanges()
+        Dim ranges(3, 2) As Double
+        ranges(1, 1) = 1 : ranges(2, 1) = 2 : ranges(3, 1) = 10
+        ranges(1, 2) = 2.5 : ranges(2, 2) = 4 : ranges(3, 2) = 20
+        Dim outfile As String = Path.Combine(dir, "reclass.bil")
+        ImageAlgebraFunctions.ImageReclass(WriteGrid("rc", 4, 1, 3, 9, 2), ranges, outfile)
+        AssertCells("10,20,9,10", ReadGrid(outfile))
+    End Sub
+
     ' ----- Header comparison, subsets and coordinates -----
 
     <Fact>
