@@ -339,7 +339,10 @@ Public Class DataUtilities
                 If Not IsNothing(secondRow) Then
                     'Start loop on columns in 2nd table.
                     For Each DataColumnCurrent In set_Renamed.Tables(1).Columns
-                        joinRow.Item(DataColumnCurrent.ColumnName) = secondRow.Item(DataColumnCurrent.ColumnName)
+                        ' ColumnsMapSecond(1, i) is the output column of second-table column i, so a
+                        ' renamed column (trailing underscore) gets its value and the first-table
+                        ' column of the same name keeps its own.
+                        joinRow.Item(ColumnsMapSecond(1, DataColumnCurrent.Ordinal)) = secondRow.Item(DataColumnCurrent.Ordinal)
                     Next
                 End If
             End If

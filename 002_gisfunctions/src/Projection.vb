@@ -534,9 +534,10 @@ Public Class Projection
     ''' </summary>
     Public Sub GetProjParamsFromFile(ByVal ProjParamsFile As String, ByRef param() As Double)
         Dim tempproj As New Projection
-        ' COEFCT - 1 = 14, so the result has 15 entries, indices 0 to 14. The caller's array is
-        ' replaced by this one, not filled in place.
-        Dim myparams() As Double = New Double(COEFCT - 1) {}
+        ' COEFCT = 15, so the result has 16 entries, indices 0 to 15, as reproject_point_forward
+        ' and reproject_point_inverse read parm(15). The caller's array is replaced by this one,
+        ' not filled in place.
+        Dim myparams() As Double = New Double(COEFCT) {}
         If IO.File.Exists(ProjParamsFile) Then
             Dim projinfo As gisTypes.ProjCS = tempproj.Read_prj_paramsFromAssociateFile(ProjParamsFile)
             If Not IsNothing(projinfo.Geog_CS.GeogCS_Name) Then
@@ -960,7 +961,7 @@ Public Class Projection
                         outparm(w) = projectionparameters(w)
                     Next
                 ElseIf IO.File.Exists(projfile) Then
-                    Read_prj_paramsFrom_prj_file(projfile)
+                    GetProjParamsFromFile(projfile, outparm)
                 End If
         End Select
 
@@ -1050,7 +1051,7 @@ Public Class Projection
                         outparm(w) = projectionparameters(w)
                     Next
                 ElseIf IO.File.Exists(projfile) Then
-                    Read_prj_paramsFrom_prj_file(projfile)
+                    GetProjParamsFromFile(projfile, outparm)
                 End If
         End Select
 
@@ -1136,7 +1137,7 @@ Public Class Projection
                         outparm(s) = projectionparameters(s)
                     Next
                 ElseIf IO.File.Exists(projfile) Then
-                    Read_prj_paramsFrom_prj_file(projfile)
+                    GetProjParamsFromFile(projfile, outparm)
                 End If
         End Select
 
@@ -1202,7 +1203,7 @@ Public Class Projection
 
         Dim ullonlat, lrlonlat As gisTypes.MapPoint
         Dim ulxyalb(input_vecset.NumFeatures), lrxyalb(input_vecset.NumFeatures) As gisTypes.MapPoint
-        Dim allvertices(2, input_vecset.NumFeatures) As Double
+        Dim allvertices(2, input_vecset.TotalNumVertices) As Double
 
         ' The first point goes through reproject_point_forward so the projection is set up from
         ' outparm before the for_proj calls that follow.
@@ -1210,7 +1211,7 @@ Public Class Projection
         for_proj(input_vecset.MapLR.x, input_vecset.MapLR.y, lrlonlat.x, lrlonlat.y, outparm(14))
 
         For j = 1 To input_vecset.TotalNumVertices
-            for_proj(input_vecset.FeatureVertices(1, 1), input_vecset.FeatureVertices(2, 1), allvertices(1, 1), allvertices(2, 1), outparm(14))
+            for_proj(input_vecset.FeatureVertices(1, j), input_vecset.FeatureVertices(2, j), allvertices(1, j), allvertices(2, j), outparm(14))
         Next
 
         For i = 1 To input_vecset.NumFeatures
@@ -1223,8 +1224,8 @@ Public Class Projection
         input_vecset.MapLR.x = lrlonlat.x
         input_vecset.MapLR.y = lrlonlat.y
         For j = 1 To input_vecset.TotalNumVertices
-            input_vecset.FeatureVertices(1, 1) = allvertices(1, j)
-            input_vecset.FeatureVertices(2, 1) = allvertices(2, j)
+            input_vecset.FeatureVertices(1, j) = allvertices(1, j)
+            input_vecset.FeatureVertices(2, j) = allvertices(2, j)
         Next
         For i = 1 To input_vecset.NumFeatures
             input_vecset.FeatureUL(i).y = ulxyalb(i).y
@@ -1251,20 +1252,20 @@ Public Class Projection
         End If
         Dim ullonlat, lrlonlat As gisTypes.MapPoint
         Dim ulxyalb(input_vecset.NumFeatures), lrxyalb(input_vecset.NumFeatures) As gisTypes.MapPoint
-        Dim allvertices(2, input_vecset.NumFeatures) As Double
+        Dim allvertices(2, input_vecset.TotalNumVertices) As Double
 
         ' The first point goes through reproject_point_inverse so the inverse constants are set up
         ' before the inv_proj calls that follow.
         reproject_point_inverse(input_vecset.MapUL.x, input_vecset.MapUL.y, ullonlat.x, ullonlat.y, outparm)
-        inv_proj(input_vecset.MapLR.x, input_vecset.MapLR.y, lrlonlat.x, lrlonlat.y, outparm(14))
+        inv_proj(lrlonlat.x, lrlonlat.y, input_vecset.MapLR.x, input_vecset.MapLR.y, outparm(14))
 
         For j = 1 To input_vecset.TotalNumVertices
-            inv_proj(input_vecset.FeatureVertices(1, 1), input_vecset.FeatureVertices(2, 1), allvertices(1, 1), allvertices(2, 1), outparm(14))
+            inv_proj(allvertices(1, j), allvertices(2, j), input_vecset.FeatureVertices(1, j), input_vecset.FeatureVertices(2, j), outparm(14))
         Next
 
         For i = 1 To input_vecset.NumFeatures
-            inv_proj(input_vecset.FeatureUL(i).x, input_vecset.FeatureUL(i).y, ulxyalb(i).x, ulxyalb(i).y, outparm(14))
-            inv_proj(input_vecset.FeatureLR(i).x, input_vecset.FeatureLR(i).y, lrxyalb(i).x, lrxyalb(i).y, outparm(14))
+            inv_proj(ulxyalb(i).x, ulxyalb(i).y, input_vecset.FeatureUL(i).x, input_vecset.FeatureUL(i).y, outparm(14))
+            inv_proj(lrxyalb(i).x, lrxyalb(i).y, input_vecset.FeatureLR(i).x, input_vecset.FeatureLR(i).y, outparm(14))
         Next
 
         input_vecset.MapUL.x = ullonlat.x
@@ -1272,8 +1273,8 @@ Public Class Projection
         input_vecset.MapLR.x = lrlonlat.x
         input_vecset.MapLR.y = lrlonlat.y
         For j = 1 To input_vecset.TotalNumVertices
-            input_vecset.FeatureVertices(1, 1) = allvertices(1, j)
-            input_vecset.FeatureVertices(2, 1) = allvertices(2, j)
+            input_vecset.FeatureVertices(1, j) = allvertices(1, j)
+            input_vecset.FeatureVertices(2, j) = allvertices(2, j)
         Next
         For i = 1 To input_vecset.NumFeatures
             input_vecset.FeatureUL(i).y = ulxyalb(i).y
