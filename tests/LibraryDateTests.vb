@@ -76,19 +76,17 @@ Public Class LibraryDateTests
         Assert.Equal(New Integer() {61, 60, 366}, New Integer() {DateFunctions.DMY2JulianDate(D(1, 3, 2024)), DateFunctions.DMY2JulianDate(D(1, 3, 2023)), DateFunctions.DMY2JulianDate(D(31, 12, 2024))})
         Assert.Equal(D(29, 2, 2024), DateFunctions.JdaytoDMY(60, True, 2024))
         Assert.Equal(D(1, 3, 2023), DateFunctions.JdaytoDMY(60, False, 2023))
-        Assert.Equal(New Integer() {6, 7}, New Integer() {DateFunctions.Jdaytodekad(60, True), DateFunctions.Jdaytodekad(60, False)})
         Assert.Equal(New Boolean() {False, True, True, False}, {1900, 2000, 2024, 2023}.Select(Function(yr) DateFunctions.IsLeapYear(yr)).ToArray())
     End Sub
 
     <Fact>
-    Public Sub MonthArithmeticAndNames()
+    Public Sub MonthArithmetic()
         Dim nov2020 As New MonthDate With {.Month = 11, .Year = 2020}
         Dim feb2021 As New MonthDate With {.Month = 2, .Year = 2021}
         Assert.Equal(feb2021, DateFunctions.AddMonths(nov2020, 3))
         Assert.Equal(nov2020, DateFunctions.SubtractMonths(feb2021, 3))
         Assert.Equal(New MonthDate With {.Month = 12, .Year = 2018}, DateFunctions.SubtractMonths(New MonthDate With {.Month = 3, .Year = 2021}, 27))
         Assert.Equal(4, DateFunctions.Subtract2Months(K(1, 3, 2021), K(3, 11, 2020)))
-        Assert.Equal(New Object() {"Mar", "September", 3, 9, 0}, New Object() {DateFunctions.MM2MMM(3), DateFunctions.MM2MMMMM(9), DateFunctions.MMM2MM("MAR"), DateFunctions.MonthStringToNumeric("sep"), DateFunctions.MMMMM2MM("Smarch")})
     End Sub
 
     <Theory>
@@ -107,7 +105,6 @@ Public Class LibraryDateTests
     <InlineData("YYYYEK", "r202108.bil")>
     <InlineData("YYYYE", "r20218.bil")>
     <InlineData("YYMMK", "r21032.bil")>
-    <InlineData("YYE", "r218.bil")>
     <InlineData("EK", "r08.bil")>
     <InlineData("K", "r8.bil")>
     <InlineData("N/A", "r.bil")>

@@ -41,11 +41,11 @@ Public Class ProjectionTests
                                                                ByVal lon As Double, ByVal lat As Double, ByVal ex As Double, ByVal ey As Double)
         Dim x, y, lon2, lat2 As Double
         Call New Projection().reproject_point_forward(lon, lat, x, y, Params(sys, spheroid, p2, p3, p4, p5))
-        Assert.Equal(ex, x, 3)
-        Assert.Equal(ey, y, 3)
+        Assert.Equal(ex, x, 0.001)
+        Assert.Equal(ey, y, 0.001)
         Call New Projection().reproject_point_inverse(x, y, lon2, lat2, Params(sys, spheroid, p2, p3, p4, p5))
-        Assert.Equal(lon, lon2, 9)
-        Assert.Equal(lat, lat2, 9)
+        Assert.Equal(lon, lon2, 0.000000001)
+        Assert.Equal(lat, lat2, 0.000000001)
     End Sub
 
     <Fact>
@@ -60,8 +60,8 @@ Public Class ProjectionTests
         ' Spheroid -1: the axes are the .prj's major axis and inverse flattening.
         Dim x, y As Double
         Call New Projection().reproject_point_forward(20, -10, x, y, p)
-        Assert.Equal(-15783.7836, x, 3)
-        Assert.Equal(-185004.3768, y, 3)
+        Assert.Equal(-15783.7836, x, 0.001)
+        Assert.Equal(-185004.3768, y, 0.001)
     End Sub
 
     <Fact>
@@ -75,7 +75,7 @@ Public Class ProjectionTests
         Assert.Equal(New Double() {0, 0, -19, 21, 25, 1, 0, 0, 0, 0, 0, 0, 0, 12, 1, 0, 0}, p)
         Dim x, y As Double
         Call New Projection().reproject_point_forward(20, -10, x, y, p)
-        Assert.Equal(-524998.7445, x, 3)
+        Assert.Equal(-524998.7445, x, 0.001)
     End Sub
 
     ' Windisp codes 4, 6, 8, 9 and 3 map to Lambert conformal, Lambert azimuthal, Albers, Goode and
@@ -120,9 +120,9 @@ Public Class ProjectionTests
         Dim bil = WriteSinusoidalGrid()
         Dim h = New Projection().get_reprojected_inverse_header(bil, projfile:=Path.Combine(dir, "sinu.prj"))
         ' Corners: (0, 2), (2 / cos 2deg = 2.0012, 2), (2, 0), (0, 0). Pixel = (2/2 + 2/2) / 2 = 1.
-        Assert.Equal(0, h.ulxmap, 6)
-        Assert.Equal(2, h.ulymap, 6)
-        Assert.Equal(1, h.xdim, 5)
+        Assert.Equal(0, h.ulxmap, 0.000001)
+        Assert.Equal(2, h.ulymap, 0.000001)
+        Assert.Equal(1, h.xdim, 0.000001)
         Assert.Equal(3, h.ncols)   ' 1 + 2.0012 / 1 rounded
         Assert.Equal(3, h.nrows)
     End Sub
@@ -149,16 +149,16 @@ Public Class ProjectionTests
         ' (25E, 1N) is the projection origin; the other two mirror each other about 25E.
         Dim expected = New Double() {-524998.7445, -1285613.4359, 0, 0, 524998.7445, -1285613.4359}
         For k As Integer = 0 To 5
-            Assert.Equal(expected(k), fwd.FeatureVertices(k Mod 2 + 1, k \ 2 + 1), 3)
+            Assert.Equal(expected(k), fwd.FeatureVertices(k Mod 2 + 1, k \ 2 + 1), 0.001)
         Next
-        Assert.Equal(524998.7445, fwd.FeatureLR(1).X, 3)
+        Assert.Equal(524998.7445, fwd.FeatureLR(1).X, 0.001)
         Dim back = New Projection().reproject_vectorset_inverse(fwd, p)
         Dim lonlat = New Double() {20, -10, 25, 1, 30, -10}
         For k As Integer = 0 To 5
-            Assert.Equal(lonlat(k), back.FeatureVertices(k Mod 2 + 1, k \ 2 + 1), 9)
+            Assert.Equal(lonlat(k), back.FeatureVertices(k Mod 2 + 1, k \ 2 + 1), 0.000000001)
         Next
-        Assert.Equal(30, back.FeatureLR(1).X, 9)
-        Assert.Equal(-10, back.MapLR.Y, 9)
+        Assert.Equal(30, back.FeatureLR(1).X, 0.000000001)
+        Assert.Equal(-10, back.MapLR.Y, 0.000000001)
     End Sub
 
 End Class
