@@ -353,7 +353,7 @@ Public Class ChangeDataPrecision
         ReDim outarray(inparray.GetUpperBound(0))
         For fila = 0 To inparray.GetUpperBound(0)
             If inparray(fila) >= Int32.MinValue Then
-                If inparray(fila) <= Int32.MaxValue Then
+                If inparray(fila) < Int32.MaxValue Then
                     outarray(fila) = CInt(inparray(fila))
                 Else
                     outarray(fila) = Int32.MaxValue
@@ -516,7 +516,7 @@ Public Class ChangeDataPrecision
         ReDim outarray(inparray.GetUpperBound(0))
         For fila = 0 To inparray.GetUpperBound(0)
             If inparray(fila) >= Int64.MinValue Then
-                If inparray(fila) <= Int64.MaxValue Then
+                If inparray(fila) < Int64.MaxValue Then
                     outarray(fila) = CLng(inparray(fila))
                 Else
                     outarray(fila) = Int64.MaxValue
@@ -536,7 +536,7 @@ Public Class ChangeDataPrecision
         ReDim outarray(inparray.GetUpperBound(0))
         For fila = 0 To inparray.GetUpperBound(0)
             If inparray(fila) >= Int64.MinValue Then
-                If inparray(fila) <= Int64.MaxValue Then
+                If inparray(fila) < Int64.MaxValue Then
                     outarray(fila) = CLng(inparray(fila))
                 Else
                     outarray(fila) = Int64.MaxValue
@@ -1336,7 +1336,7 @@ Public Class ChangeDataPrecision
         ReDim outarray(inparray.GetUpperBound(0))
         For fila = 0 To inparray.GetUpperBound(0)
             If inparray(fila) >= UInt32.MinValue Then
-                If inparray(fila) <= UInt32.MaxValue Then
+                If inparray(fila) < UInt32.MaxValue Then
                     outarray(fila) = CUInt(inparray(fila))
                 Else
                     outarray(fila) = UInt32.MaxValue
@@ -1491,7 +1491,7 @@ Public Class ChangeDataPrecision
         ReDim outarray(inparray.GetUpperBound(0))
         For fila = 0 To inparray.GetUpperBound(0)
             If inparray(fila) >= UInt64.MinValue Then
-                If inparray(fila) <= UInt64.MaxValue Then
+                If inparray(fila) < UInt64.MaxValue Then
                     outarray(fila) = CULng(inparray(fila))
                 Else
                     outarray(fila) = UInt64.MaxValue
@@ -1511,7 +1511,7 @@ Public Class ChangeDataPrecision
         ReDim outarray(inparray.GetUpperBound(0))
         For fila = 0 To inparray.GetUpperBound(0)
             If inparray(fila) >= UInt64.MinValue Then
-                If inparray(fila) <= UInt64.MaxValue Then
+                If inparray(fila) < UInt64.MaxValue Then
                     outarray(fila) = CULng(inparray(fila))
                 Else
                     outarray(fila) = UInt64.MaxValue

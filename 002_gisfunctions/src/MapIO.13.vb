@@ -361,8 +361,9 @@ Partial Public Class MapIO
         FilePut(RNs, aWDhdr.Projection)
         FilePut(RNs, aWDhdr.Height, 31)
         FilePut(RNs, aWDhdr.Width)
-        ' Reading byte 38 places the title at 39, as in the reader.
-        FileGet(RNs, aValue, 38)
+        ' The title starts at byte 39, as in the reader. Seek moves there without reading, which
+        ' would fail past the end of a new file.
+        Seek(RNs, 39)
         ' The title must fill exactly 80 positions, padded with spaces or cut, so the reals that
         ' follow start at byte 121.
         If Len(aWDhdr.Title) <= 80 Then
@@ -373,7 +374,7 @@ Partial Public Class MapIO
         Else
             FilePut(RNs, Left(aWDhdr.Title, 80), , False)
         End If
-        FileGet(RNs, aValue, 120)
+        Seek(RNs, 121)
         ConvDbl2Real(aWDhdr.LatCenter, aRealValue)
         For i = 0 To 5
             FilePut(RNs, aRealValue(i))
@@ -462,16 +463,16 @@ Partial Public Class MapIO
         ' This equation just works for the_number is different from zero
         If the_number <> 0 Then
             ' Scales the magnitude so temp is the mantissa times 2^39. The loops below then keep
-            ' temp between 2^39 and 2^40, so the leading 1 lands in bit 39. Example: -2 starts
+            ' temp from 2^39 up to but not including 2^40, so the leading 1 lands in bit 39. Example: -2 starts
             ' with Exponent 131 and temp 2^38; one doubling gives temp 2^39 and Exponent 130,
             ' encoded as {130,0,0,0,0,128}.
             temp = the_number * 549755813888 / (signal * (2 ^ (Exponent - 129)))
 
-            If temp > (549755813888 * 2) Then
+            If temp >= (549755813888 * 2) Then
                 Do
                     temp = temp / 2
                     Exponent += 1
-                Loop Until temp <= (549755813888 * 2)
+                Loop Until temp < (549755813888 * 2)
             End If
 
             If temp < (549755813888) Then

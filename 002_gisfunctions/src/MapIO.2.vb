@@ -25,7 +25,7 @@ Partial Public Class MapIO
             ' If header offset is specified into file, jump ahead to there !!!!
         End If
 
-        Dim pdu As ProgrammingUtilities
+        Dim pdu As New ProgrammingUtilities
 
         Select Case envihdr.DataType
             Case 1

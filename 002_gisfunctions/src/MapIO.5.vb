@@ -83,7 +83,7 @@ Partial Public Class MapIO
 
                 'fix separator first
                 arrayFromLine(1) = gisfunctions.ProgrammingUtilities.CheckAndFixNumericStringSystemDecimal(arrayFromLine(1), RegionalDecimalSep)
-                If IsNumeric(arrayFromLine(1)) Then
+                If IsNumeric(arrayFromLine(1)) Or arrayFromLine(0).ToLower = "byteorder" Then
                     Select Case arrayFromLine(0).ToLower
                         Case "byteorder" : If Microsoft.VisualBasic.LCase(arrayFromLine(1)) = "lsbfirst" Then aheader.byteorder = "I" Else aheader.byteorder = "M"
                             linecounter = linecounter + 1

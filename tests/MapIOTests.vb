@@ -1,0 +1,270 @@
+Imports System.IO
+
+''' <summary>
+''' Grid files (BIL, FLT, ENVI and their headers), vector files (shapefile, BNA), CSV tables and
+''' station files, through MapIO's public calls.
+''' </summary>
+Public Class MapIOTests
+
+    Private Shared Function Hdr(ByVal ncols As Integer, ByVal nrows As Integer) As gisTypes.BilHeader
+        Return New gisTypes.BilHeader With {.layout = "BIL", .ncols = ncols, .nrows = nrows, .nbands = 1,
+                                            .xdim = 0.5, .ydim = 0.25, .ulxmap = 10.5, .ulymap = 50}
+    End Function
+
+    <Theory>
+    <InlineData(8, 1)>
+    <InlineData(16, 2)>
+    <InlineData(32, 4)>
+    <InlineData(33, 4)>
+    Public Sub BilGridOfEachTypeIsWrittenWithItsHeaderAndReadBack(ByVal nbits As Integer, ByVal bytesPerCell As Integer)
+        Dim f As String = Path.Combine(NewTempDir(), "grid.bil")
+        Dim expected As Double()
+        Select Case nbits
+            Case 8
+                Dim a As Byte() = {0, 1, 2, 200, 254, 255}
+                MapIO.writeArrayToBilFile(f, a, Hdr(3, 2))
+                expected = {0, 1, 2, 200, 254, 255}
+            Case 16
+                Dim a As Short() = {-32768, -1, 0, 1, 300, 32767}
+                MapIO.writeArrayToBilFile(f, a, Hdr(3, 2))
+                expected = {-32768, -1, 0, 1, 300, 32767}
+            Case 32
+                Dim a As Integer() = {Integer.MinValue, -70000, 0, 1, 70000, Integer.MaxValue}
+                MapIO.writeArrayToBilFile(f, a, Hdr(3, 2))
+                expected = {Integer.MinValue, -70000, 0, 1, 70000, Integer.MaxValue}
+            Case Else
+                Dim a As Single() = {-1.5F, 0, 0.25F, 3, 1000000, 7.75F}
+                MapIO.writeArrayToBilFile(f, a, Hdr(3, 2))
+                expected = {-1.5, 0, 0.25, 3, 1000000, 7.75}
+        End Select
+        Dim h = MapIO.ReadBil_HeaderFile(f)
+        Assert.Equal(New Object() {"I", nbits, 3, 2, 1, 0.5F, 0.25F, 10.5, 50.0},
+                     New Object() {h.byteorder, h.nbits, h.ncols, h.nrows, h.nbands, h.xdim, h.ydim, h.ulxmap, h.ulymap})
+        Assert.Equal(6 * bytesPerCell, New FileInfo(f).Length)
+        Dim back As Double()
+        MapIO.ReadAnyBilImageTo1D_DoubleArray(f, back)
+        Assert.Equal(expected, back)
+    End Sub
+
+    <Fact>
+    Public Sub TwoDimensionalReadIsIndexedColumnThenRow()
+        Dim f As String = Path.Combine(NewTempDir(), "grid.bil")
+        Dim a As Short() = {1, 2, 3, 4, 5, 6}
+        MapIO.writeArrayToBilFile(f, a, Hdr(3, 2))
+        Dim g As Single(,)
+        MapIO.ReadAnyBilImageTo2D_FloatArray(f, g)
+        Assert.Equal(New Integer() {2, 1}, New Integer() {g.GetUpperBound(0), g.GetUpperBound(1)})
+        Assert.Equal(3.0F, g(2, 0))
+        Assert.Equal(4.0F, g(0, 1))
+    End Sub
+
+    <Fact>
+    Public Sub NarrowerReadsClampAtTheLimitsOfTheirType()
+        Dim dir As String = NewTempDir()
+        Dim i32 As Integer() = {40000, -50000, 7}
+        MapIO.writeArrayToBilFile(Path.Combine(dir, "i.bil"), i32, Hdr(3, 1))
+        Dim s As Short()
+        MapIO.ReadAnyBilImageTo1D_ShortArray(Path.Combine(dir, "i.bil"), s)
+        Assert.Equal(New Short() {32767, -32768, 7}, s)
+        Dim fl As Single() = {-3.7F, 300.2F, 254.5F}
+        MapIO.writeArrayToBilFile(Path.Combine(dir, "f.bil"), fl, Hdr(3, 1))
+        Dim b As Byte()
+        MapIO.ReadAnyBilImageTo1D_ByteArray(Path.Combine(dir, "f.bil"), b)
+        Assert.Equal(New Byte() {0, 255, 254}, b)
+    End Sub
+
+    ' Big-endian cells: 01 02 is 258 and FF FE is -2 as 16 bits; 3F C0 00 00 is 1.5 as a float.
+    <Theory>
+    <InlineData("be.bil", New Byte() {1, 2, 255, 254}, 258, New String() {"byteorder M", "nbits 16", "ncols 2", "nrows 1", "xdim 1", "ydim 1"})>
+    <InlineData("be.bil", New Byte() {0, 0, 1, 2, 255, 255, 255, 254}, 258, New String() {"byteorder M", "nbits 32", "ncols 2", "nrows 1", "xdim 1", "ydim 1"})>
+    <InlineData("be.flt", New Byte() {63, 192, 0, 0, 192, 0, 0, 0}, 1.5, New String() {"byteorder msbfirst", "cellsize 1", "ncols 2", "nrows 1", "xllcorner 0", "yllcorner 0"})>
+    Public Sub BigEndianGridsAreSwappedOnRead(ByVal name As String, ByVal data As Byte(), ByVal first As Double, ByVal hdrLines As String())
+        Dim f As String = WriteGrid(NewTempDir(), name, data, hdrLines)
+        Dim back As Double()
+        MapIO.ReadAnyBilImageTo1D_DoubleArray(f, back)
+        Assert.Equal(New Double() {first, -2}, back)
+    End Sub
+
+    <Theory>
+    <InlineData(0.0F, 200.0F, 8)>
+    <InlineData(-1.0F, 100.0F, 16)>
+    <InlineData(1.0F, 40000.0F, 32)>
+    Public Sub OptimumIntegerWriteTakesTheSmallestTypeThatHoldsTheRange(ByVal lo As Single, ByVal hi As Single, ByVal nbits As Integer)
+        Dim f As String = Path.Combine(NewTempDir(), "opt.bil")
+        Dim a As Single() = {lo, hi}
+        Assert.True(MapIO.WriteArrayToOptimumIntBilFile(f, a, Hdr(2, 1)))
+        Assert.Equal(nbits, MapIO.ReadBil_HeaderFile(f).nbits)
+        Dim back As Double()
+        MapIO.ReadAnyBilImageTo1D_DoubleArray(f, back)
+        Assert.Equal(New Double() {lo, hi}, back)
+    End Sub
+
+    <Fact>
+    Public Sub WorldFileGivesCellSizeAndCornerOfABilHeader()
+        Dim dir As String = NewTempDir()
+        Dim f As String = WriteGrid(dir, "w.bil", New Byte() {1, 2, 3, 4}, "byteorder I", "layout   BIL", "nbits 8", "ncols   2", "nrows 2", "nbands 1")
+        File.WriteAllLines(Path.Combine(dir, "w.blw"), {"0.5", "0", "0", "-0.25", "100.5", "20.25"})
+        Dim h = MapIO.ReadBil_HeaderFile(f)
+        Assert.Equal(New Object() {"BIL", 2, 0.5F, 0.25F, 100.5, 20.25},
+                     New Object() {h.layout, h.ncols, h.xdim, h.ydim, h.ulxmap, h.ulymap})
+    End Sub
+
+    <Fact>
+    Public Sub FltGridIsWrittenWithItsHeaderAndReadBack()
+        Dim f As String = Path.Combine(NewTempDir(), "g.flt")
+        Dim hd = Hdr(3, 2)
+        hd.ydim = 0.5
+        Dim a As Single() = {1.5F, -2, 3.25F, 4, 5, 6}
+        MapIO.writeArrayTofltFile(f, a, hd)
+        ' yllcorner is 50 - 0.5 * (2 - 1) = 49.5, and the reader moves it back up to 50.
+        Dim h = MapIO.ReadFlt_HeaderFile(f)
+        Assert.Equal(New Object() {"I", 33, 3, 2, 0.5F, 0.5F, 10.5, 50.0, -32768},
+                     New Object() {h.byteorder, h.nbits, h.ncols, h.nrows, h.xdim, h.ydim, h.ulxmap, h.ulymap, h.missingvalue})
+        Assert.Equal(33, MapIO.ReadBilOrFloat_Headerfile(f).nbits)
+        Dim back As Single()
+        MapIO.ReadAnyBilImageTo1D_FloatArray(f, back)
+        Assert.Equal(a, back)
+    End Sub
+
+    ' ENVI data type 2 is 16-bit and 4 is float; byte order 0 is little-endian and 1 big-endian.
+    <Theory>
+    <InlineData(2, 0, New Byte() {2, 1, 254, 255}, 258, 16, "I")>
+    <InlineData(2, 1, New Byte() {1, 2, 255, 254}, 258, 16, "M")>
+    <InlineData(4, 1, New Byte() {63, 192, 0, 0, 192, 0, 0, 0}, 1.5, 33, "M")>
+    Public Sub EnviImageIsReadWithItsHeader(ByVal dataType As Integer, ByVal byteOrder As Integer, ByVal data As Byte(), ByVal first As Double, ByVal nbits As Integer, ByVal bilOrder As String)
+        Dim dir As String = NewTempDir()
+        Dim f As String = Path.Combine(dir, "scene.img")
+        File.WriteAllBytes(f, data)
+        File.WriteAllLines(Path.Combine(dir, "scene.hdr"), {"ENVI", "samples = 2", "lines = 1", "bands = 1", "header offset = 0",
+            "data type = " & dataType, "interleave = bsq", "byte order = " & byteOrder,
+            "map info = {Geographic Lat/Lon, 1, 1, 10.0, 50.0, 0.5, 0.25, WGS-84, units=Degrees}", "data ignore value = -9999"})
+        Dim img As gisTypes.ArraySet
+        Dim kind As gisTypes.ImageDataType
+        Dim eh As gisTypes.ENVIheader
+        MapIO.ReadENVIdata(f, img, kind, eh)
+        If dataType = 2 Then
+            Assert.Equal(gisTypes.ImageDataType.ShortType, kind)
+            Assert.Equal(New Short() {258, -2}, img.aShort)
+        Else
+            Assert.Equal(gisTypes.ImageDataType.SingleType, kind)
+            Assert.Equal(New Single() {1.5F, -2}, img.aSingle)
+        End If
+        Dim h = MapIO.ReadENVI2BILheader(eh)
+        Assert.Equal(New Object() {bilOrder, "bsq", nbits, 2, 1, 1, 10.0, 50.0, 0.5F, 0.25F, -9999},
+                     New Object() {h.byteorder, h.layout, h.nbits, h.ncols, h.nrows, h.nbands, h.ulxmap, h.ulymap, h.xdim, h.ydim, h.missingvalue})
+    End Sub
+
+    <Theory>
+    <InlineData("a.bil", True)>
+    <InlineData("nohdr.bil", False)>
+    <InlineData("a.shp", True)>
+    <InlineData("nodbf.shp", False)>
+    <InlineData("a.iml", True)>
+    <InlineData("a.txt", False)>
+    Public Sub IsGisFileChecksTheHeaderOrCompanionFiles(ByVal name As String, ByVal expected As Boolean)
+        Dim dir As String = NewTempDir()
+        Dim f As String = Path.Combine(dir, name)
+        File.WriteAllText(f, "x")
+        Select Case name
+            Case "a.bil" : WriteGrid(dir, name, New Byte() {1}, "nbits 8", "ncols 1", "nrows 1", "xdim 1", "ydim 1")
+            Case "a.shp" : File.WriteAllText(Path.Combine(dir, "a.shx"), "") : File.WriteAllText(Path.Combine(dir, "a.dbf"), "")
+            Case "nodbf.shp" : File.WriteAllText(Path.Combine(dir, "nodbf.shx"), "")
+            Case "a.iml"
+                File.Delete(f)
+                Dim wd As New gisTypes.WindispHeader With {.Projection = 3, .Height = 1, .Width = 2, .DX = 0.1, .DY = 0.1}
+                Call New ConvertImgDataTypes().writeNewWindispFileFromData(New Byte() {7, 8}, wd, f)
+        End Select
+        Assert.Equal(expected, MapIO.IsGisFile(f))
+    End Sub
+
+    ' BNA texts exactly as write_bna writes them: points, lines (negative counts) and polygons.
+    Private Shared Function BnaText(ByVal kind As String) As String
+        Select Case kind
+            Case "points" : Return """P1"",""a"",1" & vbLf & "10.5,20" & vbLf & """P2"",""b"",1" & vbLf & "11,21.25" & vbLf
+            Case "lines" : Return """L1"",""r"",-3" & vbLf & "0,0" & vbLf & "1,1" & vbLf & "2,0.5" & vbLf & """L2"",""s"",-2" & vbLf & "5,5" & vbLf & "6,4" & vbLf
+            Case Else : Return """A"",""x"",4" & vbLf & "0,0" & vbLf & "0,2" & vbLf & "3,2" & vbLf & "0,0" & vbLf & """B"",""y"",3" & vbLf & "5,5" & vbLf & "6,-1" & vbLf & "5,5" & vbLf
+        End Select
+    End Function
+
+    <Theory>
+    <InlineData("points", gisTypes.ShapeType.Point, 2, 2, "P2", 11, 21.25, 10.5, 21.25, 11, 20)>
+    <InlineData("lines", gisTypes.ShapeType.PolyLine, 5, 4, "L2", 6, 4, 0, 5, 6, 0)>
+    <InlineData("polygons", gisTypes.ShapeType.Polygon, 7, 5, "B", 5, 5, 0, 5, 6, -1)>
+    Public Sub BnaFileIsReadAsVectorFileAndWrittenBack(ByVal kind As String, ByVal type As gisTypes.ShapeType, ByVal nverts As Integer, ByVal start2 As Integer,
+                                                      ByVal name2 As String, ByVal lastX As Double, ByVal lastY As Double,
+                                                      ByVal ulx As Double, ByVal uly As Double, ByVal lrx As Double, ByVal lry As Double)
+        Dim dir As String = NewTempDir()
+        File.WriteAllText(Path.Combine(dir, "in.bna"), BnaText(kind))
+        Dim m As gisTypes.VectorMapSet
+        Assert.True(MapIO.ReadVectorFile(m, Path.Combine(dir, "in.bna")))
+        Assert.Equal(New Object() {type, 2, CLng(nverts), start2, name2, lastX, lastY, ulx, uly, lrx, lry},
+                     New Object() {m.MapFeaturesType, m.NumFeatures, m.TotalNumVertices, m.featureIndex(2), m.Featurenames(1, 2),
+                                   m.FeatureVertices(1, nverts), m.FeatureVertices(2, nverts), m.MapUL.X, m.MapUL.Y, m.MapLR.X, m.MapLR.Y})
+        MapIO.write_bna(m, Path.Combine(dir, "out.bna"))
+        Assert.Equal(BnaText(kind), File.ReadAllText(Path.Combine(dir, "out.bna")))
+    End Sub
+
+    ' The .dbf step of both WriteShapefile and ReadShapefile goes through Jet OLE DB, which Mono
+    ' lacks. It comes after the geometry in both: with no table the writer stops at adding it to a
+    ' DataSet, and with no .dbf (and a base name over 8 characters) the reader stops at copying it.
+    <Theory>
+    <InlineData("points")>
+    <InlineData("lines")>
+    <InlineData("polygons")>
+    Public Sub ShapefileGeometryIsWrittenAndReadBack(ByVal kind As String)
+        Dim dir As String = NewTempDir()
+        File.WriteAllText(Path.Combine(dir, "in.bna"), BnaText(kind))
+        Dim m As gisTypes.VectorMapSet
+        MapIO.ReadVectorFile(m, Path.Combine(dir, "in.bna"))
+        m.MapDataTable = Nothing
+        Dim shp As String = Path.Combine(dir, "shapes_out.shp")
+        Assert.Throws(Of ArgumentNullException)(Sub() MapIO.WriteShapefile(m, shp))
+        Dim r As gisTypes.VectorMapSet
+        Assert.Throws(Of FileNotFoundException)(Sub() MapIO.ReadShapefile(r, shp))
+        Assert.Equal(New Object() {m.MapFeaturesType, m.NumFeatures, m.MapUL, m.MapLR},
+                     New Object() {r.MapFeaturesType, r.NumFeatures, r.MapUL, r.MapLR})
+        Assert.Equal(m.FeatureVertices, r.FeatureVertices)
+        Assert.Equal(m.featureIndex, r.featureIndex)
+        Assert.Equal(m.featureNumberOfVertices, r.featureNumberOfVertices)
+        Assert.Equal(m.FeatureUL, r.FeatureUL)
+        Assert.Equal(m.FeatureLR, r.FeatureLR)
+    End Sub
+
+    <Fact>
+    Public Sub CsvBecomesATypedDataTable()
+        Dim f As String = Path.Combine(NewTempDir(), "t.csv")
+        File.WriteAllText(f, "name, count ,value" & vbLf & "a,1,1.5" & vbLf & "b, ,2" & vbLf & " c ,3," & vbLf)
+        Dim dt = MapIO.ReadDataTables.ReadCSVtoDataTable(f)
+        Assert.Equal(New Object() {"name", "count", "value", GetType(String), GetType(Integer), GetType(Double), 3},
+                     New Object() {dt.Columns(0).ColumnName, dt.Columns(1).ColumnName, dt.Columns(2).ColumnName,
+                                   dt.Columns(0).DataType, dt.Columns(1).DataType, dt.Columns(2).DataType, dt.Rows.Count})
+        Assert.Equal(New Object() {"a", 1, 1.5}, dt.Rows(0).ItemArray)
+        Assert.Equal(New Object() {"c", 3, DBNull.Value}, dt.Rows(2).ItemArray)
+        Assert.Equal(DBNull.Value, dt.Rows(1)("count"))
+        Assert.Equal(GetType(String), MapIO.ReadDataTables.ReadCSVtoDataTable(f, "count", GetType(String)).Columns(1).DataType)
+    End Sub
+
+    <Fact>
+    Public Sub StationFileGivesCoordinatesValuesAndNames()
+        Dim f As String = Path.Combine(NewTempDir(), "stn.csv")
+        File.WriteAllText(f, "1.5,2.5,10" & vbLf & "StnB,3,4,20" & vbLf & "5,6,-9999" & vbLf)
+        Dim xy As Double(,), v As Double(), names As String()
+        Assert.Equal(3, MapIO.read_xyz(xy, v, f, ",", names))
+        Assert.Equal(New Double() {1.5, 2.5, 3, 4, 5, 6}, New Double() {xy(1, 1), xy(1, 2), xy(2, 1), xy(2, 2), xy(3, 1), xy(3, 2)})
+        Assert.Equal(New Double() {0, 10, 20, -9999}, v)
+        Assert.Equal(New String() {Nothing, "Stn 1", "StnB", "Stn 3"}, names)
+    End Sub
+
+    <Fact>
+    Public Sub StationFileSkipsMissingValuesAndRejectsText()
+        Dim dir As String = NewTempDir()
+        File.WriteAllText(Path.Combine(dir, "a.csv"), "1.5,2.5,10" & vbLf & "5,6,-9999" & vbLf & "StnB,3,4,20" & vbLf)
+        Dim xy As Double(,), v As Double(), names As String()
+        Assert.Equal(2, MapIO.read_xyz(xy, v, Path.Combine(dir, "a.csv"), ",", -9999, names))
+        Assert.Equal(New Double() {0, 10, 20}, v)
+        Assert.Equal(3.0, xy(2, 1))
+        File.WriteAllText(Path.Combine(dir, "b.csv"), "name,x,y,z" & vbLf & "StnB,3,4,20" & vbLf)
+        Assert.Equal(0, MapIO.read_xyz(xy, v, Path.Combine(dir, "b.csv"), ",", -9999, names))
+    End Sub
+
+End Class

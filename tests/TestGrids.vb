@@ -1,0 +1,26 @@
+Imports System.IO
+
+''' <summary>
+''' Small helpers for tests that need raster files on disk.
+''' </summary>
+Public Module TestGrids
+
+    ''' <summary>Makes a new empty folder under the temp folder and returns its path.</summary>
+    Public Function NewTempDir() As String
+        Dim d As String = Path.Combine(Path.GetTempPath(), "gistest_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(d)
+        Return d
+    End Function
+
+    ''' <summary>
+    ''' Writes data to dir/name and the header lines to the same name with the extension .hdr.
+    ''' Returns the path of the data file.
+    ''' </summary>
+    Public Function WriteGrid(ByVal dir As String, ByVal name As String, ByVal data As Byte(), ByVal ParamArray hdrLines As String()) As String
+        Dim f As String = Path.Combine(dir, name)
+        File.WriteAllBytes(f, data)
+        File.WriteAllLines(Path.ChangeExtension(f, ".hdr"), hdrLines)
+        Return f
+    End Function
+
+End Module
