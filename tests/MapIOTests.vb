@@ -77,12 +77,18 @@ Public Class MapIOTests
     <Theory>
     <InlineData("be.bil", New Byte() {1, 2, 255, 254}, 258, New String() {"byteorder M", "nbits 16", "ncols 2", "nrows 1", "xdim 1", "ydim 1"})>
     <InlineData("be.bil", New Byte() {0, 0, 1, 2, 255, 255, 255, 254}, 258, New String() {"byteorder M", "nbits 32", "ncols 2", "nrows 1", "xdim 1", "ydim 1"})>
+    <InlineData("be.bil", New Byte() {63, 192, 0, 0, 192, 0, 0, 0}, 1.5, New String() {"byteorder M", "nbits 33", "ncols 2", "nrows 1", "xdim 1", "ydim 1"})>
     <InlineData("be.flt", New Byte() {63, 192, 0, 0, 192, 0, 0, 0}, 1.5, New String() {"byteorder msbfirst", "cellsize 1", "ncols 2", "nrows 1", "xllcorner 0", "yllcorner 0"})>
     Public Sub BigEndianGridsAreSwappedOnRead(ByVal name As String, ByVal data As Byte(), ByVal first As Double, ByVal hdrLines As String())
         Dim f As String = WriteGrid(NewTempDir(), name, data, hdrLines)
         Dim back As Double()
         MapIO.ReadAnyBilImageTo1D_DoubleArray(f, back)
         Assert.Equal(New Double() {first, -2}, back)
+        If name.EndsWith(".bil") Then
+            Dim g As Single(,)
+            MapIO.ReadAnyBilImageTo2D_FloatArray(f, g)
+            Assert.Equal(New Single() {CSng(first), -2}, New Single() {g(0, 0), g(1, 0)})
+        End If
     End Sub
 
     <Theory>

@@ -523,11 +523,9 @@ Partial Public Class MapIO
             For celly = 0 To TempBillFileHeader.nrows - 1
                 For cellx = 0 To TempBillFileHeader.ncols - 1
                     bytehold = System.BitConverter.GetBytes(aDataArray(cellx, celly))
-                    tempVal1 = bytehold(0)
-                    tempVal2 = bytehold(1)
-                    bytehold(0) = tempVal2
-                    bytehold(1) = tempVal1
-                    aDataArray(cellx, celly) = System.BitConverter.ToInt16(bytehold _
+                    ' All four bytes are reversed, as in the 1-D readers.
+                    Array.Reverse(bytehold)
+                    aDataArray(cellx, celly) = System.BitConverter.ToInt32(bytehold _
                       , 0)
                 Next
             Next
@@ -577,10 +575,8 @@ Partial Public Class MapIO
             For celly = 0 To TempBillFileHeader.nrows - 1
                 For cellx = 0 To TempBillFileHeader.ncols - 1
                     bytehold = System.BitConverter.GetBytes(aDataArray(cellx, celly))
-                    tempVal1 = bytehold(0)
-                    tempVal2 = bytehold(1)
-                    bytehold(0) = tempVal2
-                    bytehold(1) = tempVal1
+                    ' All four bytes are reversed, as in the 1-D readers.
+                    Array.Reverse(bytehold)
                     aDataArray(cellx, celly) = System.BitConverter.ToSingle(bytehold _
                       , 0)
                 Next
