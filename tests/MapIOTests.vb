@@ -210,6 +210,16 @@ Public Class MapIOTests
         Assert.Equal(BnaText(kind), File.ReadAllText(Path.Combine(dir, "out.bna")))
     End Sub
 
+    <Fact>
+    Public Sub BnaNamesBecomeADataTable()
+        Dim f As String = Path.Combine(NewTempDir(), "names.bna")
+        File.WriteAllText(f, """1"",""10"",1" & vbLf & "0,0" & vbLf & """Lake"",""20"",1" & vbLf & "1,1" & vbLf)
+        Dim dt = MapIO.ReadBNAtoDataTable(f)
+        Assert.Equal(New Object() {"Primary", GetType(String), "Secondary", GetType(Integer), 2},
+                     New Object() {dt.Columns(0).ColumnName, dt.Columns(0).DataType, dt.Columns(1).ColumnName, dt.Columns(1).DataType, dt.Rows.Count})
+        Assert.Equal(New Object() {"Lake", 20}, dt.Rows(1).ItemArray)
+    End Sub
+
     ' The .dbf step of both WriteShapefile and ReadShapefile goes through Jet OLE DB, which Mono
     ' lacks. It comes after the geometry in both: with no table the writer stops at adding it to a
     ' DataSet, and with no .dbf (and a base name over 8 characters) the reader stops at copying it.

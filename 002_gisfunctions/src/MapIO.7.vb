@@ -367,7 +367,7 @@ Partial Public Class MapIO
         For ii = 0 To 1
             For jj = 0 To mapset.NumFeatures - 1
                 ' Row 1 of Featurenames holds the primary names and row 2 the secondary names.
-                acolumnarray(ii, jj) = mapset.Featurenames(ii + 1, jj)
+                acolumnarray(ii, jj) = mapset.Featurenames(ii + 1, jj + 1)
             Next
         Next
         aDatatable.Clear()
