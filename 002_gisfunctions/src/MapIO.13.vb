@@ -463,9 +463,10 @@ Partial Public Class MapIO
         ' This equation just works for the_number is different from zero
         If the_number <> 0 Then
             ' Scales the magnitude so temp is the mantissa times 2^39. The loops below then keep
-            ' temp from 2^39 up to but not including 2^40, so the leading 1 lands in bit 39. Example: -2 starts
-            ' with Exponent 131 and temp 2^38; one doubling gives temp 2^39 and Exponent 130,
-            ' encoded as {130,0,0,0,0,128}.
+            ' temp from 2^39 up to but not including 2^40, so the leading 1 lands in bit 39.
+            ' Example: -2 starts with Exponent 131 and temp 2^38; one doubling gives temp 2^39 and
+            ' Exponent 130, encoded as {130,0,0,0,0,128}. 0.5 starts at 2^41 and is halved to 2^39
+            ' with Exponent 128.
             temp = the_number * 549755813888 / (signal * (2 ^ (Exponent - 129)))
 
             If temp >= (549755813888 * 2) Then
