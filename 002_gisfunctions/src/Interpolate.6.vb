@@ -120,8 +120,8 @@ Partial Public Class Interpolate
                                                     If inparray(px, py) >= missingval_from And inparray(px, py) <= missingval_to Then
                                                         'Replace the rater value that is a missingvalue with the average local 3x3 local area
                                                         Dim filterwin(9) As Short '' Holds the current 3x3 window values
-                                                        For k = 1 To 9
-                                                            ' Slots 1 to 9 start as missingval_from. A neighbour
+                                                        For k = 0 To 9
+                                                            ' Every slot starts as missingval_from. A neighbour
                                                             ' that lies outside the grid then looks the same as
                                                             ' a missing value when the window is averaged.
                                                             filterwin(k) = CShort(missingval_from)
@@ -483,7 +483,7 @@ Partial Public Class Interpolate
                                                     If inparray(px, py) >= missingval_from And inparray(px, py) <= missingval_to Then
                                                         'Replace the rater value that is a missingvalue with the average local 3x3 local area
                                                         Dim filterwin(9) As Short '' Holds the current 3x3 window values
-                                                        For k = 1 To 9
+                                                        For k = 0 To 9
                                                             filterwin(k) = CShort(missingval_from)
                                                         Next
                                                         Dim w As Integer = 0

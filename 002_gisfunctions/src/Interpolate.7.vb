@@ -85,12 +85,10 @@ Partial Public Class Interpolate
                                         If missingval_from <> -9999999 And missingval_to <> -9999999 Then
                                             'Take into account the missing values.
                                             '3) Find the 4 nearest points in the original image. 1 of Those will be the original point
-                                            Dim cost(3, 3) As Int16
+                                            Dim cost(3, 3) As Double
                                             ' cost is indexed 1..3 in both dimensions, offset by 2
                                             ' from the -1..1 neighbour offsets, and index 0 is
-                                            ' never used. Being Int16, it rounds each Single value
-                                            ' to a whole number and throws OverflowException
-                                            ' outside -32768..32767.
+                                            ' never used.
                                             Dim numofmissingvalues As Integer = 0
                                             For k = -1 To 1
                                                 For m = -1 To 1
@@ -117,13 +115,9 @@ Partial Public Class Interpolate
                                                         ' its own 3 by 3 block, so the interpolation never
                                                         ' uses a missing code directly.
                                                         If inparray(cx, cy) >= missingval_from And inparray(cx, cy) <= missingval_to Then
-                                                            ' vtmp is Int16, so missingval_from must fit
-                                                            ' -32768..32767 or these assignments throw
-                                                            ' OverflowException. Slot 0 is never written and
-                                                            ' stays 0.
-                                                            Dim vtmp(9) As Int16
+                                                            Dim vtmp(9) As Double
                                                             Dim numofvaliditems As Integer = 0
-                                                            For n = 1 To 9
+                                                            For n = 0 To 9
                                                                 ' Every slot starts as missingval_from, so positions
                                                                 ' outside the grid count as missing.
                                                                 vtmp(n) = missingval_from
@@ -472,11 +466,10 @@ Partial Public Class Interpolate
                                                         Dim cy As Integer = y + m
                                                         If inparray(cx, cy) >= missingval_from And inparray(cx, cy) <= missingval_to Then
                                                             ' vtmp is Int16, so missingval_from must fit
-                                                            ' -32768..32767; slot 0 is never written and stays
-                                                            ' 0.
+                                                            ' -32768..32767.
                                                             Dim vtmp(9) As Int16
                                                             Dim numofvaliditems As Integer = 0
-                                                            For n = 1 To 9
+                                                            For n = 0 To 9
                                                                 vtmp(n) = missingval_from
                                                             Next
                                                             For k2 As Integer = -1 To 1

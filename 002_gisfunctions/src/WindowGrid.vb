@@ -628,14 +628,14 @@ Public Class WindowGrid
                     Dim inpcol, inprow As Integer
                     For indx = 0 To outarray.GetUpperBound(0)
                         If x = newhdr.ncols Then
-                            x = 0
+                            x = 1
                             y += 1
                         Else
                             x += 1
                         End If
                         Projection.xy2ll(x - 1, y, newhdr.ulxmap, newhdr.ulymap, newhdr.xdim, newhdr.ydim, lat, lon)
                         Projection.ll2xy(lat, lon, inphdr.ulxmap, inphdr.ulymap, inphdr.xdim, inphdr.ydim, inpcol, inprow)
-                        If inpcol >= 0 AndAlso inpcol <= inparray.GetUpperBound(0) AndAlso inprow >= 0 AndAlso inprow <= inparray.GetUpperBound(1) Then
+                        If inpcol >= 0 AndAlso inpcol < inphdr.ncols AndAlso inprow >= 0 AndAlso inprow < inphdr.nrows Then
                             outarray(indx) = inparray(inpcol + inphdr.ncols * inprow)
                         End If
                     Next
@@ -676,7 +676,7 @@ Public Class WindowGrid
                             ' k is the output index. Cells whose k falls outside outarray are
                             ' skipped.
                             k = (i - miny) * newhdr.ncols + (j - minx)
-                            If k >= 0 And k <= outarray.GetUpperBound(0) And i < inphdr.ncols And j < inphdr.nrows Then
+                            If k >= 0 And k <= outarray.GetUpperBound(0) And i >= 0 And i < inphdr.nrows And j >= 0 And j < inphdr.ncols Then
                                 outarray(k) = inparray(rc + j)
                             End If
                         Next
@@ -689,14 +689,14 @@ Public Class WindowGrid
                     Dim inpcol, inprow As Integer
                     For indx = 0 To outarray.GetUpperBound(0)
                         If x = newhdr.ncols Then
-                            x = 0
+                            x = 1
                             y += 1
                         Else
                             x += 1
                         End If
                         Projection.xy2ll(x - 1, y, newhdr.ulxmap, newhdr.ulymap, newhdr.xdim, newhdr.ydim, lat, lon)
                         Projection.ll2xy(lat, lon, inphdr.ulxmap, inphdr.ulymap, inphdr.xdim, inphdr.ydim, inpcol, inprow)
-                        If inpcol >= 0 AndAlso inpcol <= inparray.GetUpperBound(0) AndAlso inprow >= 0 AndAlso inprow <= inparray.GetUpperBound(1) Then
+                        If inpcol >= 0 AndAlso inpcol < inphdr.ncols AndAlso inprow >= 0 AndAlso inprow < inphdr.nrows Then
                             outarray(indx) = inparray(inpcol + inphdr.ncols * inprow)
                         End If
                     Next
@@ -742,14 +742,14 @@ Public Class WindowGrid
                     Dim inpcol, inprow As Integer
                     For indx = 0 To outarray.GetUpperBound(0)
                         If x = newhdr.ncols Then
-                            x = 0
+                            x = 1
                             y += 1
                         Else
                             x += 1
                         End If
                         Projection.xy2ll(x - 1, y, newhdr.ulxmap, newhdr.ulymap, newhdr.xdim, newhdr.ydim, lat, lon)
                         Projection.ll2xy(lat, lon, inphdr.ulxmap, inphdr.ulymap, inphdr.xdim, inphdr.ydim, inpcol, inprow)
-                        If inpcol >= 0 AndAlso inpcol <= inparray.GetUpperBound(0) AndAlso inprow >= 0 AndAlso inprow <= inparray.GetUpperBound(1) Then
+                        If inpcol >= 0 AndAlso inpcol < inphdr.ncols AndAlso inprow >= 0 AndAlso inprow < inphdr.nrows Then
                             outarray(indx) = inparray(inpcol + inphdr.ncols * inprow)
                         End If
                     Next
@@ -780,7 +780,7 @@ Public Class WindowGrid
                         For j = minx To maxx
                             ' Output cells whose index k falls outside outarray are skipped.
                             k = (i - miny) * newhdr.ncols + (j - minx)
-                            If k >= 0 And k <= outarray.GetUpperBound(0) And i < inphdr.ncols And j < inphdr.nrows Then
+                            If k >= 0 And k <= outarray.GetUpperBound(0) And i >= 0 And i < inphdr.nrows And j >= 0 And j < inphdr.ncols Then
                                 outarray(k) = inparray(rc + j)
                             End If
                         Next
@@ -793,14 +793,14 @@ Public Class WindowGrid
                     Dim inpcol, inprow As Integer
                     For indx = 0 To outarray.GetUpperBound(0)
                         If x = newhdr.ncols Then
-                            x = 0
+                            x = 1
                             y += 1
                         Else
                             x += 1
                         End If
                         Projection.xy2ll(x - 1, y, newhdr.ulxmap, newhdr.ulymap, newhdr.xdim, newhdr.ydim, lat, lon)
                         Projection.ll2xy(lat, lon, inphdr.ulxmap, inphdr.ulymap, inphdr.xdim, inphdr.ydim, inpcol, inprow)
-                        If inpcol >= 0 AndAlso inpcol <= inparray.GetUpperBound(0) AndAlso inprow >= 0 AndAlso inprow <= inparray.GetUpperBound(1) Then
+                        If inpcol >= 0 AndAlso inpcol < inphdr.ncols AndAlso inprow >= 0 AndAlso inprow < inphdr.nrows Then
                             outarray(indx) = inparray(inpcol + inphdr.ncols * inprow)
                         End If
                     Next
@@ -849,14 +849,14 @@ Public Class WindowGrid
                     Dim inpcol, inprow As Integer
                     For indx = 0 To outarray.GetUpperBound(0)
                         If x = newhdr.ncols Then
-                            x = 0
+                            x = 1
                             y += 1
                         Else
                             x += 1
                         End If
                         Projection.xy2ll(x - 1, y, newhdr.ulxmap, newhdr.ulymap, newhdr.xdim, newhdr.ydim, lat, lon)
                         Projection.ll2xy(lat, lon, inphdr.ulxmap, inphdr.ulymap, inphdr.xdim, inphdr.ydim, inpcol, inprow)
-                        If inpcol >= 0 AndAlso inpcol <= inparray.GetUpperBound(0) AndAlso inprow >= 0 AndAlso inprow <= inparray.GetUpperBound(1) Then
+                        If inpcol >= 0 AndAlso inpcol < inphdr.ncols AndAlso inprow >= 0 AndAlso inprow < inphdr.nrows Then
                             outarray(indx) = inparray(inpcol + inphdr.ncols * inprow)
                         End If
                     Next
@@ -888,7 +888,7 @@ Public Class WindowGrid
                         For j = minx To maxx
                             ' Out-of-range output indices are skipped.
                             k = (i - miny) * newhdr.ncols + (j - minx)
-                            If k >= 0 And k <= outarray.GetUpperBound(0) And i < inphdr.ncols And j < inphdr.nrows Then
+                            If k >= 0 And k <= outarray.GetUpperBound(0) And i >= 0 And i < inphdr.nrows And j >= 0 And j < inphdr.ncols Then
                                 outarray(k) = inparray(rc + j)
                             End If
                         Next
@@ -901,14 +901,14 @@ Public Class WindowGrid
                     Dim inpcol, inprow As Integer
                     For indx = 0 To outarray.GetUpperBound(0)
                         If x = newhdr.ncols Then
-                            x = 0
+                            x = 1
                             y += 1
                         Else
                             x += 1
                         End If
                         Projection.xy2ll(x - 1, y, newhdr.ulxmap, newhdr.ulymap, newhdr.xdim, newhdr.ydim, lat, lon)
                         Projection.ll2xy(lat, lon, inphdr.ulxmap, inphdr.ulymap, inphdr.xdim, inphdr.ydim, inpcol, inprow)
-                        If inpcol >= 0 AndAlso inpcol <= inparray.GetUpperBound(0) AndAlso inprow >= 0 AndAlso inprow <= inparray.GetUpperBound(1) Then
+                        If inpcol >= 0 AndAlso inpcol < inphdr.ncols AndAlso inprow >= 0 AndAlso inprow < inphdr.nrows Then
                             outarray(indx) = inparray(inpcol + inphdr.ncols * inprow)
                         End If
                     Next
@@ -954,14 +954,14 @@ Public Class WindowGrid
                     Dim inpcol, inprow As Integer
                     For indx = 0 To outarray.GetUpperBound(0)
                         If x = newhdr.ncols Then
-                            x = 0
+                            x = 1
                             y += 1
                         Else
                             x += 1
                         End If
                         Projection.xy2ll(x - 1, y, newhdr.ulxmap, newhdr.ulymap, newhdr.xdim, newhdr.ydim, lat, lon)
                         Projection.ll2xy(lat, lon, inphdr.ulxmap, inphdr.ulymap, inphdr.xdim, inphdr.ydim, inpcol, inprow)
-                        If inpcol >= 0 AndAlso inpcol <= inparray.GetUpperBound(0) AndAlso inprow >= 0 AndAlso inprow <= inparray.GetUpperBound(1) Then
+                        If inpcol >= 0 AndAlso inpcol < inphdr.ncols AndAlso inprow >= 0 AndAlso inprow < inphdr.nrows Then
                             outarray(indx) = inparray(inpcol + inphdr.ncols * inprow)
                         End If
                     Next
@@ -991,7 +991,7 @@ Public Class WindowGrid
                         For j = minx To maxx
                             ' Skips output indices outside outarray.
                             k = (i - miny) * newhdr.ncols + (j - minx)
-                            If k >= 0 And k <= outarray.GetUpperBound(0) And i < inphdr.ncols And j < inphdr.nrows Then
+                            If k >= 0 And k <= outarray.GetUpperBound(0) And i >= 0 And i < inphdr.nrows And j >= 0 And j < inphdr.ncols Then
                                 outarray(k) = inparray(rc + j)
                             End If
                         Next
@@ -1004,14 +1004,14 @@ Public Class WindowGrid
                     Dim inpcol, inprow As Integer
                     For indx = 0 To outarray.GetUpperBound(0)
                         If x = newhdr.ncols Then
-                            x = 0
+                            x = 1
                             y += 1
                         Else
                             x += 1
                         End If
                         Projection.xy2ll(x - 1, y, newhdr.ulxmap, newhdr.ulymap, newhdr.xdim, newhdr.ydim, lat, lon)
                         Projection.ll2xy(lat, lon, inphdr.ulxmap, inphdr.ulymap, inphdr.xdim, inphdr.ydim, inpcol, inprow)
-                        If inpcol >= 0 AndAlso inpcol <= inparray.GetUpperBound(0) AndAlso inprow >= 0 AndAlso inprow <= inparray.GetUpperBound(1) Then
+                        If inpcol >= 0 AndAlso inpcol < inphdr.ncols AndAlso inprow >= 0 AndAlso inprow < inphdr.nrows Then
                             outarray(indx) = inparray(inpcol + inphdr.ncols * inprow)
                         End If
                     Next
@@ -1057,14 +1057,14 @@ Public Class WindowGrid
                     Dim inpcol, inprow As Integer
                     For indx = 0 To outarray.GetUpperBound(0)
                         If x = newhdr.ncols Then
-                            x = 0
+                            x = 1
                             y += 1
                         Else
                             x += 1
                         End If
                         Projection.xy2ll(x - 1, y, newhdr.ulxmap, newhdr.ulymap, newhdr.xdim, newhdr.ydim, lat, lon)
                         Projection.ll2xy(lat, lon, inphdr.ulxmap, inphdr.ulymap, inphdr.xdim, inphdr.ydim, inpcol, inprow)
-                        If inpcol >= 0 AndAlso inpcol <= inparray.GetUpperBound(0) AndAlso inprow >= 0 AndAlso inprow <= inparray.GetUpperBound(1) Then
+                        If inpcol >= 0 AndAlso inpcol < inphdr.ncols AndAlso inprow >= 0 AndAlso inprow < inphdr.nrows Then
                             outarray(indx) = inparray(inpcol + inphdr.ncols * inprow)
                         End If
                     Next
@@ -1092,7 +1092,7 @@ Public Class WindowGrid
                         rc = i * inphdr.ncols
                         For j = minx To maxx
                             k = (i - miny) * newhdr.ncols + (j - minx)
-                            If k >= 0 And k <= outarray.GetUpperBound(0) And i < inphdr.ncols And j < inphdr.nrows Then
+                            If k >= 0 And k <= outarray.GetUpperBound(0) And i >= 0 And i < inphdr.nrows And j >= 0 And j < inphdr.ncols Then
                                 outarray(k) = inparray(rc + j)
                             End If
                         Next
@@ -1105,14 +1105,14 @@ Public Class WindowGrid
                     Dim inpcol, inprow As Integer
                     For indx = 0 To outarray.GetUpperBound(0)
                         If x = newhdr.ncols Then
-                            x = 0
+                            x = 1
                             y += 1
                         Else
                             x += 1
                         End If
                         Projection.xy2ll(x - 1, y, newhdr.ulxmap, newhdr.ulymap, newhdr.xdim, newhdr.ydim, lat, lon)
                         Projection.ll2xy(lat, lon, inphdr.ulxmap, inphdr.ulymap, inphdr.xdim, inphdr.ydim, inpcol, inprow)
-                        If inpcol >= 0 AndAlso inpcol <= inparray.GetUpperBound(0) AndAlso inprow >= 0 AndAlso inprow <= inparray.GetUpperBound(1) Then
+                        If inpcol >= 0 AndAlso inpcol < inphdr.ncols AndAlso inprow >= 0 AndAlso inprow < inphdr.nrows Then
                             outarray(indx) = inparray(inpcol + inphdr.ncols * inprow)
                         End If
                     Next
@@ -1159,14 +1159,14 @@ Public Class WindowGrid
                     Dim inpcol, inprow As Integer
                     For indx = 0 To outarray.GetUpperBound(0)
                         If x = newhdr.ncols Then
-                            x = 0
+                            x = 1
                             y += 1
                         Else
                             x += 1
                         End If
                         Projection.xy2ll(x - 1, y, newhdr.ulxmap, newhdr.ulymap, newhdr.xdim, newhdr.ydim, lat, lon)
                         Projection.ll2xy(lat, lon, inphdr.ulxmap, inphdr.ulymap, inphdr.xdim, inphdr.ydim, inpcol, inprow)
-                        If inpcol >= 0 AndAlso inpcol <= inparray.GetUpperBound(0) AndAlso inprow >= 0 AndAlso inprow <= inparray.GetUpperBound(1) Then
+                        If inpcol >= 0 AndAlso inpcol < inphdr.ncols AndAlso inprow >= 0 AndAlso inprow < inphdr.nrows Then
                             outarray(indx) = inparray(inpcol + inphdr.ncols * inprow)
                         End If
                     Next
@@ -1196,7 +1196,7 @@ Public Class WindowGrid
                         For j = minx To maxx
                             ' Output indices outside outarray are skipped.
                             k = (i - miny) * newhdr.ncols + (j - minx)
-                            If k >= 0 And k <= outarray.GetUpperBound(0) And i < inphdr.ncols And j < inphdr.nrows Then
+                            If k >= 0 And k <= outarray.GetUpperBound(0) And i >= 0 And i < inphdr.nrows And j >= 0 And j < inphdr.ncols Then
                                 outarray(k) = inparray(rc + j)
                             End If
                         Next
@@ -1209,14 +1209,14 @@ Public Class WindowGrid
                     Dim inpcol, inprow As Integer
                     For indx = 0 To outarray.GetUpperBound(0)
                         If x = newhdr.ncols Then
-                            x = 0
+                            x = 1
                             y += 1
                         Else
                             x += 1
                         End If
                         Projection.xy2ll(x - 1, y, newhdr.ulxmap, newhdr.ulymap, newhdr.xdim, newhdr.ydim, lat, lon)
                         Projection.ll2xy(lat, lon, inphdr.ulxmap, inphdr.ulymap, inphdr.xdim, inphdr.ydim, inpcol, inprow)
-                        If inpcol >= 0 AndAlso inpcol <= inparray.GetUpperBound(0) AndAlso inprow >= 0 AndAlso inprow <= inparray.GetUpperBound(1) Then
+                        If inpcol >= 0 AndAlso inpcol < inphdr.ncols AndAlso inprow >= 0 AndAlso inprow < inphdr.nrows Then
                             outarray(indx) = inparray(inpcol + inphdr.ncols * inprow)
                         End If
                     Next
@@ -1971,7 +1971,7 @@ Public Class WindowGrid
                             ' the target centre.
                             If aggregRes > 2 Then
                                 For k = lat1j - aggregRes2 To lat1j + aggregRes2
-                                    lat2 = Math.Round(fullhdr2.ulymap - (k - 0.5) * fullhdr2.ydim, 5)
+                                    lat2 = Math.Round(fullhdr2.ulymap - (k + 0.5) * fullhdr2.ydim, 5)
                                     ' k and l are bounds-checked here, so the search block can
                                     ' extend past the image edges without reading outside fullimg.
                                     If lat2 <= lat2xMin And lat2 >= lat2x And k >= 0 And k < fullhdr2.nrows Then
@@ -2123,7 +2123,7 @@ Public Class WindowGrid
                             ' under the centre is taken.
                             If aggregRes > 2 Then
                                 For k = lat1j - aggregRes2 To lat1j + aggregRes2
-                                    lat2 = Math.Round(fullhdr2.ulymap - (k - 0.5) * fullhdr2.ydim, 5)
+                                    lat2 = Math.Round(fullhdr2.ulymap - (k + 0.5) * fullhdr2.ydim, 5)
                                     ' Source rows outside 0 to nrows - 1 are skipped.
                                     If lat2 <= lat2xMin And lat2 >= lat2x And k >= 0 And k < fullhdr2.nrows Then
                                         For l = lon1 - aggregRes2 To lon1 + aggregRes2
@@ -2264,7 +2264,7 @@ Public Class WindowGrid
                             ' Averaging above a ratio of two; single-cell pick otherwise.
                             If aggregRes > 2 Then
                                 For k = lat1j - aggregRes2 To lat1j + aggregRes2
-                                    lat2 = Math.Round(fullhdr2.ulymap - (k - 0.5) * fullhdr2.ydim, 5)
+                                    lat2 = Math.Round(fullhdr2.ulymap - (k + 0.5) * fullhdr2.ydim, 5)
                                     If lat2 <= lat2xMin And lat2 >= lat2x And k >= 0 And k < fullhdr2.nrows Then
                                         For l = lon1 - aggregRes2 To lon1 + aggregRes2
                                             lon2 = Math.Round(fullhdr2.ulxmap + (l + 0.5) * fullhdr2.xdim, 5)
@@ -2406,7 +2406,7 @@ Public Class WindowGrid
                             ' Averaging above a ratio of two.
                             If aggregRes > 2 Then
                                 For k = lat1j - aggregRes2 To lat1j + aggregRes2
-                                    lat2 = Math.Round(fullhdr2.ulymap - (k - 0.5) * fullhdr2.ydim, 5)
+                                    lat2 = Math.Round(fullhdr2.ulymap - (k + 0.5) * fullhdr2.ydim, 5)
                                     If lat2 <= lat2xMin And lat2 >= lat2x And k >= 0 And k < fullhdr2.nrows Then
                                         For l = lon1 - aggregRes2 To lon1 + aggregRes2
                                             lon2 = Math.Round(fullhdr2.ulxmap + (l + 0.5) * fullhdr2.xdim, 5)
@@ -2538,7 +2538,7 @@ Public Class WindowGrid
                             ' Averaging above a ratio of two.
                             If aggregRes > 2 Then
                                 For k = lat1j - aggregRes2 To lat1j + aggregRes2
-                                    lat2 = Math.Round(fullhdr2.ulymap - (k - 0.5) * fullhdr2.ydim, 5)
+                                    lat2 = Math.Round(fullhdr2.ulymap - (k + 0.5) * fullhdr2.ydim, 5)
                                     If lat2 <= lat2xMin And lat2 >= lat2x And k >= 0 And k < fullhdr2.nrows Then
                                         For l = lon1 - aggregRes2 To lon1 + aggregRes2
                                             lon2 = Math.Round(fullhdr2.ulxmap + (l + 0.5) * fullhdr2.xdim, 5)
@@ -2674,7 +2674,7 @@ Public Class WindowGrid
                             ' Averaging above a ratio of two.
                             If aggregRes > 2 Then
                                 For k = lat1j - aggregRes2 To lat1j + aggregRes2
-                                    lat2 = Math.Round(fullhdr2.ulymap - (k - 0.5) * fullhdr2.ydim, 5)
+                                    lat2 = Math.Round(fullhdr2.ulymap - (k + 0.5) * fullhdr2.ydim, 5)
                                     If lat2 <= lat2xMin And lat2 >= lat2x And k >= 0 And k < fullhdr2.nrows Then
                                         For l = lon1 - aggregRes2 To lon1 + aggregRes2
                                             lon2 = Math.Round(fullhdr2.ulxmap + (l + 0.5) * fullhdr2.xdim, 5)
@@ -2816,7 +2816,7 @@ Public Class WindowGrid
                             ' Averaging above a ratio of two; single-cell pick otherwise.
                             If aggregRes > 2 Then
                                 For k = lat1j - aggregRes2 To lat1j + aggregRes2
-                                    lat2 = Math.Round(fullhdr2.ulymap - (k - 0.5) * fullhdr2.ydim, 5)
+                                    lat2 = Math.Round(fullhdr2.ulymap - (k + 0.5) * fullhdr2.ydim, 5)
                                     If lat2 <= lat2xMin And lat2 >= lat2x And k >= 0 And k < fullhdr2.nrows Then
                                         For l = lon1 - aggregRes2 To lon1 + aggregRes2
                                             lon2 = Math.Round(fullhdr2.ulxmap + (l + 0.5) * fullhdr2.xdim, 5)
