@@ -78,7 +78,7 @@ Public Class MapImageDisplay
                 anRGBpalette(i).rgbBlue = 255
                 anRGBpalette(i).rgbReserved = 0
             Next
-            For v = 0 To numVals
+            For v = 1 To numVals
                 ' Where ranges overlap, later rows overwrite earlier ones. Colour fields must be 0
                 ' to 255 for CByte.
                 For j = CInt(ColorTableNums(v, 1)) To CInt(ColorTableNums(v, 2))
@@ -107,7 +107,7 @@ Public Class MapImageDisplay
             ' The palette gives one colour per value, so overlapping rows write the last row's
             ' colour.
             ConvertClrTable2bmpPalette(WindispClrFile, anRGBpalette, colorsMap)
-            For i = 0 To numColorTableVals
+            For i = 1 To numColorTableVals
                 For j = CInt(ColorTableNums(i, 1)) To CInt(ColorTableNums(i, 2))
                     ' Writes lines such as "12 255 0 0".
                     PrintLine(ofil, j.ToString & " " & anRGBpalette(j).rgbRed.ToString & " " & _
@@ -134,7 +134,7 @@ Public Class MapImageDisplay
             ofil = FreeFile()
             FileOpen(ofil, ESRIclrFileName, OpenMode.Output)
             ConvertClrTable2bmpPalette(WindispClrFile, anRGBpalette, colorsMap)
-            For i = 0 To numColorTableVals
+            For i = 1 To numColorTableVals
                 For j = CInt(ColorTableNums(i, 1)) To CInt(ColorTableNums(i, 2))
                     PrintLine(ofil, j.ToString & " " & anRGBpalette(j).rgbRed.ToString & " " & _
                         anRGBpalette(j).rgbGreen.ToString & " " & anRGBpalette(j).rgbBlue.ToString)

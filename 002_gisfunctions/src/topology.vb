@@ -172,8 +172,8 @@ Public Class Topology
         For j = amap.featureIndex(afeatureindex) To amap.featureIndex(afeatureindex) + numVertices - 2
             v1x = amap.FeatureVertices(1, j) - p.X
             v1y = amap.FeatureVertices(2, j) - p.Y
-            v2x = amap.FeatureVertices(1, ((j + 1) Mod numVertices) + amap.featureIndex(afeatureindex)) - p.X
-            v2y = amap.FeatureVertices(2, ((j + 1) Mod numVertices) + amap.featureIndex(afeatureindex)) - p.Y
+            v2x = amap.FeatureVertices(1, ((j - amap.featureIndex(afeatureindex) + 1) Mod numVertices) + amap.featureIndex(afeatureindex)) - p.X
+            v2y = amap.FeatureVertices(2, ((j - amap.featureIndex(afeatureindex) + 1) Mod numVertices) + amap.featureIndex(afeatureindex)) - p.Y
 
             angle = angle + Angle2D(v1x, v1y, v2x, v2y)
         Next
@@ -1150,6 +1150,7 @@ Public Class Topology
         ReDim newMapset.featureNumberOfSubFeatures(amapset.featureNumberOfSubFeatures(featureIdx))
         ReDim newMapset.featureSubFeatureIndex(amapset.featureNumberOfSubFeatures(featureIdx), 1)
         ReDim newMapset.Featurenames(2, amapset.featureNumberOfSubFeatures(featureIdx))
+        newMapset.NumFeatures = amapset.featureNumberOfSubFeatures(featureIdx)
         newMapset.TotalNumVertices = amapset.featureNumberOfVertices(featureIdx)
 
         For i As Integer = 1 To amapset.featureNumberOfSubFeatures(featureIdx)
