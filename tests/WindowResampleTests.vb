@@ -137,19 +137,23 @@ Public Class WindowResampleTests
         Assert.Equal(New Short() {11, 12, 21, 22}, out)
     End Sub
 
-    <Fact>
-    Public Sub ReadSubWindowFromFileResampledAveragesSourceCells()
-        ' 8 x 4 grid of 10 * r + 2 * c onto 2 x 1 cells of size 4. Each target cell averages a
-        ' 4 x 4 block: rows 0..3 give 15, columns 0..3 give 3 and 4..7 give 11, so 18 and 26. Cell
-        ' (0, 7) = -9999 counts as missing: the second block then averages its other 15 cells,
-        ' (26 * 16 - 14) / 15 = 26.8, stored as 27.
+    ' 8 x 4 grid of 10 * r + 2 * c onto 4-wide cells, 4 or 2 high. A target cell averages the
+    ' source cells whose centres it holds: columns 0..3 give 3 and 4..7 give 11; rows 0..3 give
+    ' 15, rows 0..1 give 5 and rows 2..3 give 25. Cell (0, 7) = -9999 counts as missing and is
+    ' left out: the top-right block of 16 then averages (26 * 16 - 14) / 15 = 26.8, stored as 27,
+    ' and the 8-cell one (16 * 8 - 14) / 7 = 16.3, stored as 16.
+    <Theory>
+    <InlineData(4.0F, "18 27")>
+    <InlineData(2.0F, "8 16 28 36")>
+    Public Sub ReadSubWindowFromFileResampledAveragesSourceCells(ydim As Single, expected As String)
         Dim v = Values(8, 4, Function(r, c) 10 * r + 2 * c)
         v(7) = -9999
         Dim src = WriteGrid("src", 33, 8, 4, v)
-        Dim target = Hdr(2, 1, 4)
+        Dim target = Hdr(2, CInt(4 / ydim), 4)
+        target.ydim = ydim : target.ulymap = 4
         Dim out() As Integer = Nothing
-        WindowGrid.ReadSubWindowGeoCoords(src, out, True, target, True, 0, 4, 4, 4)
-        Assert.Equal(New Integer() {18, 27}, out)
+        WindowGrid.ReadSubWindowGeoCoords(src, out, True, target, True, 0, 4 - (target.nrows - 1) * ydim, 4, 4)
+        Assert.Equal(expected, String.Join(" ", out))
     End Sub
 
     ' ---------------- Interpolate.Resample ----------------
@@ -208,16 +212,31 @@ Public Class WindowResampleTests
         Assert.Equal(New Short() {22, 23, 99, 99}, New Short() {out(0, 0), out(1, 0), out(2, 0), out(0, 1)})
     End Sub
 
-    <Fact>
-    Public Sub ResampleByteAndIntegerNearestNeighbour()
+    ' The Byte and Integer overloads on the same plane; bilinear 5.5 and 27.5 round to 6 and 28.
+    <Theory>
+    <InlineData(gisTypes.ResamplingTechnique.NearestNeighbour, 11, 33)>
+    <InlineData(gisTypes.ResamplingTechnique.BilinearInterpolation, 6, 28)>
+    Public Sub ResampleByteAndIntegerOverloads(method As gisTypes.ResamplingTechnique, first As Integer, centre As Integer)
         Dim b(5, 5) As Byte, n(5, 5) As Integer
         For c = 0 To 5 : For r = 0 To 5 : b(c, r) = CByte(10 * c + r) : n(c, r) = 10 * c + r : Next : Next
         Dim ob(,) As Byte = Nothing, onn(,) As Integer = Nothing
         Dim err As String = Nothing
-        Assert.True(Interpolate.Resample(b, Hdr(6, 6), ob, Hdr(3, 3, 2), err))
-        Assert.True(Interpolate.Resample(n, Hdr(6, 6), onn, Hdr(3, 3, 2), err))
-        Assert.Equal({11, 33}, {CInt(ob(0, 0)), CInt(ob(1, 1))})
-        Assert.Equal({11, 33}, {onn(0, 0), onn(1, 1)})
+        Assert.True(Interpolate.Resample(b, Hdr(6, 6), ob, Hdr(3, 3, 2), err, method))
+        Assert.True(Interpolate.Resample(n, Hdr(6, 6), onn, Hdr(3, 3, 2), err, method))
+        Assert.Equal({first, centre}, {CInt(ob(0, 0)), CInt(ob(1, 1))})
+        Assert.Equal({first, centre}, {onn(0, 0), onn(1, 1)})
+    End Sub
+
+    <Fact>
+    Public Sub ResampleIntegerBilinearReplacesMissingCellByItsValidNeighbours()
+        ' Flat patch of 20 with source cell (0, 0) missing: its valid neighbours average 20.
+        Dim n(5, 5) As Integer
+        For c = 0 To 2 : For r = 0 To 2 : n(c, r) = 20 : Next : Next
+        n(0, 0) = -1
+        Dim o(,) As Integer = Nothing
+        Dim err As String = Nothing
+        Assert.True(Interpolate.Resample(n, Hdr(6, 6), o, Hdr(3, 3, 2), err, gisTypes.ResamplingTechnique.BilinearInterpolation, missingval_from:=-1))
+        Assert.Equal(20, o(0, 0))
     End Sub
 
 End Class

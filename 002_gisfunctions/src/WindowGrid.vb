@@ -1946,10 +1946,9 @@ Public Class WindowGrid
                         ' Floor(0.5 / 0.25) = 2, the source row containing that centre.
                         lat1 = newhdr.ulymap - i * newhdr.ydim - 0.5 * newhdr.ydim
                         lat1j = Math.Floor((fullhdr2.ulymap - lat1) / fullhdr2.ydim)
-                        ' The accepted band runs from lat1 - ydim / 2 to lat1 + xdim / 2, and
-                        ' lon2x below uses ydim. These match the target cell's edges only when
-                        ' newhdr.xdim equals newhdr.ydim.
-                        lat2xMin = lat1 + newhdr.xdim / 2
+                        ' The accepted band runs from lat1 - ydim / 2 to lat1 + ydim / 2, and
+                        ' lon2xMin..lon2x below spans xdim, the target cell's edges.
+                        lat2xMin = lat1 + newhdr.ydim / 2
                         lat2x = lat1 - newhdr.ydim / 2
                         rc = i * fullhdr.ncols
                         For j = minx2 To maxx2
@@ -1961,7 +1960,7 @@ Public Class WindowGrid
                             ' longitude.
                             lon1 = Math.Floor((lon2 - fullhdr2.ulxmap) / fullhdr2.xdim)
                             lon2xMin = lon2 - newhdr.xdim / 2
-                            lon2x = lon2 + newhdr.ydim / 2
+                            lon2x = lon2 + newhdr.xdim / 2
                             avgVal = 0
                             n = 0
                             ' With more than two source cells per target cell, the code averages
@@ -2104,9 +2103,8 @@ Public Class WindowGrid
                         ' above.
                         lat1 = newhdr.ulymap - i * newhdr.ydim - 0.5 * newhdr.ydim
                         lat1j = Math.Floor((fullhdr2.ulymap - lat1) / fullhdr2.ydim)
-                        ' These band edges match the target cell only for square cells (xdim equal
-                        ' to ydim).
-                        lat2xMin = lat1 + newhdr.xdim / 2
+                        ' These band edges are the target cell's edges.
+                        lat2xMin = lat1 + newhdr.ydim / 2
                         lat2x = lat1 - newhdr.ydim / 2
                         rc = i * fullhdr.ncols
                         For j = minx2 To maxx2
@@ -2116,7 +2114,7 @@ Public Class WindowGrid
                             End If
                             lon1 = Math.Floor((lon2 - fullhdr2.ulxmap) / fullhdr2.xdim)
                             lon2xMin = lon2 - newhdr.xdim / 2
-                            lon2x = lon2 + newhdr.ydim / 2
+                            lon2x = lon2 + newhdr.xdim / 2
                             avgVal = 0
                             n = 0
                             ' Averaging is used above a ratio of two; otherwise the single cell
@@ -2250,15 +2248,15 @@ Public Class WindowGrid
                         ' Centre latitude of target row i.
                         lat1 = newhdr.ulymap - i * newhdr.ydim - 0.5 * newhdr.ydim
                         lat1j = Math.Floor((fullhdr2.ulymap - lat1) / fullhdr2.ydim)
-                        ' The band edges equal the target cell's edges only when xdim equals ydim.
-                        lat2xMin = lat1 + newhdr.xdim / 2
+                        ' The band edges are the target cell's edges.
+                        lat2xMin = lat1 + newhdr.ydim / 2
                         lat2x = lat1 - newhdr.ydim / 2
                         rc = i * fullhdr.ncols
                         For j = minx2 To maxx2
                             lon2 = newhdr.ulxmap + j * newhdr.xdim + 0.5 * newhdr.xdim
                             lon1 = Math.Floor((lon2 - fullhdr2.ulxmap) / fullhdr2.xdim)
                             lon2xMin = lon2 - newhdr.xdim / 2
-                            lon2x = lon2 + newhdr.ydim / 2
+                            lon2x = lon2 + newhdr.xdim / 2
                             avgVal = 0
                             n = 0
                             ' Averaging above a ratio of two; single-cell pick otherwise.
@@ -2392,15 +2390,15 @@ Public Class WindowGrid
                         ' Centre latitude of target row i.
                         lat1 = newhdr.ulymap - i * newhdr.ydim - 0.5 * newhdr.ydim
                         lat1j = Math.Floor((fullhdr2.ulymap - lat1) / fullhdr2.ydim)
-                        ' The band matches the target cell only for square cells.
-                        lat2xMin = lat1 + newhdr.xdim / 2
+                        ' The band edges are the target cell's edges.
+                        lat2xMin = lat1 + newhdr.ydim / 2
                         lat2x = lat1 - newhdr.ydim / 2
                         rc = i * fullhdr.ncols
                         For j = minx2 To maxx2
                             lon2 = newhdr.ulxmap + j * newhdr.xdim + 0.5 * newhdr.xdim
                             lon1 = Math.Floor((lon2 - fullhdr2.ulxmap) / fullhdr2.xdim)
                             lon2xMin = lon2 - newhdr.xdim / 2
-                            lon2x = lon2 + newhdr.ydim / 2
+                            lon2x = lon2 + newhdr.xdim / 2
                             avgVal = 0
                             n = 0
                             ' Averaging above a ratio of two.
@@ -2524,15 +2522,15 @@ Public Class WindowGrid
                         ' Centre latitude of target row i.
                         lat1 = newhdr.ulymap - i * newhdr.ydim - 0.5 * newhdr.ydim
                         lat1j = Math.Floor((fullhdr2.ulymap - lat1) / fullhdr2.ydim)
-                        ' The band equals the target cell only when xdim equals ydim.
-                        lat2xMin = lat1 + newhdr.xdim / 2
+                        ' The band edges are the target cell's edges.
+                        lat2xMin = lat1 + newhdr.ydim / 2
                         lat2x = lat1 - newhdr.ydim / 2
                         rc = i * fullhdr.ncols
                         For j = minx2 To maxx2
                             lon2 = newhdr.ulxmap + j * newhdr.xdim + 0.5 * newhdr.xdim
                             lon1 = Math.Floor((lon2 - fullhdr2.ulxmap) / fullhdr2.xdim)
                             lon2xMin = lon2 - newhdr.xdim / 2
-                            lon2x = lon2 + newhdr.ydim / 2
+                            lon2x = lon2 + newhdr.xdim / 2
                             avgVal = 0
                             n = 0
                             ' Averaging above a ratio of two.
@@ -2657,8 +2655,8 @@ Public Class WindowGrid
                         ' Centre latitude of target row i.
                         lat1 = newhdr.ulymap - i * newhdr.ydim - 0.5 * newhdr.ydim
                         lat1j = Math.Floor((fullhdr2.ulymap - lat1) / fullhdr2.ydim)
-                        ' The band matches the target cell only for square cells.
-                        lat2xMin = lat1 + newhdr.xdim / 2
+                        ' The band edges are the target cell's edges.
+                        lat2xMin = lat1 + newhdr.ydim / 2
                         lat2x = lat1 - newhdr.ydim / 2
                         rc = i * fullhdr.ncols
                         For j = minx2 To maxx2
@@ -2668,7 +2666,7 @@ Public Class WindowGrid
                             End If
                             lon1 = Math.Floor((lon2 - fullhdr2.ulxmap) / fullhdr2.xdim)
                             lon2xMin = lon2 - newhdr.xdim / 2
-                            lon2x = lon2 + newhdr.ydim / 2
+                            lon2x = lon2 + newhdr.xdim / 2
                             avgVal = 0
                             n = 0
                             ' Averaging above a ratio of two.
@@ -2799,8 +2797,8 @@ Public Class WindowGrid
                         ' Centre latitude of target row i.
                         lat1 = newhdr.ulymap - i * newhdr.ydim - 0.5 * newhdr.ydim
                         lat1j = Math.Floor((fullhdr2.ulymap - lat1) / fullhdr2.ydim)
-                        ' The band matches the target cell only when xdim equals ydim.
-                        lat2xMin = lat1 + newhdr.xdim / 2
+                        ' The band edges are the target cell's edges.
+                        lat2xMin = lat1 + newhdr.ydim / 2
                         lat2x = lat1 - newhdr.ydim / 2
                         rc = i * fullhdr.ncols
                         For j = minx2 To maxx2
@@ -2810,7 +2808,7 @@ Public Class WindowGrid
                             End If
                             lon1 = Math.Floor((lon2 - fullhdr2.ulxmap) / fullhdr2.xdim)
                             lon2xMin = lon2 - newhdr.xdim / 2
-                            lon2x = lon2 + newhdr.ydim / 2
+                            lon2x = lon2 + newhdr.xdim / 2
                             avgVal = 0
                             n = 0
                             ' Averaging above a ratio of two; single-cell pick otherwise.
