@@ -5,8 +5,13 @@ Imports System.IO
 ''' green, blue, label) read into arrays, turned into a palette and written as ESRI .clr files.
 ''' </summary>
 Public Class ColourTableTests
+    Implements IDisposable
 
     Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "clr_" & Guid.NewGuid().ToString("N"))
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Directory.Exists(dir) Then Directory.Delete(dir, True)
+    End Sub
 
     Private Function WriteTable(ParamArray rows As String()) As String
         Directory.CreateDirectory(dir)

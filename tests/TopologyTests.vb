@@ -167,6 +167,7 @@ Public Class TopologyTests
         Dim v2r As New VectorToRaster()
         v2r.RasterizePolygons(b, h, bna, "Secondary", isMask)
         v2r.RasterizePolygons(s, h, bna, "Secondary", isMask)
+        Directory.Delete(dir, True)
         Assert.Equal(expected, String.Join(" ", b))
         Assert.Equal(expected, String.Join(" ", s))
     End Sub
