@@ -542,9 +542,6 @@ ErrOut:
                     TextBuffer = New StringBuilder(attlen)
                     retval = NetCDF.nc_get_att_text(ncid_test, varid, varsb.ToString, TextBuffer)
                     atttextstr = TextBuffer.ToString
-                    ' The last character of the text is always dropped. An empty text attribute
-                    ' gives Left a negative length, which throws.
-                    atttextstr = Strings.Left(atttextstr, Len(atttextstr) - 1)
                     If retval <> 0 Then
                         GoTo ErrOut
                     End If

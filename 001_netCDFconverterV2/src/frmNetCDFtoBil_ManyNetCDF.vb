@@ -1151,7 +1151,6 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                 sampleBuf = New StringBuilder(attlen)
                 retval = NetCDF.nc_get_att_text(ncid, varid, sBuf.ToString, sampleBuf)
                 atttextstr = sampleBuf.ToString
-                atttextstr = Strings.Left(atttextstr, Len(atttextstr) - 1)
                 If retval <> 0 Then GoTo [error]
                 LogText(mainstring, "     " & Str(varid) & ":" & Str(attnum) & " " & sBuf.ToString & "(" & Str(attlen) & "): " & atttextstr)
 

@@ -380,8 +380,6 @@ handle_err:
                 atttext = New System.Text.StringBuilder(attlen)
                 ierr = NetCDF.nc_get_att_text(ncid, varid, sb.ToString, atttext)
                 atttextstr = atttext.ToString
-                ' The last character of the text read is dropped before it is stored and logged.
-                atttextstr = Strings.Left(atttextstr, Len(atttextstr) - 1)
                 If ierr <> NetCDF.NC_NOERR Then
                     GoTo handle_err
                 End If

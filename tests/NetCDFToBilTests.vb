@@ -1,0 +1,172 @@
+Imports System.IO
+Imports System.Reflection
+Imports netCDFconverterV2
+
+''' <summary>
+''' The netCDF --> BIL jobs (1 to many, many to many, and the header readers), each started from
+''' the main window and run through the forms' own buttons on netCDF files made here with ncgen.
+''' </summary>
+Public Class NetCDFToBilTests
+
+    ' One float grid, 3 days-based time steps, 2 rows (lat 11, 10) by 3 columns (lon 20 to 21).
+    ' The units text "0:0:0" and the empty comment are read as the file gives them.
+    Private Const FloatCdl As String = "netcdf a {
+dimensions: time = UNLIMITED ; lat = 2 ; lon = 3 ;
+variables:
+  double time(time) ; time:units = ""days since 2001-01-01 0:0:0"" ;
+  float lat(lat) ; lat:units = ""degrees_north"" ; lat:actual_range = 10.f, 11.f ;
+  float lon(lon) ; lon:units = ""degrees_east"" ; lon:actual_range = 20.f, 21.f ;
+  float tmp(time, lat, lon) ; tmp:comment = """" ; tmp:missing_value = 3.4028235e+38f ;
+  :title = ""made by the test"" ;
+data:
+  time = 0, 31, 59 ; lat = 11, 10 ; lon = 20, 20.5, 21 ;
+  tmp = 1, 2, 3, 4, 5, 6,  11, 12, 13, 14, 15, 3.4028235e+38,  21.5, 22, 23, 24, 25, 26 ;
+}"
+
+    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "nc2bil_" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(dir)
+    End Sub
+
+    ' ---- helpers ----
+
+    Private Function MakeNc(name As String, cdl As String) As String
+        File.WriteAllText(Path.Combine(dir, name & ".cdl"), cdl)
+        Dim p = Process.Start(New ProcessStartInfo("ncgen", "-o " & name & " " & name & ".cdl") With {.WorkingDirectory = dir, .UseShellExecute = False})
+        p.WaitForExit()
+        Assert.Equal(0, p.ExitCode)
+        Return Path.Combine(dir, name)
+    End Function
+
+    ' A 1-step grid of the many-to-many jobs: lat 1, 0 (actual_range 0..1), lon 30, 32, 34.
+    Private Shared Function OneStepCdl(type As String, missing As String, values As String) As String
+        Return "netcdf b { dimensions: time = 1 ; lat = 2 ; lon = 3 ;
+variables: double time(time) ; time:units = ""days since 2001-01-01 00:00:00"" ;
+  float lat(lat) ; lat:actual_range = 0.f, 1.f ; float lon(lon) ; lon:actual_range = 30.f, 34.f ;
+  " & type & " rfe(time, lat, lon) ; rfe:scale_factor = 0.1f ; rfe:add_offset = 5.f ; rfe:missing_value = " & missing & " ;
+data: time = 0 ; lat = 1, 0 ; lon = 30, 32, 34 ; rfe = " & values & " ; }"
+    End Function
+
+    Private Shared Function Ctl(f As Control, name As String) As Object
+        Return f.Controls.Find(name, True)(0)
+    End Function
+
+    ' Runs work with f kept open: the helper's timers close every form they see, and a nested
+    ' RunClosingForms would otherwise close the form that is being worked on.
+    Private Shared Sub KeepOpen(f As Form, work As Action)
+        Dim keep As FormClosingEventHandler = Sub(s, e) e.Cancel = True
+        AddHandler f.FormClosing, keep
+        Try
+            work()
+        Finally
+            RemoveHandler f.FormClosing, keep
+        End Try
+    End Sub
+
+    ' Shows the main window, clicks one of its buttons and runs work on the form that opens.
+    Private Shared Sub FromMainWindow(button As String, work As Action(Of Form))
+        Dim opened As Form = Nothing
+        RunClosingForms(Sub() Call New frmMainAll().ShowDialog(),
+                        Sub(main) KeepOpen(main, Sub() RunClosingForms(
+                            Sub() Ctl(main, button).PerformClick(),
+                            Sub(f)
+                                If f Is main OrElse opened IsNot Nothing Then Return
+                                opened = f
+                                KeepOpen(f, Sub() work(f))
+                            End Sub)))
+        Assert.NotNull(opened)
+    End Sub
+
+    ' Clicks a button; returns the texts of the message boxes and other forms that open meanwhile
+    ' (a message box gives its message, another form its Name, the header viewer its text).
+    Private Shared Function Click(f As Form, button As String) As List(Of String)
+        Dim texts As New List(Of String)
+        Dim before = Application.OpenForms.Cast(Of Form).ToList()
+        RunClosingForms(Sub() Ctl(f, button).PerformClick(),
+                        Sub(o)
+                            If Not before.Contains(o) Then texts.Add(Describe(o))
+                        End Sub)
+        Return texts
+    End Function
+
+    Private Shared Function Describe(o As Form) As String
+        Dim msg = o.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+        If msg IsNot Nothing Then Return CStr(msg.GetValue(o))
+        If TypeOf o Is frmNetCDFHeaderData Then Return "header:" & Ctl(o, "rctxtHeaderData").Text
+        Return o.Name
+    End Function
+
+    ' Picks a file in the open-file dialog that the Browse button shows, as a user would.
+    Private Shared Sub Browse(f As Form, button As String, file As String)
+        RunClosingForms(Sub() Ctl(f, button).PerformClick(),
+                        Sub(d)
+                            Dim name = d.Controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown)
+                            If name Is Nothing Then Return
+                            name.Text = file
+                            d.Controls.OfType(Of Button).First(Function(b) b.Text = "Open").PerformClick()
+                        End Sub)
+    End Sub
+
+    Private Shared Function Hdr(bil As String) As Dictionary(Of String, String)
+        Return File.ReadAllLines(Path.ChangeExtension(bil, ".hdr")).Select(Function(l) l.Split(" "c)).ToDictionary(Function(p) p(0), Function(p) p(1))
+    End Function
+
+    Private Shared Sub AssertHdr(bil As String, nbits As String, nrows As String, ncols As String, xdim As String, ydim As String, ulx As String, uly As String)
+        Dim h = Hdr(bil)
+        Assert.Equal({nbits, nrows, ncols, xdim, ydim, ulx, uly}, {h("nbits"), h("nrows"), h("ncols"), h("xdim"), h("ydim"), h("ulxmap"), h("ulymap")})
+    End Sub
+
+    Private Shared Function Singles(bil As String) As Single()
+        Dim b = File.ReadAllBytes(bil)
+        Return Enumerable.Range(0, b.Length \ 4).Select(Function(i) BitConverter.ToSingle(b, i * 4)).ToArray()
+    End Function
+
+    Private Shared Function Shorts(bil As String) As Short()
+        Dim b = File.ReadAllBytes(bil)
+        Return Enumerable.Range(0, b.Length \ 2).Select(Function(i) BitConverter.ToInt16(b, i * 2)).ToArray()
+    End Function
+
+    Private Shared Function Items(l As IEnumerable) As String()
+        Return l.Cast(Of Object).Select(Function(o) CStr(o)).ToArray()
+    End Function
+
+    ' ---- the jobs ----
+
+    <Fact>
+    Public Sub OneToManyShowsHeaderListsAndWritesAMonthlyBilPerTimeStep()
+        Dim nc = MakeNc("a.nc", FloatCdl)
+        Dim outdir = Directory.CreateDirectory(Path.Combine(dir, "out")).FullName
+        Dim shown As New List(Of String)
+        FromMainWindow("btnnetcdf2bil",
+            Sub(f)
+                Assert.IsType(Of frmNetCDFtoBil)(f)
+                Browse(f, "btnBowseNetCDF", nc)
+                Assert.Equal(nc, Ctl(f, "txtNetCDF").Text)
+                shown.AddRange(Click(f, "btnViewHeader"))
+                Ctl(f, "cmbTimeType").SelectedItem = "Month"
+                shown.AddRange(Click(f, "btnUpdateTimeList"))
+                Assert.Equal({"time", "lat", "lon", "tmp"}, Items(Ctl(f, "lstVars").Items))
+                Assert.Equal({"tmp"}, Items(Ctl(f, "lstVars").SelectedItems))
+                ' days 0, 31, 59 (+14) fall on 15 January, 15 February and 15 March
+                Assert.Equal({"01/2001", "02/2001", "03/2001"}, Items(Ctl(f, "lstDates").Items))
+                Ctl(f, "txtOutputFolder").Text = outdir
+                Ctl(f, "txtMissing").Text = "-9999"
+                shown.AddRange(Click(f, "btnOK"))
+            End Sub)
+        Dim header = shown(0)
+        Assert.StartsWith("header:Read  3 dims,  4 vars,  1 global atts", header)
+        Assert.Contains("units( 13): degrees_north", header)
+        Assert.Contains("tmp (NC_FLOAT): time, lat, lon", header)
+        Assert.Contains("title( 16): made by the test", header)
+        Assert.Equal("NetCDF data successfully exported to bils!", shown.Last())
+        Assert.Equal(2, shown.Count)
+        Assert.Equal({"tmp200101.bil", "tmp200101.hdr", "tmp200102.bil", "tmp200102.hdr", "tmp200103.bil", "tmp200103.hdr"},
+                     Directory.GetFiles(outdir).Select(Function(p) Path.GetFileName(p)).OrderBy(Function(s) s, StringComparer.Ordinal).ToArray())
+        AssertHdr(Path.Combine(outdir, "tmp200102.bil"), "33", "2", "3", "0.5", "1", "20", "11")
+        Assert.Equal(New Single() {1, 2, 3, 4, 5, 6}, Singles(Path.Combine(outdir, "tmp200101.bil")))
+        Assert.Equal(New Single() {11, 12, 13, 14, 15, -9999}, Singles(Path.Combine(outdir, "tmp200102.bil")))
+        Assert.Equal(New Single() {21.5, 22, 23, 24, 25, 26}, Singles(Path.Combine(outdir, "tmp200103.bil")))
+    End Sub
+
+End Class
