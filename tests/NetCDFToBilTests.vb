@@ -69,7 +69,7 @@ data: time = 0 ; lat = 1, 0 ; lon = 30, 32, 34 ; rfe = " & values & " ; }"
         Dim opened As Form = Nothing
         RunClosingForms(Sub() Call New frmMainAll().ShowDialog(),
                         Sub(main) KeepOpen(main, Sub() RunClosingForms(
-                            Sub() Ctl(main, button).PerformClick(),
+                            Sub() CType(Ctl(main, button), Button).PerformClick(),
                             Sub(f)
                                 If f Is main OrElse opened IsNot Nothing Then Return
                                 opened = f
@@ -83,7 +83,7 @@ data: time = 0 ; lat = 1, 0 ; lon = 30, 32, 34 ; rfe = " & values & " ; }"
     Private Shared Function Click(f As Form, button As String) As List(Of String)
         Dim texts As New List(Of String)
         Dim before = Application.OpenForms.Cast(Of Form).ToList()
-        RunClosingForms(Sub() Ctl(f, button).PerformClick(),
+        RunClosingForms(Sub() CType(Ctl(f, button), Button).PerformClick(),
                         Sub(o)
                             If Not before.Contains(o) Then texts.Add(Describe(o))
                         End Sub)
@@ -99,7 +99,7 @@ data: time = 0 ; lat = 1, 0 ; lon = 30, 32, 34 ; rfe = " & values & " ; }"
 
     ' Picks a file in the open-file dialog that the Browse button shows, as a user would.
     Private Shared Sub Browse(f As Form, button As String, file As String)
-        RunClosingForms(Sub() Ctl(f, button).PerformClick(),
+        RunClosingForms(Sub() CType(Ctl(f, button), Button).PerformClick(),
                         Sub(d)
                             Dim name = d.Controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown)
                             If name Is Nothing Then Return
@@ -167,6 +167,66 @@ data: time = 0 ; lat = 1, 0 ; lon = 30, 32, 34 ; rfe = " & values & " ; }"
         Assert.Equal(New Single() {1, 2, 3, 4, 5, 6}, Singles(Path.Combine(outdir, "tmp200101.bil")))
         Assert.Equal(New Single() {11, 12, 13, 14, 15, -9999}, Singles(Path.Combine(outdir, "tmp200102.bil")))
         Assert.Equal(New Single() {21.5, 22, 23, 24, 25, 26}, Singles(Path.Combine(outdir, "tmp200103.bil")))
+    End Sub
+
+    ' Sets the grid and output boxes of the many-to-many form; the date combos are set by the caller.
+    Private Shared Sub SetManyToMany(f As Form, gridPrefix As String, gridFormat As Integer, outdir As String, outFormat As Integer)
+        Ctl(f, "txtGridFolder").Text = Path.GetDirectoryName(outdir)
+        Ctl(f, "txtGridPrefix").Text = gridPrefix
+        Ctl(f, "txtGridSuffix").Text = ".nc"
+        Ctl(f, "cmbGridDateFormat").SelectedIndex = gridFormat
+        Ctl(f, "txtOutputFolder").Text = outdir
+        Ctl(f, "txtOutputPrefix").Text = "out"
+        Ctl(f, "txtOutputSuffix").Text = ".bil"
+        Ctl(f, "cmbOutputDateFormat").SelectedIndex = outFormat
+        Ctl(f, "txtOutputMissing").Text = "-9999"
+    End Sub
+
+    <Fact>
+    Public Sub ManyToManyMonthlyWritesOneBilPerMonthFileFound()
+        MakeNc("rfe200101.nc", OneStepCdl("short", "32767s", "1, 2, 3, 4, 5, 32767"))
+        MakeNc("rfe200103.nc", OneStepCdl("short", "32767s", "10, 20, 30, 40, 50, 60"))
+        Dim outdir = Directory.CreateDirectory(Path.Combine(dir, "out")).FullName
+        Dim shown As List(Of String) = Nothing
+        FromMainWindow("btnManyNetCDF2Bil",
+            Sub(f)
+                Assert.IsType(Of frmNetCDFtoBil_ManyNetCDF)(f)
+                SetManyToMany(f, "rfe", 7, outdir, 8)    ' grids YYYYMM, output YYMM
+                Ctl(f, "cmbMonthFrom").Text = "01" : Ctl(f, "cmbYearFrom").Text = "2001"
+                Ctl(f, "cmbMonthTo").Text = "03" : Ctl(f, "cmbYearTo").Text = "2001"
+                shown = Click(f, "bntOK")
+            End Sub)
+        Assert.Equal({"2 bil files successfully generated from netCDF files!"}, shown)
+        Assert.Equal({"out0101.bil", "out0101.hdr", "out0103.bil", "out0103.hdr"},
+                     Directory.GetFiles(outdir).Select(Function(p) Path.GetFileName(p)).OrderBy(Function(s) s, StringComparer.Ordinal).ToArray())
+        AssertHdr(Path.Combine(outdir, "out0101.bil"), "16", "2", "3", "2", "1", "30", "1")
+        ' the packed values as stored (scale_factor and add_offset are not applied); 32767 is missing
+        Assert.Equal(New Short() {1, 2, 3, 4, 5, -9999}, Shorts(Path.Combine(outdir, "out0101.bil")))
+        Assert.Equal(New Short() {10, 20, 30, 40, 50, 60}, Shorts(Path.Combine(outdir, "out0103.bil")))
+    End Sub
+
+    <Fact>
+    Public Sub Netcdf2bilModeConvertsDekadalFloatFiles()
+        MakeNc("dek2001011.nc", OneStepCdl("float", "3.4028235e+38f", "1.5, 2, 3, 4, 5, 6"))
+        MakeNc("dek2001012.nc", OneStepCdl("float", "3.4028235e+38f", "-7.25, 8, 3.4028235e+38, 10, 11, 12"))
+        Dim outdir = Directory.CreateDirectory(Path.Combine(dir, "out")).FullName
+        Dim shown As New List(Of String)
+        RunClosingForms(Sub() MainModule.Main({"netcdf2bil"}),
+            Sub(f)
+                If Not TypeOf f Is frmNetCDFtoBil_ManyNetCDF Then Return
+                KeepOpen(f, Sub()
+                                SetManyToMany(f, "dek", 0, outdir, 1)    ' grids YYYYMMK, output YYYYEK
+                                Ctl(f, "cmbDekadFrom").Text = "1" : Ctl(f, "cmbMonthFrom").Text = "01" : Ctl(f, "cmbYearFrom").Text = "2001"
+                                Ctl(f, "cmbDekadTo").Text = "2" : Ctl(f, "cmbMonthTo").Text = "01" : Ctl(f, "cmbYearTo").Text = "2001"
+                                shown.AddRange(Click(f, "bntOK"))
+                            End Sub)
+            End Sub)
+        Assert.Equal({"2 bil files successfully generated from netCDF files!"}, shown)
+        Assert.Equal({"out200101.bil", "out200101.hdr", "out200102.bil", "out200102.hdr"},
+                     Directory.GetFiles(outdir).Select(Function(p) Path.GetFileName(p)).OrderBy(Function(s) s, StringComparer.Ordinal).ToArray())
+        AssertHdr(Path.Combine(outdir, "out200102.bil"), "33", "2", "3", "2", "1", "30", "1")
+        Assert.Equal(New Single() {1.5, 2, 3, 4, 5, 6}, Singles(Path.Combine(outdir, "out200101.bil")))
+        Assert.Equal(New Single() {-7.25, 8, -9999, 10, 11, 12}, Singles(Path.Combine(outdir, "out200102.bil")))
     End Sub
 
 End Class

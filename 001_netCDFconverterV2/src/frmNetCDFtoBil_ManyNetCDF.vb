@@ -195,7 +195,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
 
         pos = 0
         netcdffoldername = txtGridFolder.Text
-        If netcdffoldername.EndsWith("\") = False Then netcdffoldername = netcdffoldername & "\"
+        If netcdffoldername.EndsWith(IO.Path.DirectorySeparatorChar) = False Then netcdffoldername = netcdffoldername & IO.Path.DirectorySeparatorChar
 
         gridsInputDateFormat = dateformats(cmbGridDateFormat.SelectedIndex)
 
@@ -305,7 +305,6 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                 outputBILSuffix = txtOutputSuffix.Text
 
 
-                ReDim latindex(0)
                 latindex(0) = 0
                 If ImgHdr.nbits = 8 Then
                     ' The upper bound is the cell count minus one: 400 rows by 500 columns gives
@@ -483,7 +482,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
 
         pos = 0
         netcdffoldername = txtGridFolder.Text
-        If netcdffoldername.EndsWith("\") = False Then netcdffoldername = netcdffoldername & "\"
+        If netcdffoldername.EndsWith(IO.Path.DirectorySeparatorChar) = False Then netcdffoldername = netcdffoldername & IO.Path.DirectorySeparatorChar
 
         gridsInputDateFormat = dateformats(cmbGridDateFormat.SelectedIndex)
 
@@ -578,7 +577,6 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                 outputBILSuffix = txtOutputSuffix.Text
 
 
-                ReDim latindex(0)
                 latindex(0) = 0
                 If ImgHdr.nbits = 8 Then
                     ReDim cdfGridValByte(nrows * ncols - 1)
