@@ -7,6 +7,7 @@ Imports netCDFconverterV2
 ''' the main window and run through the forms' own buttons on netCDF files made here with ncgen.
 ''' </summary>
 Public Class NetCDFToBilTests
+    Implements IDisposable
 
     ' One float grid, 3 days-based time steps, 2 rows (lat 11, 10) by 3 columns (lon 20 to 21).
     ' The units text "0:0:0" and the empty comment are read as the file gives them.
@@ -27,6 +28,10 @@ data:
 
     Public Sub New()
         Directory.CreateDirectory(dir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(dir, True)
     End Sub
 
     ' ---- helpers ----
@@ -67,15 +72,20 @@ data: time = 0 ; lat = 1, 0 ; lon = 30, 32, 34 ; rfe = " & values & " ; }"
     ' Shows the main window, clicks one of its buttons and runs work on the form that opens.
     Private Shared Sub FromMainWindow(button As String, work As Action(Of Form))
         Dim opened As Form = Nothing
-        RunClosingForms(Sub() Call New frmMainAll().ShowDialog(),
-                        Sub(main) KeepOpen(main, Sub() RunClosingForms(
+        Dim main As New frmMainAll
+        Dim before = Application.OpenForms.Cast(Of Form).ToList()    ' left open by a failed test
+        RunClosingForms(Sub() main.ShowDialog(),
+                        Sub(m) KeepOpen(main, Sub() RunClosingForms(
                             Sub() CType(Ctl(main, button), Button).PerformClick(),
                             Sub(f)
-                                If f Is main OrElse opened IsNot Nothing Then Return
+                                If f Is main OrElse before.Contains(f) OrElse opened IsNot Nothing Then Return
                                 opened = f
                                 KeepOpen(f, Sub() work(f))
                             End Sub)))
         Assert.NotNull(opened)
+        ' Disposed here, as the finalizer of an undisposed dialog can fail when Mono unloads.
+        opened.Dispose()
+        main.Dispose()
     End Sub
 
     ' Clicks a button; returns the texts of the message boxes and other forms that open meanwhile
@@ -83,10 +93,10 @@ data: time = 0 ; lat = 1, 0 ; lon = 30, 32, 34 ; rfe = " & values & " ; }"
     Private Shared Function Click(f As Form, button As String) As List(Of String)
         Dim texts As New List(Of String)
         Dim before = Application.OpenForms.Cast(Of Form).ToList()
-        RunClosingForms(Sub() CType(Ctl(f, button), Button).PerformClick(),
-                        Sub(o)
-                            If Not before.Contains(o) Then texts.Add(Describe(o))
-                        End Sub)
+        For Each o In RunClosingForms(Sub() CType(Ctl(f, button), Button).PerformClick(),
+                                      Sub(n) If Not before.Contains(n) Then texts.Add(Describe(n))).Except(before)
+            o.Dispose()
+        Next
         Return texts
     End Function
 
@@ -108,12 +118,8 @@ data: time = 0 ; lat = 1, 0 ; lon = 30, 32, 34 ; rfe = " & values & " ; }"
                         End Sub)
     End Sub
 
-    Private Shared Function Hdr(bil As String) As Dictionary(Of String, String)
-        Return File.ReadAllLines(Path.ChangeExtension(bil, ".hdr")).Select(Function(l) l.Split(" "c)).ToDictionary(Function(p) p(0), Function(p) p(1))
-    End Function
-
     Private Shared Sub AssertHdr(bil As String, nbits As String, nrows As String, ncols As String, xdim As String, ydim As String, ulx As String, uly As String)
-        Dim h = Hdr(bil)
+        Dim h = File.ReadAllLines(Path.ChangeExtension(bil, ".hdr")).Select(Function(l) l.Split(" "c)).ToDictionary(Function(p) p(0), Function(p) p(1))
         Assert.Equal({nbits, nrows, ncols, xdim, ydim, ulx, uly}, {h("nbits"), h("nrows"), h("ncols"), h("xdim"), h("ydim"), h("ulxmap"), h("ulymap")})
     End Sub
 
@@ -125,6 +131,10 @@ data: time = 0 ; lat = 1, 0 ; lon = 30, 32, 34 ; rfe = " & values & " ; }"
     Private Shared Function Shorts(bil As String) As Short()
         Dim b = File.ReadAllBytes(bil)
         Return Enumerable.Range(0, b.Length \ 2).Select(Function(i) BitConverter.ToInt16(b, i * 2)).ToArray()
+    End Function
+
+    Private Shared Function FileNames(folder As String) As String()
+        Return Directory.GetFiles(folder).Select(Function(p) Path.GetFileName(p)).OrderBy(Function(n) n, StringComparer.Ordinal).ToArray()
     End Function
 
     Private Shared Function Items(l As IEnumerable) As String()
@@ -161,8 +171,7 @@ data: time = 0 ; lat = 1, 0 ; lon = 30, 32, 34 ; rfe = " & values & " ; }"
         Assert.Contains("title( 16): made by the test", header)
         Assert.Equal("NetCDF data successfully exported to bils!", shown.Last())
         Assert.Equal(2, shown.Count)
-        Assert.Equal({"tmp200101.bil", "tmp200101.hdr", "tmp200102.bil", "tmp200102.hdr", "tmp200103.bil", "tmp200103.hdr"},
-                     Directory.GetFiles(outdir).Select(Function(p) Path.GetFileName(p)).OrderBy(Function(s) s, StringComparer.Ordinal).ToArray())
+        Assert.Equal({"tmp200101.bil", "tmp200101.hdr", "tmp200102.bil", "tmp200102.hdr", "tmp200103.bil", "tmp200103.hdr"}, FileNames(outdir))
         AssertHdr(Path.Combine(outdir, "tmp200102.bil"), "33", "2", "3", "0.5", "1", "20", "11")
         Assert.Equal(New Single() {1, 2, 3, 4, 5, 6}, Singles(Path.Combine(outdir, "tmp200101.bil")))
         Assert.Equal(New Single() {11, 12, 13, 14, 15, -9999}, Singles(Path.Combine(outdir, "tmp200102.bil")))
@@ -197,8 +206,7 @@ data: time = 0 ; lat = 1, 0 ; lon = 30, 32, 34 ; rfe = " & values & " ; }"
                 shown = Click(f, "bntOK")
             End Sub)
         Assert.Equal({"2 bil files successfully generated from netCDF files!"}, shown)
-        Assert.Equal({"out0101.bil", "out0101.hdr", "out0103.bil", "out0103.hdr"},
-                     Directory.GetFiles(outdir).Select(Function(p) Path.GetFileName(p)).OrderBy(Function(s) s, StringComparer.Ordinal).ToArray())
+        Assert.Equal({"out0101.bil", "out0101.hdr", "out0103.bil", "out0103.hdr"}, FileNames(outdir))
         AssertHdr(Path.Combine(outdir, "out0101.bil"), "16", "2", "3", "2", "1", "30", "1")
         ' the packed values as stored (scale_factor and add_offset are not applied); 32767 is missing
         Assert.Equal(New Short() {1, 2, 3, 4, 5, -9999}, Shorts(Path.Combine(outdir, "out0101.bil")))
@@ -211,9 +219,10 @@ data: time = 0 ; lat = 1, 0 ; lon = 30, 32, 34 ; rfe = " & values & " ; }"
         MakeNc("dek2001012.nc", OneStepCdl("float", "3.4028235e+38f", "-7.25, 8, 3.4028235e+38, 10, 11, 12"))
         Dim outdir = Directory.CreateDirectory(Path.Combine(dir, "out")).FullName
         Dim shown As New List(Of String)
+        Dim before = Application.OpenForms.Cast(Of Form).ToList()
         RunClosingForms(Sub() MainModule.Main({"netcdf2bil"}),
             Sub(f)
-                If Not TypeOf f Is frmNetCDFtoBil_ManyNetCDF Then Return
+                If Not TypeOf f Is frmNetCDFtoBil_ManyNetCDF OrElse before.Contains(f) Then Return
                 KeepOpen(f, Sub()
                                 SetManyToMany(f, "dek", 0, outdir, 1)    ' grids YYYYMMK, output YYYYEK
                                 Ctl(f, "cmbDekadFrom").Text = "1" : Ctl(f, "cmbMonthFrom").Text = "01" : Ctl(f, "cmbYearFrom").Text = "2001"
@@ -222,11 +231,102 @@ data: time = 0 ; lat = 1, 0 ; lon = 30, 32, 34 ; rfe = " & values & " ; }"
                             End Sub)
             End Sub)
         Assert.Equal({"2 bil files successfully generated from netCDF files!"}, shown)
-        Assert.Equal({"out200101.bil", "out200101.hdr", "out200102.bil", "out200102.hdr"},
-                     Directory.GetFiles(outdir).Select(Function(p) Path.GetFileName(p)).OrderBy(Function(s) s, StringComparer.Ordinal).ToArray())
+        Assert.Equal({"out200101.bil", "out200101.hdr", "out200102.bil", "out200102.hdr"}, FileNames(outdir))
         AssertHdr(Path.Combine(outdir, "out200102.bil"), "33", "2", "3", "2", "1", "30", "1")
         Assert.Equal(New Single() {1.5, 2, 3, 4, 5, 6}, Singles(Path.Combine(outdir, "out200101.bil")))
         Assert.Equal(New Single() {-7.25, 8, -9999, 10, 11, 12}, Singles(Path.Combine(outdir, "out200102.bil")))
+    End Sub
+
+    <Fact>
+    Public Sub ReadHeaderShowsDimensionsAttributesAndVariables()
+        Dim nc = MakeNc("a.nc", FloatCdl)
+        Dim shown As List(Of String) = Nothing
+        FromMainWindow("btnReadNetCDFheader",
+            Sub(f)
+                Assert.IsType(Of frmReadNetCDFheader)(f)
+                Browse(f, "btnBowseNetCDF", nc)
+                shown = Click(f, "btnViewHeader")
+            End Sub)
+        Dim header = shown.Single()
+        Assert.StartsWith("header:Read  3 dims,  4 vars,  1 global atts, and an unlimited dimension of  0.", header)
+        Assert.Contains(" 0 time =  3 ;" & vbCrLf & " 1 lat =  2 ;" & vbCrLf & " 2 lon =  3 ;", header)
+        Assert.Contains("units( 13): degrees_north", header)
+        Assert.Contains("units( 27): days since 2001-01-01 0:0:0", header)
+        Assert.Contains("actual_range( 2): " & vbCrLf & "       0:  10" & vbCrLf & "       1:  11", header)
+        Assert.Contains("tmp (NC_FLOAT): time, lat, lon", header)
+    End Sub
+
+    <Fact>
+    Public Sub OneToManyHourlyShortGridsAreNamedByHourAndKeepPackedValues()
+        Dim nc = MakeNc("h.nc", "netcdf h { dimensions: time = 2 ; lat = 2 ; lon = 2 ;
+variables: double time(time) ; time:units = ""hours since 2001-01-01 00:00:00"" ;
+  float lat(lat) ; lat:actual_range = 0.f, 1.f ; float lon(lon) ; lon:actual_range = 30.f, 32.f ;
+  short rain(time, lat, lon) ; rain:scale_factor = 0.1f ; rain:add_offset = 0.f ; rain:_FillValue = 32767s ;
+data: time = 0, 30 ; lat = 1, 0 ; lon = 30, 32 ; rain = 1, 2, 3, 4, 5, 32767, -3, 200 ; }")
+        Dim outdir = Directory.CreateDirectory(Path.Combine(dir, "out")).FullName
+        FromMainWindow("btnnetcdf2bil",
+            Sub(f)
+                Browse(f, "btnBowseNetCDF", nc)
+                Ctl(f, "cmbTimeType").SelectedItem = "Hour"
+                Assert.Empty(Click(f, "btnUpdateTimeList"))
+                Assert.Equal({"2001/01/01:00", "2001/01/02:06"}, Items(Ctl(f, "lstDates").Items))
+                Ctl(f, "txtOutputFolder").Text = outdir
+                Ctl(f, "txtMissing").Text = "-9999"
+                Click(f, "btnOK")
+            End Sub)
+        Assert.Equal({"rain2001010100.bil", "rain2001010100.hdr", "rain2001010206.bil", "rain2001010206.hdr"}, FileNames(outdir))
+        AssertHdr(Path.Combine(outdir, "rain2001010206.bil"), "16", "2", "2", "2", "1", "30", "1")
+        Assert.Equal(New Short() {1, 2, 3, 4}, Shorts(Path.Combine(outdir, "rain2001010100.bil")))
+        Assert.Equal(New Short() {5, -9999, -3, 200}, Shorts(Path.Combine(outdir, "rain2001010206.bil")))
+    End Sub
+
+    ' ---- the error paths the forms check ----
+
+    <Fact>
+    Public Sub AFileThatIsNotNetCDFGivesTheLibraryErrorAndAnEmptyHeader()
+        Dim bad = Path.Combine(dir, "bad.nc")
+        File.WriteAllText(bad, "this is not a netCDF file")
+        For Each button In {"btnnetcdf2bil", "btnReadNetCDFheader"}
+            Dim shown As List(Of String) = Nothing
+            FromMainWindow(button, Sub(f)
+                                       Ctl(f, "txtNetCDF").Text = bad
+                                       shown = Click(f, "btnViewHeader")
+                                   End Sub)
+            Assert.Equal({"error:NetCDF: Unknown file format", "header:"}, shown)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub OneToManyAsksForTheTimeUnitAndForAVariable()
+        Dim nc = MakeNc("a.nc", FloatCdl)
+        Dim outdir = Directory.CreateDirectory(Path.Combine(dir, "out")).FullName
+        FromMainWindow("btnnetcdf2bil",
+            Sub(f)
+                Browse(f, "btnBowseNetCDF", nc)
+                Assert.Equal({"Please select output time units"}, Click(f, "btnUpdateTimeList"))
+                Assert.Empty(Items(Ctl(f, "lstDates").Items))
+                Ctl(f, "cmbTimeType").SelectedItem = "Month"
+                Click(f, "btnUpdateTimeList")
+                Ctl(f, "lstVars").ClearSelected()
+                Ctl(f, "txtOutputFolder").Text = outdir
+                Assert.Equal({"Please select a variable to export"}, Click(f, "btnOK"))
+            End Sub)
+        Assert.Empty(Directory.GetFiles(outdir))
+    End Sub
+
+    <Fact>
+    Public Sub ManyToManyAsksForDatesAndReportsWhenNoFileHoldsThem()
+        MakeNc("rfe200101.nc", OneStepCdl("short", "32767s", "1, 2, 3, 4, 5, 6"))
+        Dim outdir = Directory.CreateDirectory(Path.Combine(dir, "out")).FullName
+        FromMainWindow("btnManyNetCDF2Bil",
+            Sub(f)
+                SetManyToMany(f, "rfe", 7, outdir, 7)
+                Assert.Equal({"Please specify the dates to convert."}, Click(f, "bntOK"))
+                Ctl(f, "cmbMonthFrom").Text = "05" : Ctl(f, "cmbYearFrom").Text = "2001"
+                Ctl(f, "cmbMonthTo").Text = "06" : Ctl(f, "cmbYearTo").Text = "2001"
+                Assert.Equal({"0 netCDF files matching the specifications were found. No bil files successfully made"}, Click(f, "bntOK"))
+            End Sub)
+        Assert.Empty(Directory.GetFiles(outdir))
     End Sub
 
 End Class
