@@ -101,8 +101,9 @@ Public Class frmNetCDFfromBil_GeoCLIM
         Dim noOfDaysInMonth As Integer
 
 
-        ' make sure that there is a trailing backslash char.
-        If Not outputFolder.EndsWith("\") Then outputFolder = outputFolder & "\"
+        ' make sure that there is a trailing separator char (the system's own: the netCDF library
+        ' gets the path as it is).
+        If Not outputFolder.EndsWith(Path.DirectorySeparatorChar) Then outputFolder = outputFolder & Path.DirectorySeparatorChar
 
         fileAlreadyExists = False
         bilCount = 0
@@ -635,8 +636,9 @@ Public Class frmNetCDFfromBil_GeoCLIM
         Dim numOfFiles As Integer
 
 
-        ' make sure that there is a trailing backslash char.
-        If Not outputFolder.EndsWith("\") Then outputFolder = outputFolder & "\"
+        ' make sure that there is a trailing separator char (the system's own: the netCDF library
+        ' gets the path as it is).
+        If Not outputFolder.EndsWith(Path.DirectorySeparatorChar) Then outputFolder = outputFolder & Path.DirectorySeparatorChar
 
         fileAlreadyExists = False
         bilCount = 0

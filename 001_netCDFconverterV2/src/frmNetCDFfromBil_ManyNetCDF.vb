@@ -196,9 +196,10 @@ Public Class frmNetCDFfromBil_ManyNetCDF
         Dim strvalue() As String
         Dim missingstatus As Integer
 
-        ' The trailing backslash lets output file names be appended by plain concatenation.
-        If Not ppath.EndsWith("\") Then
-            ppath = ppath & "\"
+        ' The trailing separator lets output file names be appended by plain concatenation. The
+        ' netCDF library gets the path as it is, so it must be this system's separator.
+        If Not ppath.EndsWith(Path.DirectorySeparatorChar) Then
+            ppath = ppath & Path.DirectorySeparatorChar
         End If
         FileNotFound = False
 
@@ -839,9 +840,10 @@ Public Class frmNetCDFfromBil_ManyNetCDF
         Dim missingstatus As Integer
 
 
-        ' The trailing backslash lets output file names be appended by plain concatenation.
-        If Not ppath.EndsWith("\") Then
-            ppath = ppath & "\"
+        ' The trailing separator lets output file names be appended by plain concatenation. The
+        ' netCDF library gets the path as it is, so it must be this system's separator.
+        If Not ppath.EndsWith(Path.DirectorySeparatorChar) Then
+            ppath = ppath & Path.DirectorySeparatorChar
         End If
         FileNotFound = False
 
