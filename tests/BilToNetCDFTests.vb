@@ -35,10 +35,11 @@ Public Class BilToNetCDFTests
     ''' As RunClosingForms, but each form's inspect runs as a posted message rather than inside the
     ''' timer's tick (which Mono does not re-enter), so inspect may click a button that opens more
     ''' modal forms; those are inspected and closed in turn, and the form is closed after its inspect.
-    ''' A form shown again (Mono reuses a file dialog's form) is inspected again.
+    ''' A form shown again (Mono reuses a file dialog's form) is inspected again. What inspect
+    ''' throws is thrown at the end.
     ''' </summary>
     Private Shared Function RunNestedForms(ByVal action As Action, ByVal inspect As Action(Of Form)) As List(Of Form)
-        Dim seen As New List(Of Form), busy As New List(Of Form)
+        Dim seen As New List(Of Form), busy As New List(Of Form), errors As New List(Of Exception)
         Dim t As New Timer With {.Interval = 100}
         AddHandler t.Tick, Sub()
                                For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
@@ -46,7 +47,11 @@ Public Class BilToNetCDFTests
                                        seen.Add(f)
                                        busy.Add(f)
                                        f.BeginInvoke(New Action(Sub()
-                                                                    inspect(f)
+                                                                    Try
+                                                                        inspect(f)
+                                                                    Catch ex As Exception
+                                                                        errors.Add(ex)
+                                                                    End Try
                                                                     f.Close()
                                                                     busy.Remove(f)
                                                                 End Sub))
@@ -60,7 +65,14 @@ Public Class BilToNetCDFTests
             t.Stop()
             t.Dispose()
         End Try
+        If errors.Count > 0 Then Throw New AggregateException(errors)
         Return seen
+    End Function
+
+    ' The text of a message box (Mono's MessageBoxForm keeps it in msgbox_text), else the form's title.
+    Private Shared Function MsgText(ByVal f As Form) As String
+        Dim fld = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Return If(fld Is Nothing, f.Text, CStr(fld.GetValue(f)))
     End Function
 
     Private Shared Function Ctl(Of T As Control)(ByVal f As Form, ByVal name As String) As T
@@ -228,8 +240,11 @@ Public Class BilToNetCDFTests
                                    Ctl(Of Button)(f, "btnOK").PerformClick()
                                Case ""
                                    ' The file dialog: type the name and press Open or Save.
-                                   f.Controls.OfType(Of ComboBox).First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = typed.Dequeue()
-                                   f.Controls.OfType(Of Button).First(Function(b) b.Text = "Open" OrElse b.Text = "Save").PerformClick()
+                                   Dim name = typed.Dequeue()
+                                   For Each s In {Path.GetDirectoryName(name), name}
+                                       f.Controls.OfType(Of ComboBox).First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = s
+                                       f.Controls.OfType(Of Button).First(Function(b) b.Text = "Open" OrElse b.Text = "Save").PerformClick()
+                                   Next
                            End Select
                        End Sub)
         Assert.Equal({"rain_1988011," & g(0), "rain_1988012," & g(2), "rain_1988013," & g(1)}, reloaded)
@@ -289,6 +304,165 @@ Public Class BilToNetCDFTests
         Assert.Equal("Met", Att(mar, "", "institution"))
         Assert.Null(Att(mar, "", "platform"))
         Assert.Equal("mm/month", Att(mar, "precip", "units"))
+    End Sub
+
+    ''' <summary>
+    ''' Main window, "Bil --> netCDF (many to many)" with no GeoCLIM settings: the dataset choices are
+    ''' hidden and the grid folder, prefix, suffix and date format (YYYYMMK) are entered by hand.
+    ''' Dekads 1 to 3 of February 2020 have grids for dekads 2 and 3; dekad 3 of a leap February spans
+    ''' days 20 to 28 from the 1st, and its time is 0 days since 2020-2-21.
+    ''' </summary>
+    <Fact>
+    Public Sub ManyToManyDekadalWithoutGeoCLIMSettings()
+        Dim outdir = Directory.CreateDirectory(Path.Combine(dir, "out")).FullName
+        Grid(dir, "dek_2020022", 1) : Grid(dir, "dek_2020023", 21)
+        Dim hidden As Boolean, msgs As New List(Of String)
+        WithGeoCLIMSettings(New Dictionary(Of String, String), Sub() RunNestedForms(Sub() MainModule.Main(New String() {}),
+            Sub(f)
+                Select Case f.Name
+                    Case "frmMainAll"
+                        Ctl(Of Button)(f, "btnManyBilToNetCDF").PerformClick()
+                    Case "frmNetCDFfromBil_ManyNetCDF"
+                        hidden = Not Ctl(Of ComboBox)(f, "cmbGeoCLIMdataset").Visible
+                        Ctl(Of TextBox)(f, "txtDataFolder").Text = dir
+                        Ctl(Of TextBox)(f, "txtGridPrefix").Text = "dek_"
+                        Ctl(Of TextBox)(f, "txtGridSuffix").Text = ".bil"
+                        Ctl(Of TextBox)(f, "txtMissingFrom").Text = "-1"
+                        Ctl(Of ComboBox)(f, "cmbGridDateFormat").SelectedIndex = 0
+                        Ctl(Of TextBox)(f, "txtOutput").Text = outdir
+                        Ctl(Of ComboBox)(f, "cmbDekadFrom").Text = "1" : Ctl(Of ComboBox)(f, "cmbMonthFrom").Text = "02" : Ctl(Of ComboBox)(f, "cmbYearFrom").Text = "2020"
+                        Ctl(Of ComboBox)(f, "cmbDekadTo").Text = "3" : Ctl(Of ComboBox)(f, "cmbMonthTo").Text = "02" : Ctl(Of ComboBox)(f, "cmbYearTo").Text = "2020"
+                        Ctl(Of Button)(f, "bntOK").PerformClick()
+                    Case "frmNetCDFglobalInfo"
+                        FillGlobalInfo(f, "Maximum_Temperature")
+                    Case Else
+                        msgs.Add(MsgText(f))
+                End Select
+            End Sub))
+        Assert.True(hidden)
+        Assert.Equal({"2 NetCDF files successfully made!"}, msgs)
+        Assert.Equal({"rfe_mrg_2020022.nc", "rfe_mrg_2020023.nc"}, Directory.GetFiles(outdir).Select(Function(p) Path.GetFileName(p)).OrderBy(Function(n) n))
+        Dim d3 = Path.Combine(outdir, "rfe_mrg_2020023.nc")
+        Assert.Equal(Enumerable.Range(21, 6).Select(Function(v) CShort(v)), Values(Of Short)(d3, "maxtemp"))
+        Assert.Equal(New Integer() {0}, Values(Of Integer)(d3, "time"))
+        Assert.Equal("days since 2020-2-21 00:00:00", Att(d3, "time", "units"))
+        Assert.Equal(New Single() {20, 28}, AttF(d3, "time", "actual_range"))
+        AssertAxes(d3)
+        Assert.Equal("degrees_celcius", Att(d3, "maxtemp", "units"))
+        Assert.Equal("maximum_temperature", Att(d3, "maxtemp", "standard_name"))
+        Dim nc, varid As Integer, missing(0) As Short
+        NetCDF.nc_open(d3, NetCDF.NC_NOWRITE, nc) : NetCDF.nc_inq_varid(nc, "maxtemp", varid)
+        NetCDF.nc_get_att_short(nc, varid, "missing_value", missing) : NetCDF.nc_close(nc)
+        Assert.Equal(-1S, missing(0))
+    End Sub
+
+    ' ---- GeoCLIM export ----
+
+    ''' <summary>
+    ''' "exportfromgeoclim month|dekad LISTFILE": each "date|grid" line of the list whose grid exists
+    ''' becomes one file, named YYYYMM for months and YYYYEK (dekad of the year) for dekads; a line
+    ''' naming a missing grid is skipped.
+    ''' </summary>
+    <Theory>
+    <InlineData("month", "2020/1", "2020/3", "rfe_mrg_202001.nc", "rfe_mrg_202003.nc", "days since 2020-3-1 00:00:00", 0, 30, "mm/month")>
+    <InlineData("dekad", "2020/2/2", "2020/2/3", "rfe_mrg_202005.nc", "rfe_mrg_202006.nc", "days since 2020-2-21 00:00:00", 20, 28, "mm/dekad")>
+    Public Sub GeoCLIMExportFromCommandLine(ByVal interval As String, ByVal date1 As String, ByVal date2 As String, ByVal name1 As String, ByVal name2 As String,
+                                            ByVal units As String, ByVal rangeFrom As Single, ByVal rangeTo As Single, ByVal precipUnits As String)
+        Dim outdir = Directory.CreateDirectory(Path.Combine(dir, "out")).FullName, lst = Path.Combine(dir, "geoclim.txt")
+        File.WriteAllLines(lst, {date1 & "|" & Grid(dir, "a", 1), date1 & "|" & Path.Combine(dir, "gone.bil"), date2 & "|" & Grid(dir, "b", 21)})
+        Dim msgs As New List(Of String)
+        RunNestedForms(Sub() MainModule.Main(New String() {"exportfromgeoclim", interval, lst}),
+            Sub(f)
+                If f.Name = "frmNetCDFfromBil_GeoCLIM" Then
+                    Ctl(Of TextBox)(f, "txtOutput").Text = outdir
+                    Ctl(Of TextBox)(f, "txtGridMissingValFrom").Text = "-5"
+                    Ctl(Of Button)(f, "bntOK").PerformClick()
+                ElseIf f.Name = "frmNetCDFglobalInfo" Then
+                    FillGlobalInfo(f, "Precipitation")
+                Else
+                    msgs.Add(MsgText(f))
+                End If
+            End Sub)
+        Assert.Equal({"NetCDF files successfully made!"}, msgs)
+        Assert.Equal({name1, name2}, Directory.GetFiles(outdir).Select(Function(p) Path.GetFileName(p)).OrderBy(Function(n) n))
+        Dim second = Path.Combine(outdir, name2)
+        Assert.Equal(Enumerable.Range(21, 6).Select(Function(v) CShort(v)), Values(Of Short)(second, "precip"))
+        Assert.Equal(New Integer() {0}, Values(Of Integer)(second, "time"))
+        Assert.Equal(units, Att(second, "time", "units"))
+        Assert.Equal(New Single() {rangeFrom, rangeTo}, AttF(second, "time", "actual_range"))
+        AssertAxes(second)
+        Assert.Equal(precipUnits, Att(second, "precip", "units"))
+        Assert.Equal("Test rain", Att(second, "", "title"))
+    End Sub
+
+    ' ---- the checks ----
+
+    ''' <summary>
+    ''' Many to 1: a list naming only a missing file and a .bil without a header is refused with a
+    ''' message; a good list with the output in a folder that does not exist stops at "Error creating
+    ''' netcdf file". Neither writes anything.
+    ''' </summary>
+    <Fact>
+    Public Sub ManyToOneRefusesListWithoutGridAndMissingOutputFolder()
+        Dim bad = Path.Combine(dir, "bad.lst"), good = Path.Combine(dir, "good.lst")
+        File.WriteAllBytes(Path.Combine(dir, "nohdr.bil"), New Byte(11) {})
+        File.WriteAllLines(bad, {Path.Combine(dir, "gone.bil") & "," & Path.Combine(dir, "nohdr.bil")})
+        File.WriteAllLines(good, {Grid(dir, "g", 1)})
+        Dim msgs As New List(Of String)
+        For Each run In {({bad, Path.Combine(dir, "out.nc")}), ({good, Path.Combine(dir, "nofolder", "out.nc")})}
+            RunNestedForms(Sub() Call New frmNetCDFfromBil().ShowDialog(),
+                Sub(f)
+                    If f.Name = "frmNetCDFfromBil" Then
+                        Ctl(Of TextBox)(f, "txtListFile").Text = run(0)
+                        Ctl(Of TextBox)(f, "txtOutputFile").Text = run(1)
+                        Ctl(Of Button)(f, "btnConvert").PerformClick()
+                    Else
+                        msgs.Add(MsgText(f))
+                    End If
+                End Sub)
+        Next
+        Assert.Equal({"The list file did not contain a valid raster bil file in the first 2 rows. Exporting routine cannot continue", "Error creating netcdf file"}, msgs)
+        Assert.Empty(Directory.GetFiles(dir, "*.nc", SearchOption.AllDirectories))
+    End Sub
+
+    ''' <summary>
+    ''' Many to many and GeoCLIM export with an output folder that does not exist: the user is told and
+    ''' the folder browser opens (closed here), and no file is made. Many to many checks the folder
+    ''' before asking for the attributes, the export after.
+    ''' </summary>
+    <Fact>
+    Public Sub MissingOutputFolderIsAskedForAndNothingWritten()
+        Grid(dir, "rain_202001", 1)
+        Dim lst = Path.Combine(dir, "geoclim.txt"), nofolder = Path.Combine(dir, "nofolder")
+        File.WriteAllLines(lst, {"2020/1|" & Path.Combine(dir, "rain_202001.bil")})
+        Dim seen As New List(Of String)
+        Dim inspect = Sub(f As Form)
+                          Select Case f.Name
+                              Case "frmNetCDFfromBil_ManyNetCDF"
+                                  Ctl(Of TextBox)(f, "txtDataFolder").Text = dir
+                                  Ctl(Of TextBox)(f, "txtGridPrefix").Text = "rain_"
+                                  Ctl(Of TextBox)(f, "txtGridSuffix").Text = ".bil"
+                                  Ctl(Of ComboBox)(f, "cmbGridDateFormat").SelectedIndex = 7
+                                  Ctl(Of ComboBox)(f, "cmbMonthFrom").Text = "01" : Ctl(Of ComboBox)(f, "cmbYearFrom").Text = "2020"
+                                  Ctl(Of ComboBox)(f, "cmbMonthTo").Text = "01" : Ctl(Of ComboBox)(f, "cmbYearTo").Text = "2020"
+                                  Ctl(Of TextBox)(f, "txtOutput").Text = nofolder
+                                  Ctl(Of Button)(f, "bntOK").PerformClick()
+                              Case "frmNetCDFfromBil_GeoCLIM"
+                                  Ctl(Of TextBox)(f, "txtOutput").Text = nofolder
+                                  Ctl(Of Button)(f, "bntOK").PerformClick()
+                              Case "frmNetCDFglobalInfo"
+                                  seen.Add(f.Name)
+                                  FillGlobalInfo(f, "Precipitation")
+                              Case Else
+                                  seen.Add(MsgText(f))
+                          End Select
+                      End Sub
+        WithGeoCLIMSettings(New Dictionary(Of String, String), Sub() RunNestedForms(Sub() MainModule.Main(New String() {"bil2netcdf"}), inspect))
+        RunNestedForms(Sub() MainModule.Main(New String() {"exportfromgeoclim", "month", lst}), inspect)
+        Dim asked = {"Please specify a valid output folder.", "Browse For Folder"}
+        Assert.Equal(asked.Concat({"frmNetCDFglobalInfo"}).Concat(asked), seen)
+        Assert.False(Directory.Exists(nofolder))
+        Assert.Empty(Directory.GetFiles(dir, "*.nc", SearchOption.AllDirectories))
     End Sub
 
 End Class
