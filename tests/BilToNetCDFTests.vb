@@ -191,10 +191,10 @@ Public Class BilToNetCDFTests
                                 Ctl(Of TextBox)(f, "txtOutputFile").Text = nc
                                 Ctl(Of Button)(f, "btnConvert").PerformClick()
                             Else
-                                msgs.Add(f.Text)
+                                msgs.Add(MsgText(f))
                             End If
                         End Sub)
-        Assert.Equal({"NetCDF Conversion"}, msgs)
+        Assert.Equal({"NetCDF file successfully made!"}, msgs)
         Assert.Equal(New Short() {1, 2, 3, 4, 5, 6, 11, 12, 13, 14, 15, 16}, Values(Of Short)(nc, "precip"))
         Assert.Equal(New Integer() {68665, 68696}, Values(Of Integer)(nc, "time"))
         AssertAxes(nc)
@@ -287,12 +287,12 @@ Public Class BilToNetCDFTests
                     presetType = Ctl(Of ComboBox)(f, "cmbDataType").Text
                     FillGlobalInfo(f, presetType)
                 Else
-                    msgs.Add(f.Text)
+                    msgs.Add(MsgText(f))
                 End If
             End Sub))
         Assert.Equal({"Test Rain"}, offered)
         Assert.Equal("Precipitation", presetType)
-        Assert.Equal({"NetCDF Conversion"}, msgs)
+        Assert.Equal({"2 NetCDF files successfully made!"}, msgs)
         Assert.Equal({"rfe_mrg_202001.nc", "rfe_mrg_202003.nc"}, Directory.GetFiles(outdir).Select(Function(p) Path.GetFileName(p)).OrderBy(Function(n) n))
         Dim mar = Path.Combine(outdir, "rfe_mrg_202003.nc")
         Assert.Equal(Enumerable.Range(31, 6).Select(Function(v) CShort(v)), Values(Of Short)(mar, "precip"))
