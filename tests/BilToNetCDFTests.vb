@@ -239,12 +239,7 @@ Public Class BilToNetCDFTests
                                    reloaded.AddRange(lv.Items.Cast(Of ListViewItem).Select(Function(it) it.Text & "," & it.SubItems(1).Text))
                                    Ctl(Of Button)(f, "btnOK").PerformClick()
                                Case ""
-                                   ' The file dialog: type the name and press Open or Save.
-                                   Dim name = typed.Dequeue()
-                                   For Each s In {Path.GetDirectoryName(name), name}
-                                       f.Controls.OfType(Of ComboBox).First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = s
-                                       f.Controls.OfType(Of Button).First(Function(b) b.Text = "Open" OrElse b.Text = "Save").PerformClick()
-                                   Next
+                                   ChooseInFileDialog(f, typed.Dequeue())
                            End Select
                        End Sub)
         Assert.Equal({"rain_1988011," & g(0), "rain_1988012," & g(2), "rain_1988013," & g(1)}, reloaded)

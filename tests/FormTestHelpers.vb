@@ -29,4 +29,18 @@ Public Module FormTestHelpers
         Return seen
     End Function
 
+    ''' <summary>
+    ''' Picks file in a Mono file dialog as a user would: types its folder, then its name, pressing
+    ''' Open or Save after each (Mono starts in the last folder used, which may be gone). Does
+    ''' nothing to a form that is not a file dialog.
+    ''' </summary>
+    Public Sub ChooseInFileDialog(ByVal d As Form, ByVal file As String)
+        Dim name = d.Controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown)
+        If name Is Nothing Then Return
+        For Each s In {IO.Path.GetDirectoryName(file), file}
+            name.Text = s
+            d.Controls.OfType(Of Button).First(Function(b) b.Text = "Open" OrElse b.Text = "Save").PerformClick()
+        Next
+    End Sub
+
 End Module

@@ -110,12 +110,7 @@ data: time = 0 ; lat = 1, 0 ; lon = 30, 32, 34 ; rfe = " & values & " ; }"
     ' Picks a file in the open-file dialog that the Browse button shows, as a user would.
     Private Shared Sub Browse(f As Form, button As String, file As String)
         RunClosingForms(Sub() CType(Ctl(f, button), Button).PerformClick(),
-                        Sub(d)
-                            Dim name = d.Controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown)
-                            If name Is Nothing Then Return
-                            name.Text = file
-                            d.Controls.OfType(Of Button).First(Function(b) b.Text = "Open").PerformClick()
-                        End Sub)
+                        Sub(d) ChooseInFileDialog(d, file))
     End Sub
 
     Private Shared Sub AssertHdr(bil As String, nbits As String, nrows As String, ncols As String, xdim As String, ydim As String, ulx As String, uly As String)
