@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Globalization
-
 ''' <summary>
 ''' Grid algebra, scalar algebra and image-stack algebra, on small grids written to a temp folder.
 ''' Every grid has its upper-left cell at (100, 50) and 1 x 1 cells, so all of them are collocated.

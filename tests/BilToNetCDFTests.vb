@@ -1,6 +1,3 @@
-Imports System.IO
-Imports netCDFconverterV2
-
 ''' <summary>
 ''' BIL grids to netCDF: many to 1 (frmNetCDFfromBil and frmListBuilder), many to many
 ''' (frmNetCDFfromBil_ManyNetCDF) and the GeoCLIM export (frmNetCDFfromBil_GeoCLIM). The grids are

@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' MapImageDisplay: a Windisp colour table (a title line, then tab-separated low, high, red,
 ''' green, blue, label) read into arrays, turned into a palette and written as ESRI .clr files.

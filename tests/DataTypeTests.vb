@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' ChangeDataPrecision's conversions between grid array types, and ConvertImgDataTypes' BIL,
 ''' text and WinDisp conversions.

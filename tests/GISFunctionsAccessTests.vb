@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' GISFunctionsAccess on small files made here: stations (name,x,y,value), 16-bit BIL grids with
 ''' 1 degree cells and a BNA polygon map. The interpolators take ulxmap/ulymap as the grid's

@@ -1,6 +1,3 @@
-Imports System.IO
-Imports gisfunctions.gisTypes
-
 ''' <summary>
 ''' GeoStatistics (variogram, model semivariance, kriging) and MatrixOperations. Matrices and
 ''' station arrays are 1-based; index 0 is unused. Great-circle distances use R = 6370.997 km, so

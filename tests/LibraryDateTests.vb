@@ -1,17 +1,14 @@
-Imports System.IO
-Imports gisfunctions.gisTypes
-
 ''' <summary>
 ''' DateFunctions of the library: dekads (three per month: 1-10, 11-20, 21-end), days, months and
 ''' dates in file and path names. The library has no pentad functions.
 ''' </summary>
 Public Class LibraryDateTests
 
-    Private Shared Function K(ByVal dek As Integer, ByVal mon As Integer, ByVal yr As Integer) As DekDate
+    Private Shared Function K(ByVal dek As Integer, ByVal mon As Integer, ByVal yr As Integer) As gisTypes.DekDate
         Return DateFunctions.MakeDekDate(dek, mon, yr)
     End Function
 
-    Private Shared Function D(ByVal day As Integer, ByVal mon As Integer, ByVal yr As Integer) As ADate
+    Private Shared Function D(ByVal day As Integer, ByVal mon As Integer, ByVal yr As Integer) As gisTypes.ADate
         Return DateFunctions.MakeDayDate(day, mon, yr)
     End Function
 
@@ -51,7 +48,7 @@ Public Class LibraryDateTests
     <InlineData(3, 1, 2021, 21, 31, 11, 11)>
     <InlineData(2, 1, 2021, 11, 20, 10, 10)>
     Public Sub DekadStartEndAndLength(ByVal dk As Integer, ByVal m As Integer, ByVal y As Integer, ByVal first As Integer, ByVal last As Integer, ByVal days As Integer, ByVal avg As Integer)
-        Dim s, e As ADate
+        Dim s, e As gisTypes.ADate
         DateFunctions.GetDekadStartAndEndDays(K(dk, m, y), s, e)
         Assert.Equal(D(first, m, y), s)
         Assert.Equal(D(last, m, y), e)
@@ -81,11 +78,11 @@ Public Class LibraryDateTests
 
     <Fact>
     Public Sub MonthArithmetic()
-        Dim nov2020 As New MonthDate With {.Month = 11, .Year = 2020}
-        Dim feb2021 As New MonthDate With {.Month = 2, .Year = 2021}
+        Dim nov2020 As New gisTypes.MonthDate With {.Month = 11, .Year = 2020}
+        Dim feb2021 As New gisTypes.MonthDate With {.Month = 2, .Year = 2021}
         Assert.Equal(feb2021, DateFunctions.AddMonths(nov2020, 3))
         Assert.Equal(nov2020, DateFunctions.SubtractMonths(feb2021, 3))
-        Assert.Equal(New MonthDate With {.Month = 12, .Year = 2018}, DateFunctions.SubtractMonths(New MonthDate With {.Month = 3, .Year = 2021}, 27))
+        Assert.Equal(New gisTypes.MonthDate With {.Month = 12, .Year = 2018}, DateFunctions.SubtractMonths(New gisTypes.MonthDate With {.Month = 3, .Year = 2021}, 27))
         Assert.Equal(4, DateFunctions.Subtract2Months(K(1, 3, 2021), K(3, 11, 2020)))
     End Sub
 
@@ -114,7 +111,7 @@ Public Class LibraryDateTests
 
     <Fact>
     Public Sub MonthAndDayFileNames()
-        Dim mar2021 As New MonthDate With {.Month = 3, .Year = 2021}
+        Dim mar2021 As New gisTypes.MonthDate With {.Month = 3, .Year = 2021}
         Assert.Equal(New String() {"r202103.bil", "r213.bil", "r03.bil"},
                      {"YYYYMM", "YYM", "MM"}.Select(Function(f) DateFunctions.MakeMonthDateFileName(f, mar2021, "r", ".bil")).ToArray())
         Assert.Equal(New String() {"r202136.bil", "r2021036.bil", "r210205.bil", "r202125.bil", "r.bil"},

@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Grid files (BIL, FLT, ENVI and their headers), vector files (shapefile, BNA), CSV tables and
 ''' station files, through MapIO's public calls.

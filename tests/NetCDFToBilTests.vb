@@ -1,7 +1,3 @@
-Imports System.IO
-Imports System.Reflection
-Imports netCDFconverterV2
-
 ''' <summary>
 ''' The netCDF --> BIL jobs (1 to many, many to many, and the header readers), each started from
 ''' the main window and run through the forms' own buttons on netCDF files made here with ncgen.

@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Projection: parameters from arrays, .prj and custom files, points, grids and vector maps.
 ''' Reference numbers for Albers come from PROJ (proj +proj=aea with the same axes and parameters);

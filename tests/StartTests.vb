@@ -1,5 +1,3 @@
-Imports netCDFconverterV2
-
 Public Class StartTests
 
     <Fact>

@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Small helpers for tests that need raster files on disk.
 ''' </summary>

@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Topology on map sets built in memory, and VectorToRaster on a small BNA file. Polygons are
 ''' closed rings (last vertex = first); a feature is a list of parts, each a flat x, y list.

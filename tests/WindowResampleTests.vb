@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Windowing (WindowGrid) and resampling (Interpolate.Resample) of small grids whose cell at
 ''' row r, column c holds 10 * r + c unless a test says otherwise. Every grid has xdim = ydim = 1

@@ -1,9 +1,3 @@
-Option Strict On
-Option Explicit On
-
-Imports System.Runtime.InteropServices
-Imports System.Text
-
 ''' <summary>
 ''' Bindings to the netCDF C library (netCDF 4.x, netcdf.h), limited to the calls, types and
 ''' constants this program uses. The library is named netcdf.dll; under Mono on Linux the

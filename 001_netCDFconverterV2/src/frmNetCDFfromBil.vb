@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Writes one netCDF file from the grids named in a list file (one time step a grid), monthly
 ''' or dekadal.
