@@ -3,18 +3,9 @@
 ''' Every grid has its upper-left cell at (100, 50) and 1 x 1 cells, so all of them are collocated.
 ''' </summary>
 Public Class AlgebraTests
-    Implements IDisposable
+    Inherits TempDirTest
 
     Private Const M As Short = -9999
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "algebra_" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(dir, True)
-    End Sub
 
     ''' <summary>Writes a 16-bit BIL grid of ncols columns and its .hdr; returns the .bil path.</summary>
     Private Function WriteGrid(ByVal name As String, ByVal ncols As Integer, ByVal ParamArray values() As Short) As String

@@ -5,17 +5,7 @@
 ''' latitudes are -10, -10.5 and longitudes 30, 30.5, 31.
 ''' </summary>
 Public Class BilToNetCDFTests
-    Implements IDisposable
-
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "bil2nc_" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(dir, True)
-    End Sub
+    Inherits TempDirTest
 
     ' Writes name.bil (little-endian shorts) and its .hdr; returns the .bil path.
     Private Function Grid(ByVal folder As String, ByVal name As String, ByVal first As Short) As String

@@ -3,16 +3,9 @@
 ''' green, blue, label) read into arrays, turned into a palette and written as ESRI .clr files.
 ''' </summary>
 Public Class ColourTableTests
-    Implements IDisposable
-
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "clr_" & Guid.NewGuid().ToString("N"))
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If Directory.Exists(dir) Then Directory.Delete(dir, True)
-    End Sub
+    Inherits TempDirTest
 
     Private Function WriteTable(ParamArray rows As String()) As String
-        Directory.CreateDirectory(dir)
         Dim f = Path.Combine(dir, "table.txt")
         File.WriteAllText(f, "Windisp colour table" & vbCrLf & String.Join(vbCrLf, rows) & vbCrLf)
         Return f

@@ -6,18 +6,9 @@
 ''' Paths that write a station shapefile (.dbf through OLE DB) can't run under Mono and are left out.
 ''' </summary>
 Public Class GISFunctionsAccessTests
-    Implements IDisposable
+    Inherits TempDirTest
 
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "gfa_" & Guid.NewGuid().ToString("N"))
     Private cv(,) As Double, scv(,) As Double, sg(,) As Double
-
-    Public Sub New()
-        Directory.CreateDirectory(dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(dir, True)
-    End Sub
 
     Private Function P(ByVal name As String) As String
         Return Path.Combine(dir, name)

@@ -4,18 +4,9 @@
 ''' 1 degree along the equator is U = 111.194874 km.
 ''' </summary>
 Public Class GeoStatisticsTests
-    Implements IDisposable
+    Inherits TempDirTest
 
     Private Const U As Double = 111.19487428468118
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "geostat_" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(dir, True)
-    End Sub
 
     ''' <summary>Stations from lon, lat pairs into rows 1..n, columns 1 and 2.</summary>
     Private Shared Function Stations(ByVal ParamArray lonlat() As Double) As Double(,)

@@ -3,7 +3,7 @@
 ''' the main window and run through the forms' own buttons on netCDF files made here with ncgen.
 ''' </summary>
 Public Class NetCDFToBilTests
-    Implements IDisposable
+    Inherits TempDirTest
 
     ' One float grid, 3 days-based time steps, 2 rows (lat 11, 10) by 3 columns (lon 20 to 21).
     ' The units text "0:0:0" and the empty comment are read as the file gives them.
@@ -19,16 +19,6 @@ data:
   time = 0, 31, 59 ; lat = 11, 10 ; lon = 20, 20.5, 21 ;
   tmp = 1, 2, 3, 4, 5, 6,  11, 12, 13, 14, 15, 3.4028235e+38,  21.5, 22, 23, 24, 25, 26 ;
 }"
-
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "nc2bil_" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(dir, True)
-    End Sub
 
     ' ---- helpers ----
 

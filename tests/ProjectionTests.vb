@@ -4,19 +4,10 @@
 ''' the sinusoidal ones are worked by hand: x = R * dLon * cos(lat), y = R * lat.
 ''' </summary>
 Public Class ProjectionTests
-    Implements IDisposable
+    Inherits TempDirTest
 
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "projtests_" & Guid.NewGuid().ToString("N"))
     ' 1 degree on the MODIS sphere, R = 6371007.181 m: R * pi / 180.
     Private Const OneDeg As Double = 111195.05197665
-
-    Public Sub New()
-        Directory.CreateDirectory(dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(dir, True)
-    End Sub
 
     ''' <summary>Parameter array: 2, 3 parallels, 4 centre longitude, 5 origin latitude, 13 spheroid, 14 system.</summary>
     Private Shared Function Params(ByVal sys As Integer, ByVal spheroid As Integer, ByVal p2 As Double, ByVal p3 As Double, ByVal p4 As Double, ByVal p5 As Double) As Double()

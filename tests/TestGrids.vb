@@ -22,3 +22,17 @@ Public Module TestGrids
     End Function
 
 End Module
+
+''' <summary>
+''' Gives each test of a class that inherits it a new empty folder, dir, deleted after the test.
+''' </summary>
+Public MustInherit Class TempDirTest
+    Implements IDisposable
+
+    Protected ReadOnly dir As String = NewTempDir()
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(dir, True)
+    End Sub
+
+End Class

@@ -4,17 +4,7 @@
 ''' and its origin at (0, nrows), so cell (r, c) spans x c..c+1 and y nrows-r-1..nrows-r.
 ''' </summary>
 Public Class WindowResampleTests
-    Implements IDisposable
-
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "wrt_" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(dir, True)
-    End Sub
+    Inherits TempDirTest
 
     Private Shared Function Hdr(ncols As Integer, nrows As Integer, Optional cell As Single = 1) As gisTypes.BilHeader
         Return New gisTypes.BilHeader With {.byteorder = "I", .layout = "bil", .nbands = 1, .ncols = ncols, .nrows = nrows,
