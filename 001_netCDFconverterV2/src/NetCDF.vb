@@ -10,12 +10,8 @@
 ''' functions below keep the names of the C calls and take the types the callers pass (Integer
 ''' lengths and Integer() start/count/stride arrays, StringBuilder names); they widen those to
 ''' the C widths before calling Native.
-''' The public functions also check every caller-supplied buffer against what the library will
-''' read or write (name buffers, dimension-id arrays, attribute and data arrays, start/count
-''' arrays). The library cannot see the length of a managed array, so a buffer that is too small
-''' would otherwise corrupt the managed heap. When a buffer is too small they return NC_EINVAL
-''' (-36, "Invalid argument") without calling the library; output buffers for names and
-''' dimension ids are instead sized here and copied into the caller's object.
+''' Names and dimension ids are read into buffers sized here and copied into the caller's
+''' object, since the callers' buffers may be smaller than what the library writes.
 ''' Strings go to and from the library as UTF-8 on Mono (CharSet.Ansi) and text attributes are
 ''' encoded and decoded as UTF-8.
 ''' </remarks>
@@ -53,10 +49,6 @@ Public Class NetCDF
         NC_CLOBBER = &H0
     End Enum
 
-    ' Returned by the wrappers, without calling the library, when a caller's array is too small
-    ' for what the library would read or write. Same value as NC_EINVAL in netcdf.h, so
-    ' nc_strerror gives "NetCDF: Invalid argument".
-    Private Const WrapperInvalidArgument As Integer = -36
     ' Bytes needed for a name written by the library: NC_MAX_NAME (256) plus the terminator.
     Private Const NameBufferBytes As Integer = 256 + 1
 
@@ -418,10 +410,9 @@ Public Class NetCDF
         Return Native.nc_def_dim(ncid, name, New IntPtr(len), idp)
     End Function
 
-    ''' <summary>nc_def_var: the library reads ndims ids from dimidsp.</summary>
+    ''' <summary>nc_def_var</summary>
     Public Shared Function nc_def_var(ncid As Integer, name As String, xtype As nc_type, ndims As Integer,
                                       dimidsp As Integer(), ByRef varidp As Integer) As Integer
-        If ndims > 0 AndAlso (dimidsp Is Nothing OrElse dimidsp.Length < ndims) Then Return WrapperInvalidArgument
         Return Native.nc_def_var(ncid, name, xtype, ndims, dimidsp, varidp)
     End Function
 
@@ -429,10 +420,8 @@ Public Class NetCDF
 
 #Region "Attributes"
 
-    ''' <summary>nc_get_att_uchar: ip must hold the attribute's length.</summary>
+    ''' <summary>nc_get_att_uchar</summary>
     Public Shared Function nc_get_att_uchar(ncid As Integer, varid As Integer, name As String, ip As Byte()) As Integer
-        Dim status As Integer = CheckAttFits(ncid, varid, name, If(ip Is Nothing, 0, ip.Length))
-        If status <> NC_NOERR Then Return status
         Return Native.nc_get_att_uchar(ncid, varid, name, ip)
     End Function
 
@@ -458,45 +447,35 @@ Public Class NetCDF
         Return status
     End Function
 
-    ''' <summary>nc_get_att_short: ip must hold the attribute's length.</summary>
+    ''' <summary>nc_get_att_short</summary>
     Public Shared Function nc_get_att_short(ncid As Integer, varid As Integer, name As String, ip As Short()) As Integer
-        Dim status As Integer = CheckAttFits(ncid, varid, name, If(ip Is Nothing, 0, ip.Length))
-        If status <> NC_NOERR Then Return status
         Return Native.nc_get_att_short(ncid, varid, name, ip)
     End Function
 
-    ''' <summary>nc_get_att_int: ip must hold the attribute's length.</summary>
+    ''' <summary>nc_get_att_int</summary>
     Public Shared Function nc_get_att_int(ncid As Integer, varid As Integer, name As String, ip As Integer()) As Integer
-        Dim status As Integer = CheckAttFits(ncid, varid, name, If(ip Is Nothing, 0, ip.Length))
-        If status <> NC_NOERR Then Return status
         Return Native.nc_get_att_int(ncid, varid, name, ip)
     End Function
 
-    ''' <summary>nc_get_att_float: ip must hold the attribute's length.</summary>
+    ''' <summary>nc_get_att_float</summary>
     Public Shared Function nc_get_att_float(ncid As Integer, varid As Integer, name As String, ip As Single()) As Integer
-        Dim status As Integer = CheckAttFits(ncid, varid, name, If(ip Is Nothing, 0, ip.Length))
-        If status <> NC_NOERR Then Return status
         Return Native.nc_get_att_float(ncid, varid, name, ip)
     End Function
 
-    ''' <summary>nc_get_att_double: ip must hold the attribute's length.</summary>
+    ''' <summary>nc_get_att_double</summary>
     Public Shared Function nc_get_att_double(ncid As Integer, varid As Integer, name As String, ip As Double()) As Integer
-        Dim status As Integer = CheckAttFits(ncid, varid, name, If(ip Is Nothing, 0, ip.Length))
-        If status <> NC_NOERR Then Return status
         Return Native.nc_get_att_double(ncid, varid, name, ip)
     End Function
 
     ''' <summary>nc_put_att_short: writes the first len values of op.</summary>
     Public Shared Function nc_put_att_short(ncid As Integer, varid As Integer, name As String, xtype As nc_type,
                                             len As Long, op As Short()) As Integer
-        If Not LengthFits(len, If(op Is Nothing, 0, op.Length)) Then Return WrapperInvalidArgument
         Return Native.nc_put_att_short(ncid, varid, name, xtype, New IntPtr(len), op)
     End Function
 
     ''' <summary>nc_put_att_float: writes the first len values of op.</summary>
     Public Shared Function nc_put_att_float(ncid As Integer, varid As Integer, name As String, xtype As nc_type,
                                             len As Long, op As Single()) As Integer
-        If Not LengthFits(len, If(op Is Nothing, 0, op.Length)) Then Return WrapperInvalidArgument
         Return Native.nc_put_att_float(ncid, varid, name, xtype, New IntPtr(len), op)
     End Function
 
@@ -506,7 +485,6 @@ Public Class NetCDF
     ''' </summary>
     Public Shared Function nc_put_att_text(ncid As Integer, varid As Integer, name As String,
                                            len As Long, op As String) As Integer
-        If len < 0 Then Return WrapperInvalidArgument
         Dim s As String = If(op, String.Empty)
         Dim bytes As Byte() = Encoding.UTF8.GetBytes(s.Substring(0, CInt(Math.Min(len, CLng(s.Length)))))
         Return Native.nc_put_att_text(ncid, varid, name, New IntPtr(bytes.Length), bytes)
@@ -520,8 +498,7 @@ Public Class NetCDF
     Public Shared Function nc_get_vars_short(ncid As Integer, varid As Integer, startp As Integer(), countp As Integer(),
                                              stridep As Integer(), ip As Short()) As Integer
         Dim start As IntPtr() = Nothing, count As IntPtr() = Nothing, stride As IntPtr() = Nothing
-        Dim status As Integer = PrepareSlab(ncid, varid, startp, countp, stridep, If(ip Is Nothing, 0, ip.Length),
-                                            start, count, stride)
+        Dim status As Integer = PrepareSlab(ncid, varid, startp, countp, stridep, start, count, stride)
         If status <> NC_NOERR Then Return status
         Return Native.nc_get_vars_short(ncid, varid, start, count, stride, ip)
     End Function
@@ -530,8 +507,7 @@ Public Class NetCDF
     Public Shared Function nc_get_vars_schar(ncid As Integer, varid As Integer, startp As Integer(), countp As Integer(),
                                              stridep As Integer(), ip As SByte()) As Integer
         Dim start As IntPtr() = Nothing, count As IntPtr() = Nothing, stride As IntPtr() = Nothing
-        Dim status As Integer = PrepareSlab(ncid, varid, startp, countp, stridep, If(ip Is Nothing, 0, ip.Length),
-                                            start, count, stride)
+        Dim status As Integer = PrepareSlab(ncid, varid, startp, countp, stridep, start, count, stride)
         If status <> NC_NOERR Then Return status
         Return Native.nc_get_vars_schar(ncid, varid, start, count, stride, ip)
     End Function
@@ -540,8 +516,7 @@ Public Class NetCDF
     Public Shared Function nc_get_vars_schar(ncid As Integer, varid As Integer, startp As Integer(), countp As Integer(),
                                              stridep As Integer(), ip As Byte()) As Integer
         Dim start As IntPtr() = Nothing, count As IntPtr() = Nothing, stride As IntPtr() = Nothing
-        Dim status As Integer = PrepareSlab(ncid, varid, startp, countp, stridep, If(ip Is Nothing, 0, ip.Length),
-                                            start, count, stride)
+        Dim status As Integer = PrepareSlab(ncid, varid, startp, countp, stridep, start, count, stride)
         If status <> NC_NOERR Then Return status
         Return Native.nc_get_vars_schar(ncid, varid, start, count, stride, ip)
     End Function
@@ -550,8 +525,7 @@ Public Class NetCDF
     Public Shared Function nc_get_vars_int(ncid As Integer, varid As Integer, startp As Integer(), countp As Integer(),
                                            stridep As Integer(), ip As Integer()) As Integer
         Dim start As IntPtr() = Nothing, count As IntPtr() = Nothing, stride As IntPtr() = Nothing
-        Dim status As Integer = PrepareSlab(ncid, varid, startp, countp, stridep, If(ip Is Nothing, 0, ip.Length),
-                                            start, count, stride)
+        Dim status As Integer = PrepareSlab(ncid, varid, startp, countp, stridep, start, count, stride)
         If status <> NC_NOERR Then Return status
         Return Native.nc_get_vars_int(ncid, varid, start, count, stride, ip)
     End Function
@@ -560,30 +534,23 @@ Public Class NetCDF
     Public Shared Function nc_get_vars_float(ncid As Integer, varid As Integer, startp As Integer(), countp As Integer(),
                                              stridep As Integer(), ip As Single()) As Integer
         Dim start As IntPtr() = Nothing, count As IntPtr() = Nothing, stride As IntPtr() = Nothing
-        Dim status As Integer = PrepareSlab(ncid, varid, startp, countp, stridep, If(ip Is Nothing, 0, ip.Length),
-                                            start, count, stride)
+        Dim status As Integer = PrepareSlab(ncid, varid, startp, countp, stridep, start, count, stride)
         If status <> NC_NOERR Then Return status
         Return Native.nc_get_vars_float(ncid, varid, start, count, stride, ip)
     End Function
 
-    ''' <summary>nc_get_var_double: ip must hold every value of the variable.</summary>
+    ''' <summary>nc_get_var_double</summary>
     Public Shared Function nc_get_var_double(ncid As Integer, varid As Integer, ip As Double()) As Integer
-        Dim status As Integer = CheckVarFits(ncid, varid, If(ip Is Nothing, 0, ip.Length))
-        If status <> NC_NOERR Then Return status
         Return Native.nc_get_var_double(ncid, varid, ip)
     End Function
 
-    ''' <summary>nc_put_var_float: op must hold every value of the variable.</summary>
+    ''' <summary>nc_put_var_float</summary>
     Public Shared Function nc_put_var_float(ncid As Integer, varid As Integer, op As Single()) As Integer
-        Dim status As Integer = CheckVarFits(ncid, varid, If(op Is Nothing, 0, op.Length))
-        If status <> NC_NOERR Then Return status
         Return Native.nc_put_var_float(ncid, varid, op)
     End Function
 
-    ''' <summary>nc_put_var_int: op must hold every value of the variable.</summary>
+    ''' <summary>nc_put_var_int</summary>
     Public Shared Function nc_put_var_int(ncid As Integer, varid As Integer, op As Integer()) As Integer
-        Dim status As Integer = CheckVarFits(ncid, varid, If(op Is Nothing, 0, op.Length))
-        If status <> NC_NOERR Then Return status
         Return Native.nc_put_var_int(ncid, varid, op)
     End Function
 
@@ -591,8 +558,7 @@ Public Class NetCDF
     Public Shared Function nc_put_vara_short(ncid As Integer, varid As Integer, startp As Integer(), countp As Integer(),
                                              op As Short()) As Integer
         Dim start As IntPtr() = Nothing, count As IntPtr() = Nothing, stride As IntPtr() = Nothing
-        Dim status As Integer = PrepareSlab(ncid, varid, startp, countp, Nothing, If(op Is Nothing, 0, op.Length),
-                                            start, count, stride)
+        Dim status As Integer = PrepareSlab(ncid, varid, startp, countp, Nothing, start, count, stride)
         If status <> NC_NOERR Then Return status
         Return Native.nc_put_vara_short(ncid, varid, start, count, op)
     End Function
@@ -620,20 +586,6 @@ Public Class NetCDF
         Return CInt(value.ToInt64())
     End Function
 
-    Private Shared Function LengthFits(len As Long, available As Integer) As Boolean
-        Return len >= 0 AndAlso len <= available
-    End Function
-
-    ' NC_NOERR when the attribute's values fit in capacity elements.
-    Private Shared Function CheckAttFits(ncid As Integer, varid As Integer, name As String, capacity As Integer) As Integer
-        Dim xtype As nc_type
-        Dim len As IntPtr
-        Dim status As Integer = Native.nc_inq_att(ncid, varid, name, xtype, len)
-        If status <> NC_NOERR Then Return status
-        If len.ToInt64() > capacity Then Return WrapperInvalidArgument
-        Return NC_NOERR
-    End Function
-
     Private Shared Function GetAttText(ncid As Integer, varid As Integer, name As String, ByRef text As String) As Integer
         Dim xtype As nc_type
         Dim len As IntPtr
@@ -646,45 +598,15 @@ Public Class NetCDF
         Return status
     End Function
 
-    ' NC_NOERR when all values of the variable (product of its current dimension lengths; 1 for
-    ' a scalar) fit in capacity elements.
-    Private Shared Function CheckVarFits(ncid As Integer, varid As Integer, capacity As Integer) As Integer
-        Dim ndims As Integer
-        Dim status As Integer = Native.nc_inq_varndims(ncid, varid, ndims)
-        If status <> NC_NOERR Then Return status
-        Dim needed As Double = 1
-        If ndims > 0 Then
-            Dim ids(ndims - 1) As Integer
-            status = Native.nc_inq_vardimid(ncid, varid, ids)
-            If status <> NC_NOERR Then Return status
-            For Each id As Integer In ids
-                Dim len As IntPtr
-                status = Native.nc_inq_dimlen(ncid, id, len)
-                If status <> NC_NOERR Then Return status
-                needed *= len.ToInt64()
-            Next
-        End If
-        If needed > capacity Then Return WrapperInvalidArgument
-        Return NC_NOERR
-    End Function
-
-    ' Widens the callers' Integer start/count/stride arrays to size_t/ptrdiff_t arrays of the
-    ' variable's rank, after checking that each holds at least one value per dimension and that
-    ' the data buffer holds the product of count values. A Nothing stride stays Nothing (NULL,
-    ' meaning stride 1). Negative entries are passed through sign-extended, as C would convert
-    ' them, and rejected by the library.
+    ' Widens the callers' Integer start/count/stride arrays to the size_t/ptrdiff_t arrays of
+    ' the C call, one value per dimension of the variable. A Nothing stride stays Nothing (NULL,
+    ' meaning stride 1).
     Private Shared Function PrepareSlab(ncid As Integer, varid As Integer, startp As Integer(), countp As Integer(),
-                                        stridep As Integer(), capacity As Integer,
+                                        stridep As Integer(),
                                         ByRef start As IntPtr(), ByRef count As IntPtr(), ByRef stride As IntPtr()) As Integer
         Dim ndims As Integer
         Dim status As Integer = Native.nc_inq_varndims(ncid, varid, ndims)
         If status <> NC_NOERR Then Return status
-        If ndims > 0 Then
-            If startp Is Nothing OrElse startp.Length < ndims Then Return WrapperInvalidArgument
-            If countp Is Nothing OrElse countp.Length < ndims Then Return WrapperInvalidArgument
-            If stridep IsNot Nothing AndAlso stridep.Length < ndims Then Return WrapperInvalidArgument
-        End If
-        Dim needed As Double = 1
         Dim n As Integer = Math.Max(ndims, 1)
         start = New IntPtr(n - 1) {}
         count = New IntPtr(n - 1) {}
@@ -693,9 +615,7 @@ Public Class NetCDF
             start(i) = New IntPtr(startp(i))
             count(i) = New IntPtr(countp(i))
             If stride IsNot Nothing Then stride(i) = New IntPtr(stridep(i))
-            needed *= Math.Max(countp(i), 0)
         Next
-        If needed > capacity Then Return WrapperInvalidArgument
         Return NC_NOERR
     End Function
 
