@@ -19,14 +19,14 @@ Public Class GISFunctionsAccessTests
         Return P("stations.csv")
     End Function
 
-    ''' <summary>Writes a little-endian 16-bit BIL with 1 degree cells and its .hdr.</summary>
-    Private Function Grid(ByVal name As String, ByVal ncols As Integer, ByVal ulx As Double, ByVal uly As Double, ByVal values() As Short) As String
+    ''' <summary>Writes a little-endian BIL (16-bit unless nbits is given) with 1 degree cells and its .hdr.</summary>
+    Private Function Grid(ByVal name As String, ByVal ncols As Integer, ByVal ulx As Double, ByVal uly As Double, ByVal values() As Short, Optional ByVal nbits As Integer = 16) As String
         Dim f As String = P(name)
-        File.WriteAllLines(Path.ChangeExtension(f, ".hdr"), {"byteorder I", "layout bil", "nbits 16", "nbands 1", "ncols " & ncols,
+        File.WriteAllLines(Path.ChangeExtension(f, ".hdr"), {"byteorder I", "layout bil", "nbits " & nbits, "nbands 1", "ncols " & ncols,
                            "nrows " & values.Length \ ncols, "xdim 1", "ydim 1", "ulxmap " & ulx, "ulymap " & uly})
         Using w As New BinaryWriter(File.Create(f))
             For Each v As Short In values
-                w.Write(v)
+                w.Write(BitConverter.GetBytes(CInt(v)), 0, nbits \ 8)
             Next
         End Using
         Return f
@@ -273,6 +273,35 @@ Public Class GISFunctionsAccessTests
         Assert.Equal({"a2", "b2", "c2"}, Column(table, 1).Skip(1))
         Assert.Equal({"1", "-9999", "11"}, Column(table, 2).Skip(1))
         Assert.Equal({"two", "2", "-9999", "22"}, Column(table, 3))
+    End Sub
+
+    ' 10 x 8 grid whose cell (col, row) holds 10 * row + col, tested at (col, 8 - row). R reaches
+    ' the last row and holds rows 5-7 of columns 5-8; C reaches the last column and holds rows 1-2
+    ' of columns 7-9.
+    <Fact>
+    Public Sub ExtractAnyStatsCountsPolygonsReachingTheLastRowOrColumn()
+        File.WriteAllLines(P("edge.bna"), {"""R"",""r"",5", "4.25,3.75", "8.75,3.75", "8.75,0.25", "4.25,0.25", "4.25,3.75",
+                                           """C"",""c"",5", "6.25,7.75", "9.75,7.75", "9.75,5.25", "6.25,5.25", "6.25,7.75"})
+        Dim g = Grid("e.bil", 10, 0, 8, Enumerable.Range(0, 80).Select(Function(i) CShort(i)).ToArray())
+        Dim table(,) As String = Nothing, s(), o(), n() As Integer, refd, bits As Integer, first As Boolean = True
+        Dim acc As New GISFunctionsAccess
+        acc.ExtractAnyStatsToValuesArray(P("edge.bna"), "Prim_ID", g, table, -9999, -9999, s, o, n, refd, first, bits, "", CInt(gisTypes.SummaryType.Sum))
+        Assert.Equal({"e", "798", "138"}, Column(table, 2))
+    End Sub
+
+    ' The second grid reads the cells found on the first at its own bit depth. Each cell holds
+    ' twice its index, so A (cells 6, 7, 11, 12) sums to 72, B (16, 17) to 66 and C (8) to 16.
+    <Theory>
+    <InlineData(16, 8)>
+    <InlineData(32, 16)>
+    <InlineData(8, 32)>
+    <InlineData(32, 8)>
+    Public Sub ExtractManyStatsReadsLaterGridsOfAnotherBitDepth(ByVal firstBits As Integer, ByVal secondBits As Integer)
+        Dim v() As Short = Enumerable.Range(0, 25).Select(Function(i) CShort(2 * i)).ToArray()
+        File.WriteAllLines(P("list.txt"), {"one," & Grid("g.bil", 5, 0, 5, v, firstBits), "two," & Grid("h.bil", 5, 0, 5, v, secondBits)})
+        Dim table(,) As String = Nothing
+        Call New GISFunctionsAccess().ExtractManyStats(Zones(), "", P("list.txt"), table, -9999, -9999, P("x.csv"), gisTypes.SummaryType.Sum)
+        Assert.Equal({"two", "72", "66", "16"}, Column(table, 3))
     End Sub
 
     ' ---------------------------------------------------------------- errors in ErrorMessage

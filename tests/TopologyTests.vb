@@ -78,11 +78,11 @@ Public Class TopologyTests
         Assert.Equal({-2.0, 6, 3, 1}, {ul.X, ul.Y, lr.X, lr.Y})
         ul = Topology.GetVectorMap_ULcoords(m) : lr = Topology.GetVectorMap_LRcoords(m)
         Assert.Equal({-2.0, 6, 4, 0}, {ul.X, ul.Y, lr.X, lr.Y})
-        ' ulxmap 100, xdim 10: x 125 is in column 2 and x 151 needs columns up to 6 (ceiling).
+        ' ulxmap 100, xdim 10: x 125 is in column 2 and x 151 in column 5.
         Dim h As New gisTypes.BilHeader With {.ulxmap = 100, .ulymap = 100, .xdim = 10, .ydim = 10}
         Dim c0, r0, c1, r1 As Integer
         Topology.GetMapPolygonExtent(New gisTypes.MapPoint With {.X = 125, .Y = 95}, New gisTypes.MapPoint With {.X = 151, .Y = 49}, h, c0, r0, c1, r1)
-        Assert.Equal({2, 0, 6, 6}, {c0, r0, c1, r1})
+        Assert.Equal({2, 0, 5, 5}, {c0, r0, c1, r1})
     End Sub
 
     <Fact>

@@ -971,13 +971,13 @@ Public Class ExtractStats
                             recordtoget = preptofindpixel * 2 - 1
                         End If
                         If readfrom / readto = 2 Then
-                            recordtoget = (preptofindpixel + 1) * 2
+                            recordtoget = (preptofindpixel + 1) \ 2
                         End If
                         If readfrom / readto = 0.25 Then
-                            recordtoget = preptofindpixel * 4 - 1
+                            recordtoget = preptofindpixel * 4 - 3
                         End If
                         If readfrom / readto = 4 Then
-                            recordtoget = (preptofindpixel + 1) * 4
+                            recordtoget = (preptofindpixel + 3) \ 4
                         End If
 
 

@@ -62,16 +62,16 @@ Public Class Topology
     End Function
     Public Shared Sub GetMapPolygonExtent(ByVal polygonUL As MapPoint, ByVal polygonLR As MapPoint, ByVal imghdr1 As BilHeader, ByRef polygonULimage_coordX As Integer, ByRef polygonULimage_coordY As Integer, ByRef polygonLRimage_coordX As Integer, ByRef polygonLRimage_coordY As Integer)
 
-        ' Floor for the upper-left corner and Ceiling for the lower-right make the pixel window
-        ' cover the whole polygon. For example, with ulxmap 100 and xdim 10, X 125 gives column 2
-        ' and X 151 gives column 6.
+        ' Floor for both corners gives the cells that hold them, so the pixel window covers the
+        ' whole polygon. For example, with ulxmap 100 and xdim 10, X 125 gives column 2 and X 151
+        ' gives column 5.
         polygonULimage_coordX = Math.Floor((polygonUL.X - imghdr1.ulxmap) / imghdr1.xdim)
         ' Rows count downward from ulymap while map Y grows upward, so the difference is taken in
         ' reverse. The results are not clamped to the raster, and a zero xdim or ydim makes the
         ' Integer conversion overflow.
         polygonULimage_coordY = Math.Floor((imghdr1.ulymap - polygonUL.Y) / imghdr1.ydim)
-        polygonLRimage_coordX = Math.Ceiling((polygonLR.X - imghdr1.ulxmap) / imghdr1.xdim)
-        polygonLRimage_coordY = Math.Ceiling((imghdr1.ulymap - polygonLR.Y) / imghdr1.ydim)
+        polygonLRimage_coordX = Math.Floor((polygonLR.X - imghdr1.ulxmap) / imghdr1.xdim)
+        polygonLRimage_coordY = Math.Floor((imghdr1.ulymap - polygonLR.Y) / imghdr1.ydim)
 
     End Sub
 
