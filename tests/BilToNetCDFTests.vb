@@ -160,8 +160,8 @@ Public Class BilToNetCDFTests
 
     ''' <summary>
     ''' Main window, "Bil --> netCDF (many to 1)": two monthly grids in a list file written as
-    ''' frmListBuilder saves it (label,path) become time steps 0 and 1 of one file, January and
-    ''' February 1988 as days since 1800-1-1 (68665 and 68696).
+    ''' frmListBuilder saves it (label,path) become time steps 0 and 1 of one file from the chosen
+    ''' January 1988: January and February 1988 as days since 1800-1-1 (68665 and 68696).
     ''' </summary>
     <Fact>
     Public Sub ManyToOneMonthlyFromMainWindow()
@@ -176,6 +176,7 @@ Public Class BilToNetCDFTests
                             ElseIf f.Name = "frmNetCDFfromBil" Then
                                 Ctl(Of TextBox)(f, "txtListFile").Text = lst
                                 Ctl(Of TextBox)(f, "txtOutputFile").Text = nc
+                                Ctl(Of ComboBox)(f, "cmbMonthFrom").Text = "01" : Ctl(Of ComboBox)(f, "cmbYearFrom").Text = "1988"
                                 Ctl(Of Button)(f, "btnConvert").PerformClick()
                             Else
                                 msgs.Add(MsgText(f))
@@ -192,8 +193,8 @@ Public Class BilToNetCDFTests
     ''' <summary>
     ''' frmListBuilder opened from the many-to-1 form's Make List: four dekadal grids are added one by
     ''' one through the file dialog, the third moved up, the fourth removed, the list saved and loaded
-    ''' again; the dekadal conversion of that list gives dekads 1 to 3 of January 1988 (days 68665,
-    ''' 68675, 68685 since 1800-1-1), in the order of the list.
+    ''' again; the dekadal conversion of that list from the chosen dekad 1 of January 1988 gives
+    ''' dekads 1 to 3 (days 68665, 68675, 68685 since 1800-1-1), in the order of the list.
     ''' </summary>
     <Fact>
     Public Sub ListBuilderListConvertedDekadal()
@@ -211,6 +212,7 @@ Public Class BilToNetCDFTests
                                    Ctl(Of TextBox)(f, "txtListFile").Text = lst
                                    Ctl(Of TextBox)(f, "txtOutputFile").Text = nc
                                    Ctl(Of RadioButton)(f, "rbDekadal").Checked = True
+                                   Ctl(Of ComboBox)(f, "cmbDekadFrom").Text = "1" : Ctl(Of ComboBox)(f, "cmbMonthFrom").Text = "01" : Ctl(Of ComboBox)(f, "cmbYearFrom").Text = "1988"
                                    Ctl(Of Button)(f, "btnConvert").PerformClick()
                                Case "frmListBuilder"
                                    Dim lv = Ctl(Of ListView)(f, "ListView1")
@@ -236,6 +238,60 @@ Public Class BilToNetCDFTests
         AssertAxes(nc)
         Assert.Equal("mm/dekad", Att(nc, "precip", "units"))
         Assert.Equal("0000-00-10 00:00:00", Att(nc, "time", "delta_t"))
+    End Sub
+
+    ''' <summary>
+    ''' Many to 1 with the first date chosen on the form: three grids become the months from November
+    ''' 2003 or the dekads from dekad 3 of January 2003 (days since 1800-1-1), and time's actual_range
+    ''' runs from the first step to the last.
+    ''' </summary>
+    <Theory>
+    <InlineData(False, "1", "11", 74448, 74478, 74509)>
+    <InlineData(True, "3", "01", 74164, 74175, 74185)>
+    Public Sub ManyToOneTimeStartsAtChosenDate(ByVal dekadal As Boolean, ByVal dekad As String, ByVal month As String, ByVal t0 As Integer, ByVal t1 As Integer, ByVal t2 As Integer)
+        Dim lst = Path.Combine(dir, "grids.lst"), nc = Path.Combine(dir, "out.nc")
+        File.WriteAllLines(lst, {Grid(dir, "a", 1), Grid(dir, "b", 11), Grid(dir, "c", 21)})
+        RunNestedForms(Sub() Call New frmNetCDFfromBil().ShowDialog(),
+            Sub(f)
+                If f.Name = "frmNetCDFfromBil" Then
+                    Ctl(Of TextBox)(f, "txtListFile").Text = lst
+                    Ctl(Of TextBox)(f, "txtOutputFile").Text = nc
+                    Ctl(Of RadioButton)(f, "rbDekadal").Checked = dekadal
+                    Ctl(Of ComboBox)(f, "cmbDekadFrom").Text = dekad : Ctl(Of ComboBox)(f, "cmbMonthFrom").Text = month : Ctl(Of ComboBox)(f, "cmbYearFrom").Text = "2003"
+                    Ctl(Of Button)(f, "btnConvert").PerformClick()
+                End If
+            End Sub)
+        Assert.Equal(New Integer() {t0, t1, t2}, Values(Of Integer)(nc, "time"))
+        Assert.Equal(New Single() {t0, t2}, AttF(nc, "time", "actual_range"))
+    End Sub
+
+    ''' <summary>
+    ''' Make List on the many-to-1 form: closing frmListBuilder with Cancel leaves the List file field as
+    ''' it was; adding a grid, saving the list and closing with OK puts the saved list in the field.
+    ''' </summary>
+    <Fact>
+    Public Sub MakeListPutsSavedListInListField()
+        Dim lst = Path.Combine(dir, "made.lst"), typed As New Queue(Of String)({Grid(dir, "a", 1), lst})
+        Dim shown As New List(Of String), builds As Integer
+        RunNestedForms(Sub() Call New frmNetCDFfromBil().ShowDialog(),
+            Sub(f)
+                Select Case f.Name
+                    Case "frmNetCDFfromBil"
+                        Dim field = Ctl(Of TextBox)(f, "txtListFile")
+                        field.Text = "old.lst"
+                        Ctl(Of Button)(f, "btnMakeList").PerformClick() : shown.Add(field.Text)
+                        Ctl(Of Button)(f, "btnMakeList").PerformClick() : shown.Add(field.Text)
+                    Case "frmListBuilder"
+                        builds += 1
+                        If builds = 1 Then Ctl(Of Button)(f, "btnCancel").PerformClick() : Exit Sub
+                        Ctl(Of Button)(f, "btnbrowseRaster").PerformClick()
+                        Ctl(Of Button)(f, "cmdSaveImageListFile").PerformClick()
+                        Ctl(Of Button)(f, "btnOK").PerformClick()
+                    Case ""
+                        ChooseInFileDialog(f, typed.Dequeue())
+                End Select
+            End Sub)
+        Assert.Equal({"old.lst", lst}, shown)
     End Sub
 
     ' ---- many to many ----

@@ -26,6 +26,10 @@ Partial Class frmNetCDFfromBil
         Me.txtOutputFile = New System.Windows.Forms.TextBox
         Me.rbMonthly = New System.Windows.Forms.RadioButton
         Me.rbDekadal = New System.Windows.Forms.RadioButton
+        Me.lblFrom = New System.Windows.Forms.Label
+        Me.cmbDekadFrom = New System.Windows.Forms.ComboBox
+        Me.cmbMonthFrom = New System.Windows.Forms.ComboBox
+        Me.cmbYearFrom = New System.Windows.Forms.ComboBox
         Me.btnConvert = New System.Windows.Forms.Button
         Me.btnClose = New System.Windows.Forms.Button
         Me.SuspendLayout()
@@ -85,9 +89,39 @@ Partial Class frmNetCDFfromBil
         Me.rbDekadal.TabIndex = 6
         Me.rbDekadal.Text = "Dekadal"
         '
+        'lblFrom
+        '
+        Me.lblFrom.Location = New System.Drawing.Point(12, 105)
+        Me.lblFrom.Name = "lblFrom"
+        Me.lblFrom.Size = New System.Drawing.Size(90, 20)
+        Me.lblFrom.Text = "From (D M Y)"
+        '
+        'cmbDekadFrom
+        '
+        Me.cmbDekadFrom.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
+        Me.cmbDekadFrom.Items.AddRange(New Object() {"1", "2", "3"})
+        Me.cmbDekadFrom.Location = New System.Drawing.Point(110, 102)
+        Me.cmbDekadFrom.Name = "cmbDekadFrom"
+        Me.cmbDekadFrom.Size = New System.Drawing.Size(48, 21)
+        '
+        'cmbMonthFrom
+        '
+        Me.cmbMonthFrom.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
+        Me.cmbMonthFrom.Items.AddRange(New Object() {"01", "02", "03", "04", "05", "06", "07", "08", "09", "10", "11", "12"})
+        Me.cmbMonthFrom.Location = New System.Drawing.Point(164, 102)
+        Me.cmbMonthFrom.Name = "cmbMonthFrom"
+        Me.cmbMonthFrom.Size = New System.Drawing.Size(48, 21)
+        '
+        'cmbYearFrom
+        '
+        Me.cmbYearFrom.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
+        Me.cmbYearFrom.Location = New System.Drawing.Point(218, 102)
+        Me.cmbYearFrom.Name = "cmbYearFrom"
+        Me.cmbYearFrom.Size = New System.Drawing.Size(68, 21)
+        '
         'btnConvert
         '
-        Me.btnConvert.Location = New System.Drawing.Point(334, 100)
+        Me.btnConvert.Location = New System.Drawing.Point(334, 130)
         Me.btnConvert.Name = "btnConvert"
         Me.btnConvert.Size = New System.Drawing.Size(85, 26)
         Me.btnConvert.TabIndex = 7
@@ -95,7 +129,7 @@ Partial Class frmNetCDFfromBil
         '
         'btnClose
         '
-        Me.btnClose.Location = New System.Drawing.Point(425, 100)
+        Me.btnClose.Location = New System.Drawing.Point(425, 130)
         Me.btnClose.Name = "btnClose"
         Me.btnClose.Size = New System.Drawing.Size(85, 26)
         Me.btnClose.TabIndex = 8
@@ -105,7 +139,7 @@ Partial Class frmNetCDFfromBil
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.ClientSize = New System.Drawing.Size(524, 138)
+        Me.ClientSize = New System.Drawing.Size(524, 168)
         Me.Controls.Add(Me.lblListFile)
         Me.Controls.Add(Me.txtListFile)
         Me.Controls.Add(Me.btnMakeList)
@@ -113,6 +147,10 @@ Partial Class frmNetCDFfromBil
         Me.Controls.Add(Me.txtOutputFile)
         Me.Controls.Add(Me.rbMonthly)
         Me.Controls.Add(Me.rbDekadal)
+        Me.Controls.Add(Me.lblFrom)
+        Me.Controls.Add(Me.cmbDekadFrom)
+        Me.Controls.Add(Me.cmbMonthFrom)
+        Me.Controls.Add(Me.cmbYearFrom)
         Me.Controls.Add(Me.btnConvert)
         Me.Controls.Add(Me.btnClose)
         Me.Name = "frmNetCDFfromBil"
@@ -128,6 +166,10 @@ Partial Class frmNetCDFfromBil
     Friend WithEvents txtOutputFile As System.Windows.Forms.TextBox
     Friend WithEvents rbMonthly As System.Windows.Forms.RadioButton
     Friend WithEvents rbDekadal As System.Windows.Forms.RadioButton
+    Friend WithEvents lblFrom As System.Windows.Forms.Label
+    Friend WithEvents cmbDekadFrom As System.Windows.Forms.ComboBox
+    Friend WithEvents cmbMonthFrom As System.Windows.Forms.ComboBox
+    Friend WithEvents cmbYearFrom As System.Windows.Forms.ComboBox
     Friend WithEvents btnConvert As System.Windows.Forms.Button
     Friend WithEvents btnClose As System.Windows.Forms.Button
 End Class

@@ -4,6 +4,13 @@
 ''' </summary>
 Public Class frmNetCDFfromBil
 
+    Private Sub frmNetCDFfromBil_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        ' The first-date years, as in frmNetCDFfromBil_ManyNetCDF: this year back 100 years, newest first.
+        For i As Integer = 0 To 100
+            cmbYearFrom.Items.Add(CStr(Now.Year - i))
+        Next
+    End Sub
+
     Private Sub btnConvert_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConvert.Click
         If rbDekadal.Checked Then
             btnMakeNetCDF_ForDekads()
@@ -329,27 +336,18 @@ Public Class frmNetCDFfromBil
         refdate.Month = 1
         refdate.Year = 1800
         'USE FOLLOWING CODE TO DETERMINE MIN AND MAX DATES AMONG RESPECTVIE RASTERS WHENEVER DOING MULTIPLE YEARS
-        mindate.Day = 1
-
-        mindate.Month = 1
-        mindate.Year = 1988
-        maxdate.Day = 21
-        maxdate.Month = 12
-        maxdate.Year = 1989
-        ' actual_range for time comes from the fixed mindate and maxdate, not from the listed
-        ' rasters.
+        ' Time step 0 is the first dekad of sdekDate, the date chosen on the form. Each later raster
+        ' is one dekad further on, so edekDate is the dekad of the last raster.
+        sdekDate = DateFunctions.MakeDekDate(cmbDekadFrom.Text, cmbMonthFrom.Text, cmbYearFrom.Text)
+        edekDate = DateFunctions.AddDekads(sdekDate, onelap - 1)
+        DateFunctions.GetDekadStartAndEndDays(sdekDate, mindate, stop_t)
+        DateFunctions.GetDekadStartAndEndDays(edekDate, maxdate, stop_t)
+        ' actual_range for time runs from the first day of the first dekad to that of the last.
         data_start = DateFunctions.Subtract2Days(mindate, refdate)
         data_end = DateFunctions.Subtract2Days(maxdate, refdate)
 
         'determine start day since from ref date
 
-        sdekDate.Dekad = 1
-        ' Time step 0 is the first dekad of sdekDate. Each later raster is one dekad further on.
-        sdekDate.Month = 1
-        sdekDate.Year = 1988 'Now Ready to make decision on the data
-        edekDate.Dekad = 3
-        edekDate.Month = 12
-        edekDate.Year = 1989
         DateFunctions.GetDekadStartAndEndDays(sdekDate, start_t, stop_t)
 
 
@@ -849,23 +847,17 @@ Public Class frmNetCDFfromBil
         refdate.Month = 1
         refdate.Year = 1800
         'USE FOLLOWING CODE TO DETERMINE MIN AND MAX DATES AMONG RESPECTVIE RASTERS WHENEVER DOING MULTIPLE YEARS
-        mindate.Day = 1
-
-        mindate.Month = 1
-        mindate.Year = 1988
-        maxdate.Day = 21
-        maxdate.Month = 12
-        maxdate.Year = 1989
+        ' Time step 0 is the first month of sdekDate, the date chosen on the form; edekDate is the
+        ' month of the last raster.
+        sdekDate = DateFunctions.MakeMonthDate(cmbMonthFrom.Text, cmbYearFrom.Text)
+        edekDate = DateFunctions.AddMonths(sdekDate, onelap - 1)
+        mindate = DateFunctions.MakeDayDate(1, sdekDate.Month, sdekDate.Year)
+        maxdate = DateFunctions.MakeDayDate(1, edekDate.Month, edekDate.Year)
         data_start = DateFunctions.Subtract2Days(mindate, refdate)
         data_end = DateFunctions.Subtract2Days(maxdate, refdate)
 
         'determine start day since from ref date
 
-        sdekDate.Month = 1
-        ' Time step 0 is the first month of sdekDate.
-        sdekDate.Year = 1988 'Now Ready to make decision on the data
-        edekDate.Month = 12
-        edekDate.Year = 1989
         startdate.Day = 1
         startdate.Month = sdekDate.Month
         startdate.Year = sdekDate.Year
@@ -1072,6 +1064,9 @@ Public Class frmNetCDFfromBil
     End Function
     Private Sub btnMakeList_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnMakeList.Click
         Dim newf As New frmListBuilder
-        newf.ShowDialog()
+        newf.MustSaveFile = True
+        If newf.ShowDialog() = Windows.Forms.DialogResult.OK Then
+            txtListFile.Text = newf.filename
+        End If
     End Sub
 End Class
