@@ -76,6 +76,19 @@ Public Class GISFunctionsAccessTests
         Assert.Equal(36, Cells("rain.bil").Length)
     End Sub
 
+    ' The fuzz distance added to every station distance is one cell diagonal at the grid's centre.
+    ' With 2 degree pixels the 6 x 6 grid from (-3, 65) has its centre at (3, 59), a 248.6 km
+    ' diagonal; taking ncols / 2 and nrows / 2 as degrees gives (0, 62) and 244.2 km, and cells 0
+    ' and 7 then come out as 10078 and 7873.
+    <Fact>
+    Public Sub InterpolateAndWriteTakesFuzzDistanceAtGridCentre()
+        Dim acc As New GISFunctionsAccess
+        acc.InterpolateAndWrite(Stations("A,1,61,0", "B,3,59,30000"), ",", 1, 10, 5000, 5000, -9999, 1, 2, -9999, -9999, "", False,
+                                P("f.bil"), cv, "idw_o", False, 2)
+        Dim c = Cells("f.bil")
+        Assert.Equal(New Short() {10106, 7929}, {c(0), c(7)})
+    End Sub
+
     ' Ordinary kriging with no nugget is exact at the stations (variance 0 there), and the centre
     ' cell, equally far from both, takes their mean.
     <Fact>
@@ -131,6 +144,30 @@ Public Class GISFunctionsAccessTests
         acc.CointerpolateAndWrite(Stations("A,10.25,2.75,100", "B,12.75,0.25,210"), ",", 1, 10, 5000, 5000, -9999, 5, 0, 2, -9999, -9999, bg,
                                   P("r.bil"), "ratio", "idw_o", False, sg, P("all.txt"), False, cv, scv, -9999, -9999, -9999, -9999, "", 0.5)
         Assert.Equal("ncols 6 nrows 6 ulxmap 10 ulymap 3", Hdr("r.hdr"))
+        Dim c = Cells("r.bil")
+        Assert.Equal(New Short() {100, 200}, {c(0), c(35)})
+    End Sub
+
+    ' "regression" with three stations gets through the station estimates to the station
+    ' shapefile. A folder named lsq.shp stops that write before its .dbf, whose OLE DB (Jet) objects
+    ' Mono lacks: left behind, they crash the test process when finalized.
+    <Fact>
+    Public Sub CointerpolateAndWriteByRegressionReachesStationShapefile()
+        Directory.CreateDirectory(P("lsq.shp"))
+        Dim acc As New GISFunctionsAccess
+        Dim ex = Record.Exception(Sub() acc.CointerpolateAndWrite(Stations("A,10.5,2.5,50", "B,12.5,0.5,200", "C,11.5,1.5,80"), ",", 1, 10, 5000, 5000, -9999, 5, 0, 2,
+                                      -9999, -9999, Flat("bg.bil", 100), P("lsq.bil"), "regression", "idw_o", False, sg, P("all.txt"), False, cv, scv, -9999, -9999, -9999, -9999))
+        Assert.Contains("lsq.shp", ex.Message)
+    End Sub
+
+    ' A .flt background (32-bit float, ESRI header) resamples like the 16-bit one above.
+    <Fact>
+    Public Sub CointerpolateAndWriteResamplesFloatBackground()
+        File.WriteAllLines(P("bg.hdr"), {"ncols 3", "nrows 3", "xllcorner 10", "yllcorner 1", "cellsize 1", "nodata_value -9999", "byteorder LSBFIRST"})
+        File.WriteAllBytes(P("bg.flt"), Enumerable.Repeat(BitConverter.GetBytes(100.0F), 9).SelectMany(Function(b) b).ToArray())
+        Dim acc As New GISFunctionsAccess
+        acc.CointerpolateAndWrite(Stations("A,10.25,2.75,100", "B,12.75,0.25,210"), ",", 1, 10, 5000, 5000, -9999, 5, 0, 2, -9999, -9999, P("bg.flt"),
+                                  P("r.bil"), "ratio", "idw_o", False, sg, P("all.txt"), False, cv, scv, -9999, -9999, -9999, -9999, "", 0.5)
         Dim c = Cells("r.bil")
         Assert.Equal(New Short() {100, 200}, {c(0), c(35)})
     End Sub

@@ -101,8 +101,8 @@ Partial Public Class Interpolate
 
         Console.Write("Interpolating: ")
 
-        Dim MidX As Double = ahdr.ulxmap + ahdr.ncols / 2
-        Dim MidY As Double = ahdr.ulymap - ahdr.nrows / 2
+        Dim MidX As Double = ahdr.ulxmap + ahdr.ncols * ahdr.xdim / 2
+        Dim MidY As Double = ahdr.ulymap - ahdr.nrows * ahdr.ydim / 2
         Dim x0 As Double = MidX
         Dim y0 As Double = MidY
         Dim x1 As Double = x0 + ahdr.xdim
@@ -181,8 +181,8 @@ Partial Public Class Interpolate
         Console.Write("Interpolating: ")
         ReDim interpolatedarray(ahdr.nrows * ahdr.ncols - 1)
 
-        Dim MidX As Double = ahdr.ulxmap + ahdr.ncols / 2
-        Dim MidY As Double = ahdr.ulymap - ahdr.nrows / 2
+        Dim MidX As Double = ahdr.ulxmap + ahdr.ncols * ahdr.xdim / 2
+        Dim MidY As Double = ahdr.ulymap - ahdr.nrows * ahdr.ydim / 2
         Dim x0 As Double = MidX
         Dim y0 As Double = MidY
         Dim x1 As Double = x0 + ahdr.xdim
@@ -435,8 +435,8 @@ Partial Public Class Interpolate
         ReDim interpolatedarray(ahdr.nrows * ahdr.ncols - 1)
         ReDim ErrorArrayx100(ahdr.nrows * ahdr.ncols - 1)
 
-        Dim MidX As Double = ahdr.ulxmap + ahdr.ncols / 2
-        Dim MidY As Double = ahdr.ulymap - ahdr.nrows / 2
+        Dim MidX As Double = ahdr.ulxmap + ahdr.ncols * ahdr.xdim / 2
+        Dim MidY As Double = ahdr.ulymap - ahdr.nrows * ahdr.ydim / 2
         Dim x0 As Double = MidX
         Dim y0 As Double = MidY
         Dim x1 As Double = x0 + ahdr.xdim
@@ -657,7 +657,7 @@ Partial Public Class Interpolate
                                                   pow_weight, minpermissiblevalue, maxpermissiblevalue, maxeffectivedist, minCrossValDist)
 
         ' arrays for writing crossvalidations values to shapefile
-        Interpolate_AtStation_IDW(GoodGrid_StationValues, GoodGridStnsxyz, ahdr, numstns, alleffectiveweights, minstns, maxstns, maxdist, CSng(1.0), CSng(pow_weight), missingvalue_from, missingvalue_to)
+        Interpolate_AtStation_IDW(GoodGrid_StationValues, GoodGridOnlyxyz, ahdr, CInt(numStationsForBackground), alleffectiveweights, minstns, maxstns, maxdist, CSng(1.0), CSng(pow_weight), missingvalue_from, missingvalue_to)
         ' crossvalstatsarray holds x, y and station value per station for xyz_to_mapset. The text
         ' table has one row per field in stncrossvalstatsfields order, and its third row is
         ' crossvalarray(1, station).

@@ -28,8 +28,8 @@ Partial Public Class Interpolate
         End If
         ' The background file's own header is always read so that the array type follows the
         ' file's bit depth even when ahdr has been resized by the caller.
-        bkghdr = MapIO.ReadBil_HeaderFile(bkgrdfile)
-        If bkghdr.nbits = 8 Or ahdr.nbits = 16 Then
+        bkghdr = MapIO.ReadBilOrFloat_Headerfile(bkgrdfile)
+        If bkghdr.nbits = 8 Or bkghdr.nbits = 16 Then
             MapIO.ReadClipResampleAnyBilImageTo1DArray(bkgrdfile, ahdr, bkgshortarray, -9999999, -9999999, -9999)
             If IsNothing(bkgshortarray) Then
                 ErrorMessage = "There was an error. Probably the backgroundfile " & bkgrdfile & " is outside the spatial limits specified for this interpolation. The interpolation cannot proceed" + Chr(13) + Chr(10)
