@@ -89,6 +89,26 @@ Public Class MapIOTests
         End If
     End Sub
 
+    ' A 4 x 2 grid of 1 to 8, in 16 and 32 bits, little- and big-endian.
+    <Theory>
+    <InlineData(16, "I")>
+    <InlineData(16, "M")>
+    <InlineData(32, "I")>
+    <InlineData(32, "M")>
+    Public Sub RowColumnReadIsIndexedRowThenColumn(ByVal nbits As Integer, ByVal order As String)
+        Dim data As New List(Of Byte)
+        For v As Integer = 1 To 8
+            Dim b As Byte() = If(nbits = 16, BitConverter.GetBytes(CShort(v)), BitConverter.GetBytes(v))
+            If order = "M" Then Array.Reverse(b)
+            data.AddRange(b)
+        Next
+        Dim f As String = WriteGrid(NewTempDir(), "rc.bil", data.ToArray(), "byteorder " & order, "nbits " & nbits, "ncols 4", "nrows 2", "xdim 1", "ydim 1")
+        Dim s As Short(,), i As Integer(,), g As Array
+        If nbits = 16 Then MapIO.ReadBilImageTo2DArrayRC(f, s) : g = s Else MapIO.ReadBilImageTo2DArrayRC(f, i) : g = i
+        Assert.Equal(New Integer() {1, 3}, New Integer() {g.GetUpperBound(0), g.GetUpperBound(1)})
+        Assert.Equal(New String() {"1,2,3,4", "5,6,7,8"}, {0, 1}.Select(Function(r) String.Join(",", {0, 1, 2, 3}.Select(Function(c) g.GetValue(r, c)))))
+    End Sub
+
     <Theory>
     <InlineData(0.0F, 200.0F, 8)>
     <InlineData(-1.0F, 100.0F, 16)>
@@ -156,6 +176,14 @@ Public Class MapIOTests
         Dim h = MapIO.ReadENVI2BILheader(eh)
         Assert.Equal(New Object() {bilOrder, "bsq", nbits, 2, 1, 1, 10.0, 50.0, 0.5F, 0.25F, -9999},
                      New Object() {h.byteorder, h.layout, h.nbits, h.ncols, h.nrows, h.nbands, h.ulxmap, h.ulymap, h.xdim, h.ydim, h.missingvalue})
+    End Sub
+
+    <Fact>
+    Public Sub HeaderThatIsNotEnviIsClosedAndCanBeReadAgain()
+        Dim f As String = Path.Combine(NewTempDir(), "scene.img")
+        File.WriteAllLines(Path.ChangeExtension(f, ".hdr"), {"ncols 2", "nrows 1"})
+        Assert.Equal(0, MapIO.ReadENVIheader(f).Samples)
+        Assert.Equal(0, MapIO.ReadENVIheader(f).Samples)
     End Sub
 
     <Theory>
@@ -237,6 +265,47 @@ Public Class MapIOTests
         Assert.Throws(Of FileNotFoundException)(Sub() MapIO.ReadShapefile(r, shp))
         Assert.Equal(New Object() {m.MapFeaturesType, m.NumFeatures, m.MapUL, m.MapLR},
                      New Object() {r.MapFeaturesType, r.NumFeatures, r.MapUL, r.MapLR})
+        Assert.Equal(m.FeatureVertices, r.FeatureVertices)
+        Assert.Equal(m.featureIndex, r.featureIndex)
+        Assert.Equal(m.featureNumberOfVertices, r.featureNumberOfVertices)
+        Assert.Equal(m.FeatureUL, r.FeatureUL)
+        Assert.Equal(m.FeatureLR, r.FeatureLR)
+    End Sub
+
+    ' Offset and content length of records 1 and 2 in the .shx, in words. The content leaves out
+    ' the 8-byte record header: 20 bytes for a point, 44 + 4 per part + 16 per vertex otherwise.
+    <Theory>
+    <InlineData("points", New Integer() {50, 10, 64, 10})>
+    <InlineData("polygons", New Integer() {50, 56, 110, 48})>
+    Public Sub ShapefileRecordsAreNumberedFromOneAndGiveTheLengthOfTheirContent(ByVal kind As String, ByVal index As Integer())
+        Dim dir As String = NewTempDir()
+        File.WriteAllText(Path.Combine(dir, "in.bna"), BnaText(kind))
+        Dim m As gisTypes.VectorMapSet
+        MapIO.ReadVectorFile(m, Path.Combine(dir, "in.bna"))
+        m.MapDataTable = Nothing
+        Assert.Throws(Of ArgumentNullException)(Sub() MapIO.WriteShapefile(m, Path.Combine(dir, "out.shp")))
+        Dim shp As Byte() = File.ReadAllBytes(Path.Combine(dir, "out.shp")), shx As Byte() = File.ReadAllBytes(Path.Combine(dir, "out.shx"))
+        Dim Big = Function(b As Byte(), at As Integer) System.Net.IPAddress.NetworkToHostOrder(BitConverter.ToInt32(b, at))
+        Assert.Equal(index, {Big(shx, 100), Big(shx, 104), Big(shx, 108), Big(shx, 112)})
+        Assert.Equal({1, index(1), 2, index(3)}, {Big(shp, index(0) * 2), Big(shp, index(0) * 2 + 4), Big(shp, index(2) * 2), Big(shp, index(2) * 2 + 4)})
+        Assert.Equal(shp.Length, 2 * (index(2) + 4 + index(3)))
+    End Sub
+
+    <Theory>
+    <InlineData(gisTypes.ShapeType.Point)>
+    <InlineData(gisTypes.ShapeType.PointM)>
+    Public Sub PointShapefileIsReadIntoTheMapSetByReadShapefile3(ByVal type As gisTypes.ShapeType)
+        Dim dir As String = NewTempDir()
+        File.WriteAllText(Path.Combine(dir, "in.bna"), BnaText("points"))
+        Dim m As gisTypes.VectorMapSet
+        MapIO.ReadVectorFile(m, Path.Combine(dir, "in.bna"))
+        m.MapFeaturesType = type
+        m.M_values = {0, 5, 6}
+        m.MapDataTable = Nothing
+        Assert.Throws(Of ArgumentNullException)(Sub() MapIO.WriteShapefile(m, Path.Combine(dir, "pts.shp")))
+        Dim r As gisTypes.VectorMapSet
+        MapIO.ReadShapefile3(r, Path.Combine(dir, "pts.shp"))
+        Assert.Equal(New Object() {type, 2, 2L, m.MapUL, m.MapLR}, New Object() {r.MapFeaturesType, r.NumFeatures, r.TotalNumVertices, r.MapUL, r.MapLR})
         Assert.Equal(m.FeatureVertices, r.FeatureVertices)
         Assert.Equal(m.featureIndex, r.featureIndex)
         Assert.Equal(m.featureNumberOfVertices, r.featureNumberOfVertices)

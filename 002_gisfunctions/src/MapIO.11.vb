@@ -277,6 +277,20 @@ Partial Public Class MapIO
                     FileGet(iShapefile, pointRead.Y, IndexRecord(f).Offset * 2 + 8 + 1 + 12)
                     pointArrayRead(f) = pointRead
                 Next f
+                ReDim aMapset.FeatureVertices(2, aMapset.NumFeatures)
+                aMapset.TotalNumVertices = aMapset.NumFeatures
+                ' One vertex per feature, so feature f is column f of FeatureVertices.
+                For f = 1 To aMapset.NumFeatures
+                    aMapset.featureNumberOfVertices(f) = 1
+                    aMapset.FeatureUL(f).X = pointArrayRead(f).X
+                    aMapset.FeatureUL(f).Y = pointArrayRead(f).Y
+                    aMapset.FeatureLR(f) = aMapset.FeatureUL(f)
+                    aMapset.featureIndex(f) = f
+                    aMapset.Featurenames(1, f) = f
+                    aMapset.Featurenames(2, f) = f
+                    aMapset.FeatureVertices(1, f) = pointArrayRead(f).X
+                    aMapset.FeatureVertices(2, f) = pointArrayRead(f).Y
+                Next f
             Case gisTypes.ShapeType.MultiPoint
                 aMapset.MapFeaturesType = gisTypes.ShapeType.MultiPoint
                 inumverticesTotal = 0
@@ -395,6 +409,19 @@ Partial Public Class MapIO
                     ' shape type.
                     FileGet(iShapefile, pointMRead.M, IndexRecord(f).Offset * 2 + 8 + 1 + 20)
                     pointMArrayRead(f) = pointMRead
+                Next f
+                ReDim aMapset.FeatureVertices(2, aMapset.NumFeatures)
+                aMapset.TotalNumVertices = aMapset.NumFeatures
+                For f = 1 To aMapset.NumFeatures
+                    aMapset.featureNumberOfVertices(f) = 1
+                    aMapset.FeatureUL(f).X = pointMArrayRead(f).X
+                    aMapset.FeatureUL(f).Y = pointMArrayRead(f).Y
+                    aMapset.FeatureLR(f) = aMapset.FeatureUL(f)
+                    aMapset.featureIndex(f) = f
+                    aMapset.Featurenames(1, f) = f
+                    aMapset.Featurenames(2, f) = f
+                    aMapset.FeatureVertices(1, f) = pointMArrayRead(f).X
+                    aMapset.FeatureVertices(2, f) = pointMArrayRead(f).Y
                 Next f
             Case gisTypes.ShapeType.MultiPointM
                 aMapset.MapFeaturesType = gisTypes.ShapeType.MultiPointM

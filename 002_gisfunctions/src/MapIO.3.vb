@@ -613,7 +613,7 @@ Partial Public Class MapIO
         ' reads a 16 bit image to an Short array
         Dim TempBillFileHeader As BilHeader
         TempBillFileHeader = ReadBil_HeaderFile(afilename)
-        ReDim aDataArray(TempBillFileHeader.nrows - 1, TempBillFileHeader.ncols - 1)
+        ReDim aDataArray(TempBillFileHeader.ncols - 1, TempBillFileHeader.nrows - 1)
         ReadDataFileTo2dArray(afilename, aDataArray)
         If TempBillFileHeader.byteorder = "M" Or TempBillFileHeader.byteorder = "m" Then
             ''Reading big-endian Integers, so it must be swapped for use in VB.
@@ -633,6 +633,14 @@ Partial Public Class MapIO
                 Next
             Next
         End If
+        ' Read as (column, row) like the overloads above, then copied to (row, column).
+        Dim CRarray(,) As Short = aDataArray
+        ReDim aDataArray(TempBillFileHeader.nrows - 1, TempBillFileHeader.ncols - 1)
+        For celly As Integer = 0 To TempBillFileHeader.nrows - 1
+            For cellx As Integer = 0 To TempBillFileHeader.ncols - 1
+                aDataArray(celly, cellx) = CRarray(cellx, celly)
+            Next
+        Next
     End Function
 
     ' read integer image to integer array
@@ -641,7 +649,7 @@ Partial Public Class MapIO
         ' reads a 32 bit image to an integer array
         Dim TempBillFileHeader As BilHeader
         TempBillFileHeader = ReadBil_HeaderFile(afilename)
-        ReDim aDataArray(TempBillFileHeader.nrows - 1, TempBillFileHeader.ncols - 1)
+        ReDim aDataArray(TempBillFileHeader.ncols - 1, TempBillFileHeader.nrows - 1)
         ReadDataFileTo2dArray(afilename, aDataArray)
         If TempBillFileHeader.byteorder = "M" Or TempBillFileHeader.byteorder = "m" Then
             ''Reading big-endian Integers, so it must be swapped for use in VB.
@@ -652,15 +660,20 @@ Partial Public Class MapIO
             For celly = 0 To TempBillFileHeader.nrows - 1
                 For cellx = 0 To TempBillFileHeader.ncols - 1
                     bytehold = System.BitConverter.GetBytes(aDataArray(cellx, celly))
-                    tempVal1 = bytehold(0)
-                    tempVal2 = bytehold(1)
-                    bytehold(0) = tempVal2
-                    bytehold(1) = tempVal1
-                    aDataArray(cellx, celly) = System.BitConverter.ToInt16(bytehold _
+                    Array.Reverse(bytehold)
+                    aDataArray(cellx, celly) = System.BitConverter.ToInt32(bytehold _
                       , 0)
                 Next
             Next
         End If
+        ' Read as (column, row) like the overloads above, then copied to (row, column).
+        Dim CRarray(,) As Integer = aDataArray
+        ReDim aDataArray(TempBillFileHeader.nrows - 1, TempBillFileHeader.ncols - 1)
+        For celly As Integer = 0 To TempBillFileHeader.nrows - 1
+            For cellx As Integer = 0 To TempBillFileHeader.ncols - 1
+                aDataArray(celly, cellx) = CRarray(cellx, celly)
+            Next
+        Next
     End Function
 
     ' read long image

@@ -151,6 +151,7 @@ Partial Public Class MapIO
         ' Indexed 1 to NumFeatures like the other per-feature arrays; element 0 stays unused.
         ' Values are in 16-bit words. The offset loop below adds each value directly to reach the
         ' next record, so a value must count the whole record, including its 8-byte record header.
+        ' The record headers and the .shx give the content alone, 4 words less.
         Dim ContentLength(aMapset.NumFeatures) As Integer
         Dim NumMax As Integer
         Dim IMainByteArrayTotalSize As Integer
@@ -363,10 +364,10 @@ Partial Public Class MapIO
             ' Entry i sits at byte 100 + (i - 1) * 8; for example, feature 3 occupies bytes 116 to
             ' 123.
             PutVarInByteArray(MainDataRecordsI(IndexMain).Offset, 100 + (IndexMain - 1) * 8, IByteArray)
-            MainDataRecords(IndexMain).ContentLength = ContentLength(IndexMain)
-            MainDataRecordsI(IndexMain).ContentLength = MapFunctions.ReverseEndian(ContentLength(IndexMain))
+            MainDataRecords(IndexMain).ContentLength = ContentLength(IndexMain) - 4
+            MainDataRecordsI(IndexMain).ContentLength = MapFunctions.ReverseEndian(MainDataRecords(IndexMain).ContentLength)
             PutVarInByteArray(MainDataRecordsI(IndexMain).ContentLength, 100 + (IndexMain - 1) * 8 + 4, IByteArray)
-            OffsetC = OffsetC + MainDataRecords(IndexMain).ContentLength
+            OffsetC = OffsetC + ContentLength(IndexMain)
         Next IndexMain
         ' Dispatches on the numeric shape type codes listed in the table above. Offset * 2
         ' converts a record's word offset into its byte position in ByteArray.
@@ -495,7 +496,7 @@ Partial Public Class MapIO
 
             Case 1
                 For IndexMain = 1 To aMapset.NumFeatures
-                    PutVarInByteArray(MainDataRecordsI(IndexMain).Offset, _
+                    PutVarInByteArray(MapFunctions.ReverseEndian(IndexMain), _
                                       MainDataRecords(IndexMain).Offset * 2, _
                                       ByteArray)
                     PutVarInByteArray(MainDataRecordsI(IndexMain).ContentLength, _
@@ -516,7 +517,7 @@ Partial Public Class MapIO
                 Next IndexMain
             Case 21
                 For IndexMain = 1 To aMapset.NumFeatures
-                    PutVarInByteArray(MainDataRecordsI(IndexMain).Offset, _
+                    PutVarInByteArray(MapFunctions.ReverseEndian(IndexMain), _
                                       MainDataRecords(IndexMain).Offset * 2, _
                                       ByteArray)
                     PutVarInByteArray(MainDataRecordsI(IndexMain).ContentLength, _

@@ -676,6 +676,8 @@ Partial Public Class MapIO
                 End If
 
             Next
+        Else
+            sr.Close()
         End If
         ' When the first line is not envi, every field keeps its default.
         Return hdr
