@@ -261,6 +261,49 @@ data: time = 0, 30 ; lat = 1, 0 ; lon = 30, 32 ; rain = 1, 2, 3, 4, 5, 32767, -3
         Assert.Equal(New Short() {5, -9999, -3, 200}, Shorts(Path.Combine(outdir, "rain2001010206.bil")))
     End Sub
 
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub OneToManyConvertsATypedFileNameAsABrowsedOne(browseFirst As Boolean)
+        Dim browsed = MakeNc("a.nc", FloatCdl)
+        Dim typed = MakeNc("b.nc", FloatCdl.Replace("2001-01-01", "1990-01-01").Replace("21.5", "7"))
+        Dim outdir = Directory.CreateDirectory(Path.Combine(dir, "out")).FullName
+        Dim shown As List(Of String) = Nothing
+        FromMainWindow("btnnetcdf2bil",
+            Sub(f)
+                If browseFirst Then Browse(f, "btnBowseNetCDF", browsed)
+                Ctl(f, "txtNetCDF").Text = typed
+                Ctl(f, "cmbTimeType").SelectedItem = "Month"
+                Click(f, "btnUpdateTimeList")
+                Assert.Equal({"01/1990", "02/1990", "03/1990"}, Items(Ctl(f, "lstDates").Items))
+                Ctl(f, "txtOutputFolder").Text = outdir
+                Ctl(f, "txtMissing").Text = "-9999"
+                shown = Click(f, "btnOK")
+            End Sub)
+        Assert.Equal({"NetCDF data successfully exported to bils!"}, shown)
+        Assert.Equal({"tmp199001.bil", "tmp199001.hdr", "tmp199002.bil", "tmp199002.hdr", "tmp199003.bil", "tmp199003.hdr"}, FileNames(outdir))
+        Assert.Equal(New Single() {7, 22, 23, 24, 25, 26}, Singles(Path.Combine(outdir, "tmp199003.bil")))
+    End Sub
+
+    <Fact>
+    Public Sub OneToManyHourOutputAddsDaysSinceValuesAsDays()
+        Dim nc = MakeNc("a.nc", FloatCdl)
+        Dim outdir = Directory.CreateDirectory(Path.Combine(dir, "out")).FullName
+        FromMainWindow("btnnetcdf2bil",
+            Sub(f)
+                Browse(f, "btnBowseNetCDF", nc)
+                Ctl(f, "cmbTimeType").SelectedItem = "Hour"
+                Click(f, "btnUpdateTimeList")
+                ' days 0, 31, 59 since 2001-01-01
+                Assert.Equal({"2001/01/01:00", "2001/02/01:00", "2001/03/01:00"}, Items(Ctl(f, "lstDates").Items))
+                Ctl(f, "txtOutputFolder").Text = outdir
+                Ctl(f, "txtMissing").Text = "-9999"
+                Click(f, "btnOK")
+            End Sub)
+        Assert.Equal({"tmp2001010100.bil", "tmp2001010100.hdr", "tmp2001020100.bil", "tmp2001020100.hdr", "tmp2001030100.bil", "tmp2001030100.hdr"}, FileNames(outdir))
+        Assert.Equal(New Single() {11, 12, 13, 14, 15, -9999}, Singles(Path.Combine(outdir, "tmp2001020100.bil")))
+    End Sub
+
     ' ---- the error paths the forms check ----
 
     <Fact>

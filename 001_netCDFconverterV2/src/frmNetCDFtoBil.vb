@@ -66,8 +66,8 @@ Public Class frmNetCDFtoBil
     Dim DataTimeUnit As TimeUnitType
 
     ''' <summary>
-    ''' Only the Browse button sets this. Typing a path into txtNetCDF leaves the list from the last
-    ''' browse in place.
+    ''' Set by the Browse button, or to the one file when an existing file's path is typed into
+    ''' txtNetCDF.
     ''' </summary>
     Dim NetCDFfilesForConversion() As String
     Public StartDateTime As DateHrMinSec
@@ -789,6 +789,14 @@ ErrOut:
                                 ReDim ssthourdates(timevar.GetUpperBound(0))
 
                                 For i As Integer = 0 To timevar.GetUpperBound(0)
+                                    If DataTimeUnit = TimeUnitType.Day Then
+                                        ' Whole days are added as days, the rest as hours.
+                                        Dim hourday As ADate = DateFunctions.AddDays(DateFunctions.MakeDayDate(StartDateTime.Day, StartDateTime.Month, StartDateTime.Year), CInt(Math.Floor(timevar(i))))
+                                        hourstarttime.Day = hourday.Day
+                                        hourstarttime.Month = hourday.Month
+                                        hourstarttime.Year = hourday.Year
+                                        timevar(i) = (timevar(i) - Math.Floor(timevar(i))) * 24
+                                    End If
                                     ' CInt rounds fractional hours to the nearest whole hour.
                                     ssthourdates(i) = DateFunctions.AddHours(hourstarttime, CInt(timevar(i)))
                                     lstDates.Items.Add(DateFunctions.justify2digitstr(ssthourdates(i).Year) & "/" & DateFunctions.justify2digitstr(ssthourdates(i).Month) & "/" & DateFunctions.justify2digitstr(ssthourdates(i).Day) & ":" & DateFunctions.justify2digitstr(ssthourdates(i).Hour))
@@ -927,6 +935,13 @@ ErrOut:
                                 ReDim ssthourdates(timevar.GetUpperBound(0))
 
                                 For i As Integer = 0 To timevar.GetUpperBound(0)
+                                    If DataTimeUnit = TimeUnitType.Day Then
+                                        Dim hourday As ADate = DateFunctions.AddDays(DateFunctions.MakeDayDate(StartDateTime.Day, StartDateTime.Month, StartDateTime.Year), CInt(Math.Floor(timevar(i))))
+                                        hourstarttime.Day = hourday.Day
+                                        hourstarttime.Month = hourday.Month
+                                        hourstarttime.Year = hourday.Year
+                                        timevar(i) = (timevar(i) - Math.Floor(timevar(i))) * 24
+                                    End If
                                     ssthourdates(i) = DateFunctions.AddHours(hourstarttime, CInt(timevar(i)))
                                 Next i
                                 Exit Sub
@@ -1043,18 +1058,19 @@ ErrOut:
     End Sub
 
     ''' <summary>
-    ''' SelectedNetCDFfile follows the text only while it names an existing file. A partial path
-    ''' leaves the last valid one.
+    ''' SelectedNetCDFfile and the file to convert follow the text only while it names an existing
+    ''' file. A partial path leaves the last valid one.
     ''' </summary>
     Private Sub txtNetCDF_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtNetCDF.TextChanged
         If System.IO.File.Exists(txtNetCDF.Text) Then
             SelectedNetCDFfile = txtNetCDF.Text
+            NetCDFfilesForConversion = New String() {txtNetCDF.Text}
         End If
     End Sub
 
     ''' <summary>
     ''' Exports every time step of each chosen variable, for each browsed file, as one BIL per step.
-    ''' Does nothing if Browse was never used.
+    ''' Does nothing if no file was browsed or typed.
     ''' </summary>
     Private Sub ProcessManyFiles()
         Dim retval As Integer
