@@ -75,26 +75,29 @@ Public Class DataTypeTests
         Assert.Equal(New ULong() {ULong.MaxValue}, ul)
     End Sub
 
-    ' Only elements 1 to 20 are looked at for a fraction, so the grid has 21 cells.
+    ' The cells looked at for a fraction are last / i for i = 1 to 20, rounded: with 21 cells
+    ' 20, 10, 7, 5, 4, 3, 2 and 1. Grids of 6 and 25 cells are sampled the same way.
     <Theory>
-    <InlineData(200.0F, 1, 8)>
-    <InlineData(-1.0F, 2, 16)>
-    <InlineData(40000.0F, 3, 32)>
-    <InlineData(0.5F, 0, 33)>
-    Public Sub SmallestDataTypeIsChosenFromTheValues(ByVal special As Single, ByVal datatype As Integer, ByVal nbits As Integer)
+    <InlineData(200.0F, 1, 8, 21, 5)>
+    <InlineData(-1.0F, 2, 16, 21, 5)>
+    <InlineData(40000.0F, 3, 32, 21, 5)>
+    <InlineData(0.5F, 0, 33, 21, 5)>
+    <InlineData(200.0F, 1, 8, 6, 5)>
+    <InlineData(7.25F, 0, 33, 25, 24)>
+    Public Sub SmallestDataTypeIsChosenFromTheValues(ByVal special As Single, ByVal datatype As Integer, ByVal nbits As Integer, ByVal ncells As Integer, ByVal cell As Integer)
         Dim dir As String = NewTempDir()
-        Dim v As New gisTypes.GridVariable With {.VarArray = Enumerable.Range(0, 21).Select(Function(k) CSng(k)).ToArray()}
-        v.VarArray(5) = special
+        Dim v As New gisTypes.GridVariable With {.VarArray = Enumerable.Range(0, ncells).Select(Function(k) CSng(k)).ToArray()}
+        v.VarArray(cell) = special
         Dim inMemory = v
         ChangeDataPrecision.ConvertToSmallestPossibleDataType(inMemory)
         Assert.Equal(datatype, inMemory.Datatype)
-        ChangeDataPrecision.ConvertToSmallestPossibleDataType(v, Path.Combine(dir, "g.bil"), New gisTypes.BilHeader With {.ncols = 21, .nrows = 1, .xdim = 1, .ydim = 1})
+        ChangeDataPrecision.ConvertToSmallestPossibleDataType(v, Path.Combine(dir, "g.bil"), New gisTypes.BilHeader With {.ncols = ncells, .nrows = 1, .xdim = 1, .ydim = 1})
         Assert.Equal(datatype, v.Datatype)
         Dim written As String = Path.Combine(dir, If(nbits = 33, "g.flt", "g.bil"))
         Assert.Equal(nbits, MapIO.ReadBilOrFloat_Headerfile(written).nbits)
         Dim back As Single()
         MapIO.ReadAnyBilImageTo1D_FloatArray(written, back)
-        Assert.Equal(special, back(5))
+        Assert.Equal(special, back(cell))
     End Sub
 
     ' The text has one line per cell. Each x is the cell's own column, and each y is one row

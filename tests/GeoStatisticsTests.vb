@@ -19,21 +19,26 @@ Public Class GeoStatisticsTests
         Return a
     End Function
 
-    <Fact>
-    Public Sub ExperimentalVariogramFromStationFileIsWrittenBesideIt()
+    ' The unit is U, 1 degree on the equator, or 1 km when the stations are not lat-long.
+    <Theory>
+    <InlineData(True, U)>
+    <InlineData(False, 1.0)>
+    Public Sub ExperimentalVariogramFromStationFileIsWrittenBesideIt(ByVal latlong As Boolean, ByVal unit As Double)
         ' Four stations on the equator at 0, 1, 3 and 7 degrees with values 1, 2, 4, 8. Pair
         ' distances are 1, 3, 7, 2, 6, 4 U; the largest (7 U) splits into classes (0, 3.5 U] and
         ' (3.5 U, 7 U]. Class 1: differences -1, -3, -2 give (14 - 36/3)/3 = 2/3 at a mean 2 U.
         ' Class 2: differences -7, -6, -4 give (101 - 289/3)/3 = 14/9 at a mean 17/3 U.
         Dim stations = Path.Combine(dir, "stns.csv")
         File.WriteAllText(stations, "A,0,0,1" & vbLf & "B,1,0,2" & vbLf & "C,3,0,4" & vbLf & "D,7,0,8" & vbLf)
-        Dim outf = GeoStatistics.CalcAndWriteExperimentalVariogram(stations, ",", -9999, True, numclasses:=2)
+        Dim v = GeoStatistics.CalcExperimentalVariogramIntoArray(stations, ",", -9999, latlong, numclasses:=2)
+        Assert.Equal(New Double() {2 * unit, 17 / 3 * unit}, New Double() {v(1, 2), v(2, 2)}, New RoundedComparer(6))
+        Dim outf = GeoStatistics.CalcAndWriteExperimentalVariogram(stations, ",", -9999, latlong, numclasses:=2)
         Dim lines = File.ReadAllLines(outf)
         Assert.Equal(Path.Combine(dir, "stns_variogram.csv"), outf.Replace("\", "/"))
         Assert.Equal(6, lines.Length)
-        Assert.Equal(U, CDbl(lines(1).Split(":"c)(1)), 6)
-        Assert.Equal(7 * U, CDbl(lines(2).Split(":"c)(1)), 6)
-        Dim expected = New Double() {2 * U, 2 / 3, 3, 17 / 3 * U, 14 / 9, 3}
+        Assert.Equal(unit, CDbl(lines(1).Split(":"c)(1)), 6)
+        Assert.Equal(7 * unit, CDbl(lines(2).Split(":"c)(1)), 6)
+        Dim expected = New Double() {2 * unit, 2 / 3, 3, 17 / 3 * unit, 14 / 9, 3}
         For k As Integer = 0 To 5
             Assert.Equal(expected(k), CDbl(lines(4 + k \ 3).Split(","c)(k Mod 3)), 6)
         Next

@@ -53,6 +53,20 @@ Public Class ProjectionTests
         Assert.Equal(-185004.3768, y, 0.001)
     End Sub
 
+    ' The GEOGCS group is the whole file, with no group after it. The call runs on a task, so a
+    ' parse that never ends fails here instead of hanging the run.
+    <Fact>
+    Public Sub PlainGeographicPrjFileIsRead()
+        Dim prj = WriteFile("geo.prj", "GEOGCS[""GCS_WGS_1984"",DATUM[""D_WGS_1984"",SPHEROID[""WGS_1984"",6378137.0,298.257223563]]," &
+                  "PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433]]")
+        Dim t = Task.Run(Function() New Projection().Read_prj_paramsFrom_prj_file(prj))
+        Assert.True(t.Wait(5000))
+        With t.Result.Geog_CS
+            Assert.Equal(New Object() {"gcs_wgs_1984", "wgs_1984", 6378137.0, 298.257223563, "degree", 0.0174532925199433},
+                         New Object() {.GeogCS_Name, .Datum_.Spheroid_Name, .Datum_.Spheroid_Major, .Datum_.Spheroid_ivf, .Unit_Name, .Unit_Value})
+        End With
+    End Sub
+
     <Fact>
     Public Sub CustomParameterFileGivesTheSameAlbersPoint()
         Dim f = WriteFile("albers.txt", String.Join(vbLf, "Projection System Code", "1", "Spheroid Code", "12", "Standard Parallel 1", "-19",

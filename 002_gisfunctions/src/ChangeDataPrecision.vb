@@ -24,14 +24,13 @@ Public Class ChangeDataPrecision
 
         Dim realdatatypefound As Boolean = False
 
-        ' Only elements 1 through 20 are tested, and element 0 is never looked at. The array needs
-        ' an upper bound of at least 20, or the indexing throws IndexOutOfRangeException.
+        ' Only the elements at the upper bound divided by 1 through 20, rounded, are tested.
         For i = 1 To 20
             ncell = CInt(X / i)
             ' CInt rounds to the nearest whole number, so any nonzero difference means a
             ' fractional part: 12.25 gives 12.25 - 12 = 0.25. A value outside the Int32 range
             ' makes CInt throw OverflowException here.
-            If aVariable.VarArray(i) - CInt(aVariable.VarArray(i)) <> 0 Then
+            If aVariable.VarArray(ncell) - CInt(aVariable.VarArray(ncell)) <> 0 Then
                 realdatatypefound = True
                 'this is a floating point datatype
                 MapIO.writeArrayTofltFile(Microsoft.VisualBasic.Left(afilename, Len(afilename) - 3) & "flt", aVariable.VarArray, ahdr)
@@ -93,7 +92,7 @@ Public Class ChangeDataPrecision
 
         For i = 1 To 20
             ncell = CInt(X / i)
-            If aVariable.VarArray(i) - CInt(aVariable.VarArray(i)) <> 0 Then
+            If aVariable.VarArray(ncell) - CInt(aVariable.VarArray(ncell)) <> 0 Then
                 realdatatypefound = True
                 Exit For
             End If

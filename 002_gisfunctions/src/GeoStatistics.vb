@@ -253,7 +253,7 @@ Public Class GeoStatistics
         ' If nothing was read, no file is written and the function returns Nothing.
         If Not IsNothing(xyzarray) Then
             If xyzarray.GetUpperBound(0) > 0 Then
-                distances = CalculateDistances(xyzarray, True)
+                distances = CalculateDistances(xyzarray, IsLatLong)
                 minmaxdist = CalcMinMaxDist(distances)
                 ' A maxdist of 0 means the largest station distance becomes the last class bound.
                 If maxdist = 0 Then maxdist = minmaxdist(2)
@@ -297,7 +297,7 @@ Public Class GeoStatistics
             MapIO.read_xyz(xyzarray, values, stationfile, delimiter, missingvalue, Nothing)
             If Not IsNothing(xyzarray) Then
                 If xyzarray.GetUpperBound(0) > 0 Then
-                    distances = CalculateDistances(xyzarray, True)
+                    distances = CalculateDistances(xyzarray, IsLatLong)
                 End If
             End If
         Else

@@ -886,8 +886,7 @@ Public Class Projection
         Dim next_op_i As Int32
 
         ' Counts brackets from idstr until the opening and closing counts balance. A closing
-        ' bracket is counted only while a '[' still lies after it in substr, so the section must
-        ' be followed by another bracketed group.
+        ' bracket is counted when no '[' lies before it in substr.
         While Not (open_count = close_count And open_count <> 0)
 
             open_i = substr.IndexOf(openingstr)
@@ -901,7 +900,7 @@ Public Class Projection
                 substr = substr.Insert(open_i, open1)
             End If
 
-            If close_i <> -1 And next_op_i <> -1 And close_i < next_op_i Then
+            If close_i <> -1 And (next_op_i = -1 Or close_i < next_op_i) Then
                 close_count += 1
                 substr = substr.Remove(close_i, 1)
                 substr = substr.Insert(close_i, close1)
@@ -918,7 +917,7 @@ Public Class Projection
         Dim extract_len As Int32 = finish - startpos + Len(idstr) + 1
 
         Dim extracted_str As String = fullstr.Substring(idstr_index, extract_len)
-        fullstr = fullstr.Remove(idstr_index + start - 1, extract_len)
+        fullstr = fullstr.Remove(idstr_index, extract_len)
         Return extracted_str
     End Function
 
