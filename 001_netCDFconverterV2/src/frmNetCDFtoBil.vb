@@ -789,16 +789,7 @@ ErrOut:
                                 ReDim ssthourdates(timevar.GetUpperBound(0))
 
                                 For i As Integer = 0 To timevar.GetUpperBound(0)
-                                    If DataTimeUnit = TimeUnitType.Day Then
-                                        ' Whole days are added as days, the rest as hours.
-                                        Dim hourday As ADate = DateFunctions.AddDays(DateFunctions.MakeDayDate(StartDateTime.Day, StartDateTime.Month, StartDateTime.Year), CInt(Math.Floor(timevar(i))))
-                                        hourstarttime.Day = hourday.Day
-                                        hourstarttime.Month = hourday.Month
-                                        hourstarttime.Year = hourday.Year
-                                        timevar(i) = (timevar(i) - Math.Floor(timevar(i))) * 24
-                                    End If
-                                    ' CInt rounds fractional hours to the nearest whole hour.
-                                    ssthourdates(i) = DateFunctions.AddHours(hourstarttime, CInt(timevar(i)))
+                                    ssthourdates(i) = AddTimeValueAsHours(hourstarttime, timevar(i))
                                     lstDates.Items.Add(DateFunctions.justify2digitstr(ssthourdates(i).Year) & "/" & DateFunctions.justify2digitstr(ssthourdates(i).Month) & "/" & DateFunctions.justify2digitstr(ssthourdates(i).Day) & ":" & DateFunctions.justify2digitstr(ssthourdates(i).Hour))
                                 Next i
                                 Exit Sub
@@ -935,14 +926,7 @@ ErrOut:
                                 ReDim ssthourdates(timevar.GetUpperBound(0))
 
                                 For i As Integer = 0 To timevar.GetUpperBound(0)
-                                    If DataTimeUnit = TimeUnitType.Day Then
-                                        Dim hourday As ADate = DateFunctions.AddDays(DateFunctions.MakeDayDate(StartDateTime.Day, StartDateTime.Month, StartDateTime.Year), CInt(Math.Floor(timevar(i))))
-                                        hourstarttime.Day = hourday.Day
-                                        hourstarttime.Month = hourday.Month
-                                        hourstarttime.Year = hourday.Year
-                                        timevar(i) = (timevar(i) - Math.Floor(timevar(i))) * 24
-                                    End If
-                                    ssthourdates(i) = DateFunctions.AddHours(hourstarttime, CInt(timevar(i)))
+                                    ssthourdates(i) = AddTimeValueAsHours(hourstarttime, timevar(i))
                                 Next i
                                 Exit Sub
 
@@ -1056,6 +1040,21 @@ ErrOut:
 ErrOut:
         MsgBox("error:" + NetCDF.nc_strerror(retval))
     End Sub
+
+    ''' <summary>
+    ''' The hour date of time value t from hourstarttime: a "days since" file's whole days are added
+    ''' as days, the rest of t as hours. CInt rounds fractional hours to the nearest whole hour.
+    ''' </summary>
+    Private Function AddTimeValueAsHours(ByVal hourstarttime As HourDate, ByVal t As Double) As HourDate
+        If DataTimeUnit = TimeUnitType.Day Then
+            Dim hourday As ADate = DateFunctions.AddDays(DateFunctions.MakeDayDate(hourstarttime.Day, hourstarttime.Month, hourstarttime.Year), CInt(Math.Floor(t)))
+            hourstarttime.Day = hourday.Day
+            hourstarttime.Month = hourday.Month
+            hourstarttime.Year = hourday.Year
+            t = (t - Math.Floor(t)) * 24
+        End If
+        Return DateFunctions.AddHours(hourstarttime, CInt(t))
+    End Function
 
     ''' <summary>
     ''' SelectedNetCDFfile and the file to convert follow the text only while it names an existing

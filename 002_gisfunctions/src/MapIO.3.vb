@@ -517,8 +517,7 @@ Partial Public Class MapIO
         If TempBillFileHeader.byteorder = "M" Or TempBillFileHeader.byteorder = "m" Then
             ''Reading big-endian Integers, so it must be swapped for use in VB.
             Dim cellx, celly As Integer _
-              , bytehold() As Byte, tempVal1 As Byte, _
-              tempVal2 As Byte
+              , bytehold() As Byte
 
             For celly = 0 To TempBillFileHeader.nrows - 1
                 For cellx = 0 To TempBillFileHeader.ncols - 1
@@ -569,8 +568,7 @@ Partial Public Class MapIO
         If TempBillFileHeader.byteorder = "M" Or TempBillFileHeader.byteorder = "m" Then
             ''Reading big-endian Integers, so it must be swapped for use in VB.
             Dim cellx, celly As Integer _
-              , bytehold() As Byte, tempVal1 As Byte, _
-              tempVal2 As Byte
+              , bytehold() As Byte
 
             For celly = 0 To TempBillFileHeader.nrows - 1
                 For cellx = 0 To TempBillFileHeader.ncols - 1
@@ -634,13 +632,7 @@ Partial Public Class MapIO
             Next
         End If
         ' Read as (column, row) like the overloads above, then copied to (row, column).
-        Dim CRarray(,) As Short = aDataArray
-        ReDim aDataArray(TempBillFileHeader.nrows - 1, TempBillFileHeader.ncols - 1)
-        For celly As Integer = 0 To TempBillFileHeader.nrows - 1
-            For cellx As Integer = 0 To TempBillFileHeader.ncols - 1
-                aDataArray(celly, cellx) = CRarray(cellx, celly)
-            Next
-        Next
+        aDataArray = ColumnRowToRowColumn(aDataArray)
     End Function
 
     ' read integer image to integer array
@@ -654,8 +646,7 @@ Partial Public Class MapIO
         If TempBillFileHeader.byteorder = "M" Or TempBillFileHeader.byteorder = "m" Then
             ''Reading big-endian Integers, so it must be swapped for use in VB.
             Dim cellx, celly As Integer _
-              , bytehold() As Byte, tempVal1 As Byte, _
-              tempVal2 As Byte
+              , bytehold() As Byte
 
             For celly = 0 To TempBillFileHeader.nrows - 1
                 For cellx = 0 To TempBillFileHeader.ncols - 1
@@ -667,13 +658,18 @@ Partial Public Class MapIO
             Next
         End If
         ' Read as (column, row) like the overloads above, then copied to (row, column).
-        Dim CRarray(,) As Integer = aDataArray
-        ReDim aDataArray(TempBillFileHeader.nrows - 1, TempBillFileHeader.ncols - 1)
-        For celly As Integer = 0 To TempBillFileHeader.nrows - 1
-            For cellx As Integer = 0 To TempBillFileHeader.ncols - 1
-                aDataArray(celly, cellx) = CRarray(cellx, celly)
+        aDataArray = ColumnRowToRowColumn(aDataArray)
+    End Function
+
+    ' A (column, row) array copied to a (row, column) array.
+    Private Shared Function ColumnRowToRowColumn(Of T)(ByVal CRarray(,) As T) As T(,)
+        Dim RCarray(CRarray.GetUpperBound(1), CRarray.GetUpperBound(0)) As T
+        For celly As Integer = 0 To CRarray.GetUpperBound(1)
+            For cellx As Integer = 0 To CRarray.GetUpperBound(0)
+                RCarray(celly, cellx) = CRarray(cellx, celly)
             Next
         Next
+        Return RCarray
     End Function
 
     ' read long image
