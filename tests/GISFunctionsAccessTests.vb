@@ -127,7 +127,7 @@ Public Class GISFunctionsAccessTests
         Assert.Equal("", acc.ErrorMessage)
         Dim c = Cells("co.bil")
         Assert.Equal(New Short() {a, centre, b}, {c(0), c(4), c(8)})
-        Assert.Equal(New Double() {50, 100, 200, 100}, {sg(1, 1), sg(2, 1), sg(1, 2), sg(2, 2)}, New RoundedComparer())
+        Assert.Equal(New Double() {50, 100, 200, 100}, {sg(1, 1), sg(2, 1), sg(1, 2), sg(2, 2)}, New RoundedComparer(3))
     End Sub
 
     ' The window (11,2)-(12,1) is the 2 x 2 lower right block; A lies outside it and is dropped,
@@ -187,14 +187,14 @@ Public Class GISFunctionsAccessTests
         Assert.Equal(New Short() {20, 27}, {Cells("o2.bil")(0), Cells("o2.bil")(8)})
         Assert.Equal(New Short() {30, 41}, {Cells("o3.bil")(0), Cells("o3.bil")(8)})
         ' Station estimates and backgrounds, dekad after dekad.
-        Assert.Equal(New Double() {10, 15, 20, 30, 30, 45}, Enumerable.Range(1, 6).Select(Function(i) sg(1, i)), New RoundedComparer())
-        Assert.Equal(New Double() {10, 10, 20, 20, 30, 30}, Enumerable.Range(1, 6).Select(Function(i) sg(2, i)), New RoundedComparer())
+        Assert.Equal(New Double() {10, 15, 20, 30, 30, 45}, Enumerable.Range(1, 6).Select(Function(i) sg(1, i)), New RoundedComparer(3))
+        Assert.Equal(New Double() {10, 10, 20, 20, 30, 30}, Enumerable.Range(1, 6).Select(Function(i) sg(2, i)), New RoundedComparer(3))
         ' In the window (11,2)-(12,1) only B remains; it heads each dekad's block of columns.
         acc.Cointerpolate3deksAndWrite(P("st3.csv"), ",", 1, 10, 5000, 5000, -9999, 5, 0, 2, -9999, -9999, grids, {"", P("v1.bil"), P("v2.bil"), P("v3.bil")},
                                        P("main.bil"), 1, "idw_o", "idw_o", -9999, False, sg, P("all.txt"), False, cv, scv, 11, 2, 12, 1)
         Assert.Equal(New Short() {12, 12, 12, 12}, Cells("v1.bil"))
         Assert.Equal(New Short() {41, 41, 41, 41}, Cells("v3.bil"))
-        Assert.Equal(New Double() {15, 0, 30, 0, 45, 0}, Enumerable.Range(1, 6).Select(Function(i) sg(1, i)), New RoundedComparer())
+        Assert.Equal(New Double() {15, 0, 30, 0, 45, 0}, Enumerable.Range(1, 6).Select(Function(i) sg(1, i)), New RoundedComparer(3))
     End Sub
 
     ' Station totals A 100, B 180 are co-interpolated on background 100: A 110/110 -> 100, B
@@ -403,15 +403,5 @@ Public Class GISFunctionsAccessTests
         Assert.Equal("GISFunctions Error: Could not read the background image gridfiles incl" & grids(1) & vbCrLf, acc.ErrorMessage)
         Assert.False(File.Exists(P("o1.bil")))
     End Sub
-
-    Private Class RoundedComparer
-        Implements IEqualityComparer(Of Double)
-        Public Overloads Function Equals(ByVal x As Double, ByVal y As Double) As Boolean Implements IEqualityComparer(Of Double).Equals
-            Return Math.Abs(x - y) < 0.001
-        End Function
-        Public Overloads Function GetHashCode(ByVal obj As Double) As Integer Implements IEqualityComparer(Of Double).GetHashCode
-            Return 0
-        End Function
-    End Class
 
 End Class

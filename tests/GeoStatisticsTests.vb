@@ -168,18 +168,4 @@ Public Class GeoStatisticsTests
         Assert.Equal(New Double() {1, 4, 3, 6}, New Double() {t(0, 0), t(0, 1), t(2, 0), t(2, 1)})
     End Sub
 
-    Private Class RoundedComparer
-        Implements IEqualityComparer(Of Double)
-        Private ReadOnly digits As Integer
-        Public Sub New(ByVal digits As Integer)
-            Me.digits = digits
-        End Sub
-        Public Overloads Function Equals(ByVal x As Double, ByVal y As Double) As Boolean Implements IEqualityComparer(Of Double).Equals
-            Return Math.Round(x - y, digits) = 0
-        End Function
-        Public Overloads Function GetHashCode(ByVal obj As Double) As Integer Implements IEqualityComparer(Of Double).GetHashCode
-            Return 0
-        End Function
-    End Class
-
 End Class

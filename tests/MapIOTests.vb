@@ -265,11 +265,7 @@ Public Class MapIOTests
         Assert.Throws(Of FileNotFoundException)(Sub() MapIO.ReadShapefile(r, shp))
         Assert.Equal(New Object() {m.MapFeaturesType, m.NumFeatures, m.MapUL, m.MapLR},
                      New Object() {r.MapFeaturesType, r.NumFeatures, r.MapUL, r.MapLR})
-        Assert.Equal(m.FeatureVertices, r.FeatureVertices)
-        Assert.Equal(m.featureIndex, r.featureIndex)
-        Assert.Equal(m.featureNumberOfVertices, r.featureNumberOfVertices)
-        Assert.Equal(m.FeatureUL, r.FeatureUL)
-        Assert.Equal(m.FeatureLR, r.FeatureLR)
+        AssertSameFeatures(m, r)
     End Sub
 
     ' Offset and content length of records 1 and 2 in the .shx, in words. The content leaves out
@@ -306,6 +302,11 @@ Public Class MapIOTests
         Dim r As gisTypes.VectorMapSet
         MapIO.ReadShapefile3(r, Path.Combine(dir, "pts.shp"))
         Assert.Equal(New Object() {type, 2, 2L, m.MapUL, m.MapLR}, New Object() {r.MapFeaturesType, r.NumFeatures, r.TotalNumVertices, r.MapUL, r.MapLR})
+        AssertSameFeatures(m, r)
+    End Sub
+
+    ' The features of r (vertices, their index and counts, corners) are those of m.
+    Private Shared Sub AssertSameFeatures(ByVal m As gisTypes.VectorMapSet, ByVal r As gisTypes.VectorMapSet)
         Assert.Equal(m.FeatureVertices, r.FeatureVertices)
         Assert.Equal(m.featureIndex, r.featureIndex)
         Assert.Equal(m.featureNumberOfVertices, r.featureNumberOfVertices)

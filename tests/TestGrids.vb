@@ -36,3 +36,18 @@ Public MustInherit Class TempDirTest
     End Sub
 
 End Class
+
+''' <summary>Compares doubles rounded to the given number of decimal digits.</summary>
+Public Class RoundedComparer
+    Implements IEqualityComparer(Of Double)
+    Private ReadOnly digits As Integer
+    Public Sub New(ByVal digits As Integer)
+        Me.digits = digits
+    End Sub
+    Public Overloads Function Equals(ByVal x As Double, ByVal y As Double) As Boolean Implements IEqualityComparer(Of Double).Equals
+        Return Math.Round(x - y, digits) = 0
+    End Function
+    Public Overloads Function GetHashCode(ByVal obj As Double) As Integer Implements IEqualityComparer(Of Double).GetHashCode
+        Return 0
+    End Function
+End Class
