@@ -304,6 +304,10 @@ Public Class GISFunctionsAccessTests
         acc.ExtractManyStats(Zones(), "", P("list.txt"), table, -9999, -9999, P("x.csv"), gisTypes.SummaryType.Sum)
         Assert.Equal({"one", "18", "-9999", "11"}, Column(table, 2))
         Assert.Equal({"two", "36", "-9999", "22"}, Column(table, 3))
+        ' The list file is closed, so the same list can be read again.
+        Dim again(,) As String = Nothing
+        acc.ExtractManyStats(Zones(), "", P("list.txt"), again, -9999, -9999, P("x.csv"), gisTypes.SummaryType.Sum)
+        Assert.Equal(table, again)
         Dim list(2, 2) As String
         list(1, 1) = "one" : list(2, 1) = g : list(1, 2) = "two" : list(2, 2) = h
         table = GISFunctionsAccess.ExtractImageStatsWithArray(Zones(), "Sec_ID", -9999, -9999, list, gisTypes.SummaryType.Minimum)
@@ -314,16 +318,17 @@ Public Class GISFunctionsAccessTests
 
     ' 10 x 8 grid whose cell (col, row) holds 10 * row + col, tested at (col, 8 - row). R reaches
     ' the last row and holds rows 5-7 of columns 5-8; C reaches the last column and holds rows 1-2
-    ' of columns 7-9.
+    ' of columns 7-9. E lies on the grid's right and bottom edges and holds rows 6-7 of columns 7-9.
     <Fact>
     Public Sub ExtractAnyStatsCountsPolygonsReachingTheLastRowOrColumn()
         File.WriteAllLines(P("edge.bna"), {"""R"",""r"",5", "4.25,3.75", "8.75,3.75", "8.75,0.25", "4.25,0.25", "4.25,3.75",
-                                           """C"",""c"",5", "6.25,7.75", "9.75,7.75", "9.75,5.25", "6.25,5.25", "6.25,7.75"})
+                                           """C"",""c"",5", "6.25,7.75", "9.75,7.75", "9.75,5.25", "6.25,5.25", "6.25,7.75",
+                                           """E"",""e"",5", "6.25,2.25", "10,2.25", "10,0", "6.25,0", "6.25,2.25"})
         Dim g = Grid("e.bil", 10, 0, 8, Enumerable.Range(0, 80).Select(Function(i) CShort(i)).ToArray())
         Dim table(,) As String = Nothing, s(), o(), n() As Integer, refd, bits As Integer, first As Boolean = True
         Dim acc As New GISFunctionsAccess
         acc.ExtractAnyStatsToValuesArray(P("edge.bna"), "Prim_ID", g, table, -9999, -9999, s, o, n, refd, first, bits, "", CInt(gisTypes.SummaryType.Sum))
-        Assert.Equal({"e", "798", "138"}, Column(table, 2))
+        Assert.Equal({"e", "798", "138", "438"}, Column(table, 2))
     End Sub
 
     ' The second grid reads the cells found on the first at its own bit depth. Each cell holds

@@ -89,8 +89,9 @@ Public Class MapIOTests
         End If
     End Sub
 
-    ' A 4 x 2 grid of 1 to 8, in 16 and 32 bits, little- and big-endian.
+    ' A 4 x 2 grid of 1 to 8, in 8 bits, and in 16 and 32 bits little- and big-endian.
     <Theory>
+    <InlineData(8, "I")>
     <InlineData(16, "I")>
     <InlineData(16, "M")>
     <InlineData(32, "I")>
@@ -98,13 +99,19 @@ Public Class MapIOTests
     Public Sub RowColumnReadIsIndexedRowThenColumn(ByVal nbits As Integer, ByVal order As String)
         Dim data As New List(Of Byte)
         For v As Integer = 1 To 8
-            Dim b As Byte() = If(nbits = 16, BitConverter.GetBytes(CShort(v)), BitConverter.GetBytes(v))
+            Dim b As Byte() = If(nbits = 8, {CByte(v)}, If(nbits = 16, BitConverter.GetBytes(CShort(v)), BitConverter.GetBytes(v)))
             If order = "M" Then Array.Reverse(b)
             data.AddRange(b)
         Next
         Dim f As String = WriteGrid(NewTempDir(), "rc.bil", data.ToArray(), "byteorder " & order, "nbits " & nbits, "ncols 4", "nrows 2", "xdim 1", "ydim 1")
-        Dim s As Short(,), i As Integer(,), g As Array
-        If nbits = 16 Then MapIO.ReadBilImageTo2DArrayRC(f, s) : g = s Else MapIO.ReadBilImageTo2DArrayRC(f, i) : g = i
+        Dim by As Byte(,), s As Short(,), i As Integer(,), g As Array
+        If nbits = 8 Then
+            MapIO.ReadBilImageTo2DArrayRC(f, by) : g = by
+        ElseIf nbits = 16 Then
+            MapIO.ReadBilImageTo2DArrayRC(f, s) : g = s
+        Else
+            MapIO.ReadBilImageTo2DArrayRC(f, i) : g = i
+        End If
         Assert.Equal(New Integer() {1, 3}, New Integer() {g.GetUpperBound(0), g.GetUpperBound(1)})
         Assert.Equal(New String() {"1,2,3,4", "5,6,7,8"}, {0, 1}.Select(Function(r) String.Join(",", {0, 1, 2, 3}.Select(Function(c) g.GetValue(r, c)))))
     End Sub
@@ -285,6 +292,24 @@ Public Class MapIOTests
         Assert.Equal(index, {Big(shx, 100), Big(shx, 104), Big(shx, 108), Big(shx, 112)})
         Assert.Equal({1, index(1), 2, index(3)}, {Big(shp, index(0) * 2), Big(shp, index(0) * 2 + 4), Big(shp, index(2) * 2), Big(shp, index(2) * 2 + 4)})
         Assert.Equal(shp.Length, 2 * (index(2) + 4 + index(3)))
+    End Sub
+
+    ' MultiPoint records of 3 and 2 points: 40 bytes of type, box and count and 16 per point.
+    <Fact>
+    Public Sub MultiPointShapefileRecordsFollowOneAnotherAndReadBack()
+        Dim dir As String = NewTempDir()
+        File.WriteAllText(Path.Combine(dir, "in.bna"), BnaText("lines"))
+        Dim m As gisTypes.VectorMapSet
+        MapIO.ReadVectorFile(m, Path.Combine(dir, "in.bna"))
+        m.MapFeaturesType = gisTypes.ShapeType.MultiPoint
+        m.featureNumberOfSubFeatures = {0, 3, 2}
+        m.MapDataTable = Nothing
+        Assert.Throws(Of ArgumentNullException)(Sub() MapIO.WriteShapefile(m, Path.Combine(dir, "mp.shp")))
+        Dim shx As Byte() = File.ReadAllBytes(Path.Combine(dir, "mp.shx"))
+        Assert.Equal({50, 44, 98, 36}, {100, 104, 108, 112}.Select(Function(at) System.Net.IPAddress.NetworkToHostOrder(BitConverter.ToInt32(shx, at))))
+        Dim r As gisTypes.VectorMapSet
+        MapIO.ReadShapefile3(r, Path.Combine(dir, "mp.shp"))
+        AssertSameFeatures(m, r)
     End Sub
 
     <Theory>

@@ -862,6 +862,7 @@ Public Class GISFunctionsAccess
             End If
 
         End While
+        StrMReader.Close()
 
         Dim totnumpix_infeature_() As Integer, totnumpixrefd_ As Integer, feature_pixref_start() As Integer, feature_pixref_ordered() As Integer
         Dim First_ExtractPolygonStats_Run As Boolean = True, First_nBits_ As Integer

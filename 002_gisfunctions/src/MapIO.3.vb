@@ -590,8 +590,10 @@ Partial Public Class MapIO
         TempBillFileHeader = ReadBil_HeaderFile(afilename)
         ' The RC variants are indexed (row, column), the reverse of the overloads above. With 100
         ' rows and 200 columns, the last cell is aDataArray(99, 199).
-        ReDim aDataArray(TempBillFileHeader.nrows - 1, TempBillFileHeader.ncols - 1)
+        ReDim aDataArray(TempBillFileHeader.ncols - 1, TempBillFileHeader.nrows - 1)
         ReadByteDataFileTo2dArray(afilename, aDataArray)
+        ' Read as (column, row) like the overloads above, then copied to (row, column).
+        aDataArray = ColumnRowToRowColumn(aDataArray)
 
     End Function
     Public Shared Function ReadBilImageTo2DArrayRC(ByVal afilename As String, _

@@ -175,21 +175,21 @@ Partial Public Class MapIO
                     ' adds 16 bytes of X and Y. Example: 3 points give 48 + 48 = 96 bytes. The
                     ' point count used for sizing is featureNumberOfSubFeatures.
                     MainByteArrayTotalSize = MainByteArrayTotalSize + 48 + aMapset.featureNumberOfSubFeatures(IndexMain) * (4 * 4)
-                    ContentLength(IndexMain) = CInt((8 + aMapset.featureNumberOfSubFeatures(IndexMain) * (4 * 4)) / 2)
+                    ContentLength(IndexMain) = CInt((48 + aMapset.featureNumberOfSubFeatures(IndexMain) * (4 * 4)) / 2)
                 Next IndexMain
             Case gisTypes.ShapeType.MultiPointM
                 MainByteArrayTotalSize = 0
                 For IndexMain = 1 To aMapset.NumFeatures
                     ' 64 = 48 + 16 for the M range; each point adds 24 bytes (X, Y, M).
                     MainByteArrayTotalSize = MainByteArrayTotalSize + 64 + aMapset.featureNumberOfSubFeatures(IndexMain) * 24
-                    ContentLength(IndexMain) = CInt((8 + aMapset.featureNumberOfSubFeatures(IndexMain) * 24) / 2)
+                    ContentLength(IndexMain) = CInt((64 + aMapset.featureNumberOfSubFeatures(IndexMain) * 24) / 2)
                 Next IndexMain
             Case gisTypes.ShapeType.MultiPointZ
                 MainByteArrayTotalSize = 0
                 For IndexMain = 1 To aMapset.NumFeatures
                     ' 80 = 48 + 32 for the Z and M ranges; each point adds 32 bytes (X, Y, Z, M).
                     MainByteArrayTotalSize = MainByteArrayTotalSize + 80 + aMapset.featureNumberOfSubFeatures(IndexMain) * 32
-                    ContentLength(IndexMain) = CInt((8 + aMapset.featureNumberOfSubFeatures(IndexMain) * 32) / 2)
+                    ContentLength(IndexMain) = CInt((80 + aMapset.featureNumberOfSubFeatures(IndexMain) * 32) / 2)
                 Next IndexMain
             Case gisTypes.ShapeType.NullShape
                 MainByteArrayTotalSize = 0

@@ -72,6 +72,10 @@ Public Class Topology
         polygonULimage_coordY = Math.Floor((imghdr1.ulymap - polygonUL.Y) / imghdr1.ydim)
         polygonLRimage_coordX = Math.Floor((polygonLR.X - imghdr1.ulxmap) / imghdr1.xdim)
         polygonLRimage_coordY = Math.Floor((imghdr1.ulymap - polygonLR.Y) / imghdr1.ydim)
+        ' A corner lying exactly on the grid's own right or bottom edge belongs to the last column
+        ' or row, so a polygon cut to the grid's extent stays inside it.
+        If (polygonLR.X - imghdr1.ulxmap) / imghdr1.xdim = imghdr1.ncols Then polygonLRimage_coordX = imghdr1.ncols - 1
+        If (imghdr1.ulymap - polygonLR.Y) / imghdr1.ydim = imghdr1.nrows Then polygonLRimage_coordY = imghdr1.nrows - 1
 
     End Sub
 
