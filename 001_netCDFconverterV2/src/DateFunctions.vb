@@ -625,8 +625,8 @@ Module DateFunctions
     End Function
 
     ''' <summary>
-    ''' Same carrying as the HourDate overload. Only Hour, Day, Month and Year are written to the
-    ''' result.
+    ''' Same carrying as the HourDate overload. Only Hour, Day, Month and Year are changed; the
+    ''' other fields keep the values passed in.
     ''' </summary>
     Function AddHours(ByVal aadate As DateHrMinSec, ByVal numhours As Integer) As DateHrMinSec
         Dim aday, amonth, ayear, ahour, daysinmonth As Integer
@@ -691,7 +691,7 @@ Module DateFunctions
             End If
             If Not flag3 Then Continue Do Else Exit Do
         Loop
-        Dim toret As DateHrMinSec
+        Dim toret As DateHrMinSec = aadate
         toret.Hour = ahour
         toret.Day = aday
         toret.Month = amonth
