@@ -320,6 +320,7 @@ Module Module1
         Dim aZipFTPstruct As ftpZipDataInfo = New ftpZipDataInfo
         Dim anotherHolder() As String = Nothing
 
+        Try
         Do Until alinestream.EndOfStream
             anotherHolder = GetSplitInputArray(alinestream)
             aHolder = GetLoweredInputArray(anotherHolder)
@@ -417,8 +418,10 @@ Module Module1
         Loop
 
         ' The FileStream is closed before the StreamReader that wraps it. Both get closed.
+        Finally
         datasetSR.Close()
         alinestream.Close()
+        End Try
         Return ClimDataset
     End Function
 
@@ -537,6 +540,7 @@ Module Module1
         ' values ClearIREstruct just wrote.
         If Not System.IO.File.Exists(tempholder) Then Return Nothing
         Dim afunctionstream As New IO.StreamReader(tempholder)
+        Try
         Dim LatestRD2_D As String
         Dim LatestRD2_Ytd As String
         Dim aLon As String
@@ -1148,8 +1152,8 @@ Module Module1
                                         ErrorMessage += "At least one of the stncolsrange values was not specified" & vbNewLine
                                     End If
 
-                                ' This range writes into Dekad_Column and switches all four
-                                ' resolution flags off.
+                                ' This range writes into Pentad_Columns 1 to 36 and switches the
+                                ' pentad flag on.
                                 Case "pentad01to36cols"
                                     LatestRD2_D = GetParamValue("pentad01to36cols", aHolder, "ire filedetails")
                                     LatestRD2_Ytd = Get2ndParamValue("pentad01to36cols", aHolder, "ire filedetails")
@@ -1160,9 +1164,9 @@ Module Module1
                                                     IRE.IRE_DAY = False
                                                     IRE.IRE_DEKAD = False
                                                     IRE.IRE_MONTH = False
-                                                    IRE.IRE_PENTAD = False
+                                                    IRE.IRE_PENTAD = True
                                                     For i = 1 To 36
-                                                        IRE.MULTISTATIONFILEDETAILS.Dekad_Column(i) = CInt(LatestRD2_D) + i - 1
+                                                        IRE.MULTISTATIONFILEDETAILS.Pentad_Columns(i) = CInt(LatestRD2_D) + i - 1
                                                     Next
                                                 Else
                                                     ErrorMessage += "stationfiledetails Error" & vbNewLine
@@ -1193,7 +1197,7 @@ Module Module1
                                                     IRE.IRE_MONTH = False
                                                     IRE.IRE_PENTAD = True
                                                     For i = 37 To 72
-                                                        IRE.MULTISTATIONFILEDETAILS.Dekad_Column(i) = CInt(LatestRD2_D) + i - 1
+                                                        IRE.MULTISTATIONFILEDETAILS.Pentad_Columns(i) = CInt(LatestRD2_D) + i - 37
                                                     Next
                                                 Else
                                                     ErrorMessage += "stationfiledetails Error" & vbNewLine
@@ -1260,7 +1264,7 @@ Module Module1
                                                     IRE.IRE_PENTAD = False
 
                                                     For i = 19 To 36
-                                                        IRE.MULTISTATIONFILEDETAILS.Dekad_Column(i) = CInt(LatestRD2_D) + i - 1
+                                                        IRE.MULTISTATIONFILEDETAILS.Dekad_Column(i) = CInt(LatestRD2_D) + i - 19
                                                     Next
                                                 Else
                                                     ErrorMessage += "stationfiledetails Error" & vbNewLine
@@ -1769,7 +1773,7 @@ Module Module1
                         ErrorMessage += "No minstns value was specified" & vbNewLine
                     End If
 
-                Case "maxstns "
+                Case "maxstns"
                     LatestRD2_D = GetParamValue("maxstns", aHolder, "ire")
                     If Not LatestRD2_D = Nothing Then
                         Try
@@ -2025,6 +2029,9 @@ Module Module1
         End If
 
         Return IRE
+        Finally
+            afunctionstream.Close()
+        End Try
     End Function
 
     ''' <summary>
