@@ -142,7 +142,7 @@ Module ProgrammingUtilities
             End If
             aholder = aholder.Remove(indexes(2, thecount), 1)
             mystrings(thecount) = aholder.Substring(indexes(1, thecount), indexes(2, thecount) - indexes(1, thecount))
-            aholder = aholder.Replace(mystrings(thecount), "CodeQuotationStringReplacement15521_" & thecount)
+            aholder = aholder.Remove(indexes(1, thecount), mystrings(thecount).Length).Insert(indexes(1, thecount), "CodeQuotationStringReplacement15521_" & thecount & "_")
 
         Loop
 
@@ -158,8 +158,9 @@ Module ProgrammingUtilities
         If thecount > 0 Then
             Dim theindex As Integer
             For i = 1 To thecount
-                theindex = Array.IndexOf(FixLineArguments, "CodeQuotationStringReplacement15521_" & i)
-                FixLineArguments.SetValue(mystrings(i), theindex)
+                For theindex = 0 To FixLineArguments.GetUpperBound(0)
+                    FixLineArguments.SetValue(FixLineArguments.GetValue(theindex).ToString.Replace("CodeQuotationStringReplacement15521_" & i & "_", mystrings(i)), theindex)
+                Next
             Next
         End If
         Return FixLineArguments
@@ -207,7 +208,7 @@ Module ProgrammingUtilities
             End If
             aholder = aholder.Remove(indexes(2, thecount), 1)
             mystrings(thecount) = aholder.Substring(indexes(1, thecount), indexes(2, thecount) - indexes(1, thecount))
-            aholder = aholder.Replace(mystrings(thecount), "CodeQuotationStringReplacement15521_" & thecount)
+            aholder = aholder.Remove(indexes(1, thecount), mystrings(thecount).Length).Insert(indexes(1, thecount), "CodeQuotationStringReplacement15521_" & thecount & "_")
 
         Loop
 
@@ -222,8 +223,9 @@ Module ProgrammingUtilities
         If thecount > 0 Then
             Dim theindex As Integer
             For i = 1 To thecount
-                theindex = Array.IndexOf(FixLineArguments, "CodeQuotationStringReplacement15521_" & i)
-                FixLineArguments.SetValue(mystrings(i), theindex)
+                For theindex = 0 To FixLineArguments.GetUpperBound(0)
+                    FixLineArguments.SetValue(FixLineArguments.GetValue(theindex).ToString.Replace("CodeQuotationStringReplacement15521_" & i & "_", mystrings(i)), theindex)
+                Next
             Next
         End If
         Return FixLineArguments
