@@ -210,9 +210,11 @@ Public Class frmListBuilder
         ListView1.BeginUpdate()
         ListView1.Items.Clear()
 
-        Dim datafilestream As New System.IO.FileStream(alistfile, IO.FileMode.Open)
+        Dim datafilestream As New System.IO.FileStream(alistfile, IO.FileMode.Open, IO.FileAccess.Read)
 
         Dim tempstreamreader As New System.IO.StreamReader(datafilestream)
+
+        Try
 
         Dim i, j As Integer
         Dim itemtypename As String
@@ -227,9 +229,9 @@ Public Class frmListBuilder
 
             itemtypename = tempstreamreader.ReadLine()
 
-            ' Each line is read as "label,path" and only the first two comma-separated fields are
-            ' kept. This is the format cmdSaveImageListFile writes.
-            listdata = itemtypename.Split(CChar(","))
+            ' Each line is read as "label,path" and is split at the first comma only, so the path
+            ' may itself contain commas. This is the format cmdSaveImageListFile writes.
+            listdata = itemtypename.Split(New Char() {","c}, 2)
 
 
             ReDim Preserve listarray(2, i - 1)
@@ -253,9 +255,11 @@ Public Class frmListBuilder
         ' Recording the loaded file lets btnOK pass the MustSaveFile check without saving again.
         filename = alistfile
 
-        ListView1.EndUpdate()
+        Finally
+            ListView1.EndUpdate()
 
-        tempstreamreader.Close()
+            tempstreamreader.Close()
+        End Try
 
     End Sub
     Public Sub LoadArray(ByVal anarray(,) As String)
@@ -503,7 +507,7 @@ Public Class frmListBuilder
         ListView1.BeginUpdate()
         ListView1.Items.Clear()
 
-        Dim datafilestream As New System.IO.FileStream(alistfile, IO.FileMode.Open)
+        Dim datafilestream As New System.IO.FileStream(alistfile, IO.FileMode.Open, IO.FileAccess.Read)
 
         Dim tempstreamreader As New System.IO.StreamReader(datafilestream)
 
@@ -512,6 +516,7 @@ Public Class frmListBuilder
         Dim listdata() As String
 
         ' Fills imagesarray, not listarray. filename is left unchanged.
+        Try
         ReDim imagesarray(2, 0)
 
         i = 0
@@ -521,7 +526,7 @@ Public Class frmListBuilder
 
             itemtypename = tempstreamreader.ReadLine()
 
-            listdata = itemtypename.Split(CChar(","))
+            listdata = itemtypename.Split(New Char() {","c}, 2)
 
 
             ReDim Preserve imagesarray(2, i - 1)
@@ -542,9 +547,11 @@ Public Class frmListBuilder
 
         End While
 
-        ListView1.EndUpdate()
+        Finally
+            ListView1.EndUpdate()
 
-        tempstreamreader.Close()
+            tempstreamreader.Close()
+        End Try
 
     End Sub
 
