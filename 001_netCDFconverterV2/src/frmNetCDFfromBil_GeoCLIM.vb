@@ -159,6 +159,7 @@ Public Class frmNetCDFfromBil_GeoCLIM
                 Exit Sub
             End If
 
+            Try
             'Set up dimension ids
             err = NetCDF.nc_def_dim(ancid, "time", 1, timeName)
             If err <> 0 Then
@@ -586,8 +587,11 @@ Public Class frmNetCDFfromBil_GeoCLIM
                 Exit Sub
             End If
 
-            ' Closing writes the file out; the same handle name is reused for the next grid.
-            NetCDF.nc_close(ancid)
+            ' Closing writes the file out, also when a failure above ends the batch; the same
+            ' handle name is reused for the next grid.
+            Finally
+                NetCDF.nc_close(ancid)
+            End Try
 
         Next
 
@@ -690,6 +694,7 @@ Public Class frmNetCDFfromBil_GeoCLIM
                 Exit Sub
             End If
 
+            Try
             'Set up dimension ids
             err = NetCDF.nc_def_dim(ancid, "time", 1, timeName)
             If err <> 0 Then
@@ -929,7 +934,8 @@ Public Class frmNetCDFfromBil_GeoCLIM
 
             ' Dekads are numbered 1-36 through the year, three per month, so the case only decides
             ' first, second or third dekad of the month. The range is then 0-9, 10-19, or 20 to
-            ' the month's last day minus one, counted from day 1 of the month. For example, dekad
+            ' the month's last day minus one, counted from day 1 of the month, before it is stored
+            ' relative to the dekad's first day. For example, dekad
             ' 14 is the second dekad of May, giving 10-19, and the third dekad of January gives
             ' 20-30. A dekad outside 1-36 matches no case.
             Select Case dekadDate.Dekad
@@ -964,8 +970,8 @@ Public Class frmNetCDFfromBil_GeoCLIM
 
             spvar = "actual_range"
             ReDim numAttValue(1)
-            numAttValue(0) = fileInterval
-            numAttValue(1) = numOfDaysInDekad
+            numAttValue(0) = 0
+            numAttValue(1) = numOfDaysInDekad - fileInterval
             nr = numAttValue.GetUpperBound(0) + 1
             err = NetCDF.nc_put_att_float(ancid, timeName, spvar, NetCDF.nc_type.NC_FLOAT, nr, numAttValue)
             If err <> 0 Then Exit Sub
@@ -1135,8 +1141,11 @@ Public Class frmNetCDFfromBil_GeoCLIM
                 Exit Sub
             End If
 
-            ' Closing writes the file out; the same handle name is reused for the next grid.
-            NetCDF.nc_close(ancid)
+            ' Closing writes the file out, also when a failure above ends the batch; the same
+            ' handle name is reused for the next grid.
+            Finally
+                NetCDF.nc_close(ancid)
+            End Try
 
         Next
 
@@ -1189,6 +1198,7 @@ Public Class frmNetCDFfromBil_GeoCLIM
 
         ' Each line is "date|path". A line without "|" throws on dateAndFile(1). ListOfDates and
         ' ListOfFiles grow together, so the same index pairs a date with its file.
+        Try
         While Not reader.EndOfStream
 
             entry = reader.ReadLine()
@@ -1200,8 +1210,9 @@ Public Class frmNetCDFfromBil_GeoCLIM
             listIndex = listIndex + 1
 
         End While
-
-        reader.Close()
+        Finally
+            reader.Close()
+        End Try
 
         txtOutput.Text = ReadGeoCLIMoutputFolder()
 
