@@ -248,6 +248,7 @@ Public Class frmNetCDFfromBil_ManyNetCDF
                     Exit Sub
                 End If
 
+                Try
                 ' There is one time step per file, so each output holds a single month.
                 returnstatus = NetCDF.nc_def_dim(ncfileType, "time", 1, timedimid)
                 If returnstatus <> 0 Then
@@ -770,7 +771,9 @@ Public Class frmNetCDFfromBil_ManyNetCDF
 
                 ' Any failure above leaves through Exit Sub, which stops the whole batch. Later
                 ' periods are not converted and no summary message appears.
-                NetCDF.nc_close(ncfileType)
+                Finally
+                    NetCDF.nc_close(ncfileType)
+                End Try
             End If
         Next
 
@@ -890,6 +893,7 @@ Public Class frmNetCDFfromBil_ManyNetCDF
                     Exit Sub
                 End If
 
+                Try
                 ' There is one time step per file, so each output holds a single dekad.
                 returnstatus = NetCDF.nc_def_dim(ncfileType, "time", 1, timedimid)
                 If returnstatus <> 0 Then
@@ -1166,7 +1170,8 @@ Public Class frmNetCDFfromBil_ManyNetCDF
                 ' position within the month. The offsets are counted from the first of the month.
                 ' The first dekad gives 0..9 and the second 10..19. The third runs from 20 to the
                 ' month's last day less one, e.g. 20..30 in a 31-day month and 20..27 in a
-                ' non-leap February.
+                ' non-leap February. actual_range stores them from the dekad's first day, the
+                ' origin of the units, so the third dekad of a 31-day month gives 0..10.
                 Select Case dv.Dekad
                     Case 1, 4, 7, 10, 13, 16, 19, 22, 25, 28, 31, 34
                         dekadstart = 0
@@ -1193,8 +1198,8 @@ Public Class frmNetCDFfromBil_ManyNetCDF
                 End Select
 
                 ReDim actualrange(1)
-                actualrange(0) = dekadstart
-                actualrange(1) = MonthDays
+                actualrange(0) = 0
+                actualrange(1) = MonthDays - dekadstart
                 lenactualrange = actualrange.GetUpperBound(0) + 1
                 returnstatus = NetCDF.nc_put_att_float(ncfileType, timedimid, "actual_range", NetCDF.nc_type.NC_FLOAT, lenactualrange, actualrange)
                 If returnstatus <> 0 Then
@@ -1393,7 +1398,9 @@ Public Class frmNetCDFfromBil_ManyNetCDF
                     Exit Sub
                 End If
 
-                NetCDF.nc_close(ncfileType)
+                Finally
+                    NetCDF.nc_close(ncfileType)
+                End Try
             End If
         Next
 
@@ -1500,7 +1507,7 @@ Public Class frmNetCDFfromBil_ManyNetCDF
                 dateformatIND = i
             End If
         Next
-        If dateformatIND <> -1 Then cmbGridDateFormat.SelectedIndex = dateformatIND
+        If dateformatIND <> -1 AndAlso dateformatIND < cmbGridDateFormat.Items.Count Then cmbGridDateFormat.SelectedIndex = dateformatIND
         ' DataMissingFrom is copied as text and only parsed when a conversion runs.
         txtMissingFrom.Text = ClimateParamDatasetOptions(selectedindex).DataMissingFrom
 
