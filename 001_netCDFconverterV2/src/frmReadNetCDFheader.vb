@@ -175,6 +175,7 @@ Public Class frmReadNetCDFheader
         LogText(header, "")
         LogText(header, "variables:")
         ' Loop through each variable.
+        Try
         For v = 0 To nvars - 1
             '  NF90_INQ_VAR returns a slew of information about a variable, given its ID.
             ierr = NetCDF.nc_inq_var(ncid, v, sbb, xtype, ndims, dims, ngatts)
@@ -273,14 +274,14 @@ Public Class frmReadNetCDFheader
                 If IsNothing(attvars(w)) = False Then
                     If attvars(w).ToLower.StartsWith("days since") = True Then
                         DataTimeUnit = TimeUnitType.Day
-                        Dim doy As String = attvars(w).Replace("days since ", "")
+                        Dim doy As String = attvars(w).Substring("days since".Length).TrimStart()
                         If IsNothing(doy) = True Then
                             doy = attvars(w).Replace("days since", "")
                         End If
                         Dim doyb() As String = doy.Split(New Char() {" "})
                         Dim YMD() As String = doyb(0).Split(New Char() {"-"})
                         ' These string parts are converted implicitly to numbers, and a part that
-                        ' is not numeric raises an exception that is not caught in this function.
+                        ' is not numeric raises an exception that closes the file and passes on to the caller.
                         Me.StartDateTime.Year = YMD(0)
                         Me.StartDateTime.Month = YMD(1)
                         Me.StartDateTime.Day = YMD(2)
@@ -294,7 +295,7 @@ Public Class frmReadNetCDFheader
 
                     ElseIf attvars(w).ToLower.StartsWith("hours since") = True Then
                         DataTimeUnit = TimeUnitType.Hour
-                        Dim doy As String = attvars(w).Replace("hours since ", "")
+                        Dim doy As String = attvars(w).Substring("hours since".Length).TrimStart()
                         If IsNothing(doy) = True Then
                             doy = attvars(w).Replace("hours since", "")
                         End If
@@ -317,6 +318,10 @@ Public Class frmReadNetCDFheader
 
             Next w
         Next v
+        Catch
+            NetCDF.nc_close(ncid)
+            Throw
+        End Try
 
         'Close the netCDF File
         ierr = NetCDF.nc_close(ncid)
@@ -330,6 +335,7 @@ handle_err:
         ' Every failed call in this function jumps here. After the message the function ends
         ' without Return, so the caller gets Nothing and shows empty text.
         MsgBox("error:" & NetCDF.nc_strerror(ierr))
+        NetCDF.nc_close(ncid)
 
     End Function
 
