@@ -65,8 +65,8 @@ Public Class Filter
                                     n = n + 1
                                 Next
                             Next
-                            ' The same missingval is passed to the statistic, written for
-                            ' out-of-range results, and used for border padding.
+                            ' The same missingval is passed to the statistic and, limited to 0 to 255,
+                            ' written for out-of-range results and used for border padding.
                             statv = ImageGlobalStatistics.CalcStatistic(statVals, statistic, missingval, 50)
                             ' Assigning a Double to a Byte rounds to the nearest whole number,
                             ' with halves going to even, so 12.5 is stored as 12 and 13.5 as 14. A
@@ -74,12 +74,12 @@ Public Class Filter
                             If statv >= 0 And statv <= 255 Then
                                 arr2(i, j) = statv
                             Else
-                                arr2(i, j) = missingval
+                                arr2(i, j) = Math.Max(0, Math.Min(255, missingval))
                             End If
                         ElseIf padwithorigvals And Not padwithmissval Then
                             arr2(i, j) = arr(i, j)
                         ElseIf padwithmissval And Not padwithorigvals Then
-                            arr2(i, j) = missingval
+                            arr2(i, j) = Math.Max(0, Math.Min(255, missingval))
                         End If
                     Next
                 Next
@@ -575,12 +575,12 @@ Public Class Filter
                             If statv >= 0 And statv <= 255 Then
                                 arr2(i, j) = statv
                             Else
-                                arr2(i, j) = missingval
+                                arr2(i, j) = Math.Max(0, Math.Min(255, missingval))
                             End If
                         ElseIf padwithorigvals And Not padwithmissval Then
                             arr2(i, j) = arr(i, j)
                         ElseIf padwithmissval And Not padwithorigvals Then
-                            arr2(i, j) = missingval
+                            arr2(i, j) = Math.Max(0, Math.Min(255, missingval))
                         End If
                     Next
                 Next
