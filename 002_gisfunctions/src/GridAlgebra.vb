@@ -65,7 +65,7 @@ Public Class GridAlgebra
     Function SetVarFileName(ByVal varname As String, ByVal filename As String) As Object
         Dim i As Integer
         For i = 0 To UsedVariables.GetUpperBound(0)
-            If UsedVariables(i).VarName.ToLower = varname.ToLower Then
+            If UsedVariables(i).VarName IsNot Nothing AndAlso UsedVariables(i).VarName.ToLower = varname.ToLower Then
                 UsedVariables(i).VarFileName = filename
                 Exit For
             End If
@@ -181,7 +181,7 @@ Public Class GridAlgebra
                                 End With
                                 ' The no-data range is forwarded only when both bounds have
                                 ' been set away from -9999999.
-                                If MissingValueFrom = -9999999 And MissingValueTo = -9999999 Then
+                                If MissingValueFrom = -9999999 Or MissingValueTo = -9999999 Then
                                     WindowGrid.ReadSubWindowGeoCoords(origexpr, result, True, AnalysisGridHdr, True, minx, miny, maxx, maxy, -9999, -9999, -9999)
                                 Else
                                     WindowGrid.ReadSubWindowGeoCoords(origexpr, result, True, AnalysisGridHdr, True, minx, miny, maxx, maxy, MissingValueFrom, MissingValueTo, MissingValueTo)
@@ -422,9 +422,9 @@ Public Class GridAlgebra
                                     ulx = .ulxmap
                                     rightx = .ulxmap + (.ncols - 1) * .xdim
                                     uppery = .ulymap
-                                    lowery = .ulxmap - (.nrows - 1) * .ydim
+                                    lowery = .ulymap - (.nrows - 1) * .ydim
                                 End With
-                                WindowGrid.ReadSubWindowGeoCoords(origexpr, result, False, AnalysisGridHdr, ulx <> 0, lowery, rightx, uppery, -1, MissingValueFrom, MissingValueTo, MissingValueTo)
+                                WindowGrid.ReadSubWindowGeoCoords(origexpr, result, False, AnalysisGridHdr, True, ulx, lowery, rightx, uppery, MissingValueFrom, MissingValueTo, MissingValueTo)
                             End If
                         Else
                             ScalarToGrid(result, CDbl(leftoperand), AnalysisGridHdr)
