@@ -91,7 +91,7 @@ Partial Public Class ImageAlgebraFunctions
     ReDim aDataArray(Microsoft.VisualBasic.UBound(afloatarray))
     Dim l As Integer
     For l = 0 To Microsoft.VisualBasic.UBound(afloatarray)
-      If (afloatarray(l) >= MissingValueFrom And afloatarray(l) <= MissingValueTo) Then
+      If (afloatarray(l) >= MissingValueFrom And afloatarray(l) <= MissingValueTo) Or (anumber = 0) Then
         aDataArray(l) = MissingValueFrom
       Else
         aDataArray(l) = Math.Round(afloatarray(l) / anumber)
@@ -106,7 +106,7 @@ Partial Public Class ImageAlgebraFunctions
     ReDim aDataArray(Microsoft.VisualBasic.UBound(afloatarray1))
     Dim l As Integer
     For l = 0 To Microsoft.VisualBasic.UBound(afloatarray1)
-      If (afloatarray1(l) >= MissingValueFrom And afloatarray1(l) <= MissingValueTo) Or (afloatarray2(l) >= MissingValueFrom And afloatarray2(l) <= MissingValueTo) Then
+      If (afloatarray1(l) >= MissingValueFrom And afloatarray1(l) <= MissingValueTo) Or (afloatarray2(l) >= MissingValueFrom And afloatarray2(l) <= MissingValueTo) Or (afloatarray2(l) = 0) Then
         aDataArray(l) = MissingValueFrom
       Else
         aDataArray(l) = Math.Round(afloatarray1(l) / afloatarray2(l))
@@ -393,7 +393,7 @@ Partial Public Class ImageAlgebraFunctions
     ReDim aDataArray(Microsoft.VisualBasic.UBound(afloatarray1))
     Dim l As Integer
     For l = 0 To Microsoft.VisualBasic.UBound(afloatarray1)
-      If (afloatarray1(l) >= MissingValueFrom And afloatarray1(l) <= MissingValueTo) Or (afloatarray2(l) >= MissingValueFrom And afloatarray2(l) <= MissingValueTo) Then
+      If (afloatarray1(l) >= MissingValueFrom And afloatarray1(l) <= MissingValueTo) Or (afloatarray2(l) >= MissingValueFrom And afloatarray2(l) <= MissingValueTo) Or (afloatarray2(l) = 0) Then
         aDataArray(l) = MissingValueFrom
       Else
         ' Both operands are Int16, but "/" yields a Double, so 7 / 2 gives 3.5 rather than 3.
@@ -437,10 +437,13 @@ Partial Public Class ImageAlgebraFunctions
 
       blnaligned = True
       For i = 1 To l
-        If imagenamelist(i) <> "" AndAlso bilh.ulxmap = abilhdrs(i).ulxmap AndAlso bilh.ulymap = abilhdrs(i).ulymap _
-              AndAlso bilh.xdim = abilhdrs(i).xdim AndAlso bilh.ydim = abilhdrs(i).ydim AndAlso bilh.ncols = abilhdrs(i).ncols Then
+        If imagearr(i) <> "" AndAlso bilh.ulxmap = abilhdrs(i).ulxmap AndAlso bilh.ulymap = abilhdrs(i).ulymap _
+              AndAlso bilh.xdim = abilhdrs(i).xdim AndAlso bilh.ydim = abilhdrs(i).ydim AndAlso bilh.ncols = abilhdrs(i).ncols _
+              AndAlso bilh.nrows = abilhdrs(i).nrows Then
           Dim nrows = bilh.nrows
           Dim nrows1 = abilhdrs(i).nrows
+        Else
+          blnaligned = False
         End If
       Next
 
@@ -535,6 +538,7 @@ Partial Public Class ImageAlgebraFunctions
             outimage(i) = MissingValueFrom
           End If
         Next
+        ImageListFunctions = True
       End If
     End If
 
@@ -612,26 +616,27 @@ Partial Public Class ImageAlgebraFunctions
 
         'process the images as per the list.
 
+        Dim cellsums(UBound(outimage)) As Double
         Select Case listoperation.ToLower
           Case "sum"
             For i = 0 To UBound(outimage)
               For j As Integer = 1 To l
-                ' outimage is Int16 here, so each partial sum is narrowed back to Int16 after
-                ' every addition and its fraction is rounded away at each step: adding 0.4 and
-                ' then 0.4 to 0 gives 0, not 1.
-                outimage(i) += ImageData(j).arr(i)
+                ' Each cell is summed as Double and narrowed to Int16 once, so adding 0.4 and
+                ' then 0.4 to 0 gives 1.
+                cellsums(i) += ImageData(j).arr(i)
               Next
+              outimage(i) = cellsums(i)
             Next
           Case "average"
             For i = 0 To UBound(outimage)
               For j As Integer = 1 To l
-                outimage(i) += ImageData(j).arr(i)
+                cellsums(i) += ImageData(j).arr(i)
               Next
             Next
             For i = 0 To UBound(outimage)
               ' The quotient is narrowed to Int16 with halves rounded to even: a sum of 7 over 2
               ' images is 3.5 and is stored as 4.
-              outimage(i) = outimage(i) / l
+              outimage(i) = cellsums(i) / l
             Next
 
           Case "range"
@@ -672,6 +677,7 @@ Partial Public Class ImageAlgebraFunctions
             outimage(i) = MissingValueFrom
           End If
         Next
+        ImageListFunctions = True
       End If
     End If
   End Function
