@@ -112,6 +112,7 @@ Partial Public Class ImageAlgebraFunctions
             ' input files are not changed.
             imghdr1.byteorder = "I"
             MapIO.writeArrayTofltFile(outfilename, outimage, imghdr1)
+            ImageListFunctions = True
         End If
     End Function
     ' Writes the appropriate scores to a file 
@@ -166,25 +167,27 @@ Partial Public Class ImageAlgebraFunctions
 
             Select Case listoperation.ToLower
                 Case "sum"
+                    Dim cellsum(outimage.GetUpperBound(0)) As Double
                     For j = 0 To outimage.GetUpperBound(0)
                         For i = 1 To filecount
-                            ' The running sum is stored back into Int16 after every addition. Each
-                            ' partial sum is therefore rounded, and it must stay within -32768 to
-                            ' 32767 or the conversion throws OverflowException.
-                            outimage(j) = outimage(j) + filearrays(i).arr(j)
+                            ' The sum is kept in Double and rounded to Int16 once; it must stay
+                            ' within -32768 to 32767 or the conversion throws OverflowException.
+                            cellsum(j) = cellsum(j) + filearrays(i).arr(j)
                         Next
+                        outimage(j) = CShort(cellsum(j))
                     Next
                 Case "average"
+                    Dim avgsum(outimage.GetUpperBound(0)) As Double
                     For j = 0 To outimage.GetUpperBound(0)
                         For i = 1 To filecount
-                            outimage(j) = outimage(j) + filearrays(i).arr(j)
+                            avgsum(j) = avgsum(j) + filearrays(i).arr(j)
                         Next
                     Next
                     For j = 0 To outimage.GetUpperBound(0)
-                        ' Each partial sum was already rounded to Int16 as it was added, so this
-                        ' averages rounded sums. For example, three grids of 1.4 give running sums
-                        ' of 1, 2 and 3, and then 3 / 3 = 1.
-                        outimage(j) = CShort((outimage(j)) / (filecount))
+                        ' The sums are kept in Double and only the average is rounded to Int16.
+                        ' For example, three grids of 1.4 give a sum of 4.2, and then 4.2 / 3 = 1.4
+                        ' is stored as 1.
+                        outimage(j) = CShort((avgsum(j)) / (filecount))
                     Next
                 Case "range"
                 Case "minimum"
@@ -214,6 +217,7 @@ Partial Public Class ImageAlgebraFunctions
             ' The Int16 result is written with the bit depth set to 16 in the header above, so the
             ' header and the data agree.
             MapIO.writeArrayToBilFile(outfilename, outimage, imghdr1)
+            ImageListFunctions = True
         End If
     End Function
 
