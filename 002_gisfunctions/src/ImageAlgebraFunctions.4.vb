@@ -237,9 +237,7 @@ Partial Public Class ImageAlgebraFunctions
         ReDim aDataArray(afloatarray1.GetUpperBound(0))
         Dim ncnt As Integer
         For ncnt = 0 To afloatarray1.GetUpperBound(0)
-            ' The sum is converted to Short before it is widened to Single. The output
-            ' therefore stays within the Short range even though the array is Single.
-            aDataArray(ncnt) = CShort(afloatarray1(ncnt) + afloatarray2(ncnt))
+            aDataArray(ncnt) = CSng(afloatarray1(ncnt)) + afloatarray2(ncnt)
         Next
     End Function
     Public Shared Function ImageSubtract(ByRef afloatarray() As Short, ByVal anumber As Double, ByRef aDataArray() As Single)
@@ -253,7 +251,7 @@ Partial Public Class ImageAlgebraFunctions
         ReDim aDataArray(afloatarray1.GetUpperBound(0))
         Dim ncnt As Integer
         For ncnt = 0 To afloatarray1.GetUpperBound(0)
-            aDataArray(ncnt) = CShort(afloatarray1(ncnt) - afloatarray2(ncnt))
+            aDataArray(ncnt) = CSng(afloatarray1(ncnt)) - afloatarray2(ncnt)
         Next
     End Function
     Public Shared Function ImageMultiply(ByRef afloatarray() As Short, ByVal anumber As Double, ByRef aDataArray() As Single)
@@ -269,7 +267,7 @@ Partial Public Class ImageAlgebraFunctions
         ReDim aDataArray(afloatarray1.GetUpperBound(0))
         Dim ncnt As Integer
         For ncnt = 0 To afloatarray1.GetUpperBound(0)
-            aDataArray(ncnt) = CShort(afloatarray1(ncnt) * afloatarray2(ncnt))
+            aDataArray(ncnt) = CDbl(afloatarray1(ncnt)) * afloatarray2(ncnt)
         Next
     End Function
     Public Shared Function ImageDivide(ByRef afloatarray() As Short, ByVal anumber As Double, ByRef aDataArray() As Single, ByVal missingvalue As Double)
@@ -368,6 +366,7 @@ Partial Public Class ImageAlgebraFunctions
             ' georeference follow that file.
             abilhdr = abilhdrs(1)
             abilhdr.nbits = 33
+            ImageListFunctions = True
         End If
     End Function
     ''' <summary>
@@ -419,6 +418,7 @@ Partial Public Class ImageAlgebraFunctions
             If allequal Then
                 'all same size
                 ReDim outimage(abilhdrs(1).ncols * abilhdrs(1).nrows - 1)
+                Dim cellsums(outimage.GetUpperBound(0)) As Double
                 Dim afla(0 To c) As floatarrays
                 ReDim afla(0 To c)
                 For cnt = 1 To c
@@ -431,26 +431,23 @@ Partial Public Class ImageAlgebraFunctions
                                 If ncnt = 30000 Then
                                     ncnt = ncnt
                                 End If
-                                ' The Short pixel is added to a Single value, and the result
-                                ' is rounded back to Short on every store. Fractional inputs
-                                ' can therefore vanish: 0.5 + 0.5 accumulates as 0, then 0.
-                                ' The running total must also stay within -32768..32767.
-                                outimage(ncnt) += afla(cnt).arr(ncnt)
+                                ' The sum is kept in Double and rounded to Short once, so
+                                ' 0.5 + 0.5 gives 1. The total must stay within -32768..32767.
+                                cellsums(ncnt) += afla(cnt).arr(ncnt)
                             Next
+                            outimage(ncnt) = cellsums(ncnt)
                         Next
                     Case "average"
                         For ncnt = 0 To outimage.GetUpperBound(0)
                             For cnt = 1 To c
-                                ' The running sum is held in Short, so the whole sum, not only
-                                ' the average, must fit the Short range.
-                                outimage(ncnt) += afla(cnt).arr(ncnt)
+                                cellsums(ncnt) += afla(cnt).arr(ncnt)
                             Next
                         Next
                         For ncnt = 0 To outimage.GetUpperBound(0)
-                            ' The division is done in Single and rounded half-to-even on
+                            ' The division is done in Double and rounded half-to-even on
                             ' store. For example, a sum of 5 over c = 2 gives 2.5, which is
                             ' stored as 2.
-                            outimage(ncnt) = outimage(ncnt) / c
+                            outimage(ncnt) = cellsums(ncnt) / c
                         Next
                     Case "range"
                     Case "minimum"
@@ -464,6 +461,7 @@ Partial Public Class ImageAlgebraFunctions
                 ' every file was checked to share its extent.
                 abilhdr = abilhdrs(1)
                 abilhdr.nbits = 16
+                ImageListFunctions = True
             End If
         End If
     End Function
