@@ -120,6 +120,7 @@ Partial Public Class ImageAlgebraFunctions
         OutHdr.nbits = 33
         OutHdr.byteorder = "I"
         MapIO.writeArrayTofltFile(outfilename, outimage, OutHdr)
+        Return True
     End Function
     ''' <summary>
     ''' Same as the Single overload, but results are stored as Short and written as a 16-bit file.
@@ -181,6 +182,7 @@ Partial Public Class ImageAlgebraFunctions
         ReDim outimage(ImageHdr(1).ncols * ImageHdr(1).nrows - 1)
         Dim ia(pNumImages) As floatarrays
         ReDim ia(pNumImages)
+        Dim cellsums(outimage.GetUpperBound(0)) As Double
         For i = 1 To pNumImages
             ' Inputs are read as floats whatever their bit depth.
             MapIO.ReadAnyBilImageTo1D_FloatArray(ImageName(i), ia(i).arr)
@@ -191,21 +193,21 @@ Partial Public Class ImageAlgebraFunctions
                 For j = 0 To outimage.GetUpperBound(0)
                     For i = 1 To pNumImages
                         If j = 30000 Then j = j
-                        ' Each addition is rounded to Short, and a sum outside -32768 to 32767
-                        ' throws OverflowException. For example, 0 + 1.4 gives 1, and then 1 + 1.4
-                        ' gives 2, not 3.
-                        outimage(j) += ia(i).arr(j)
+                        ' Each cell is summed as Double and rounded to Short once; a total outside
+                        ' -32768 to 32767 throws OverflowException.
+                        cellsums(j) += ia(i).arr(j)
                     Next i
+                    outimage(j) = cellsums(j)
                 Next j
             Case "average"
                 For j = 0 To outimage.GetUpperBound(0)
                     For i = 1 To pNumImages
-                        outimage(j) += ia(i).arr(j)
+                        cellsums(j) += ia(i).arr(j)
                     Next i
                 Next j
                 For j = 0 To outimage.GetUpperBound(0)
                     ' Integer division is not used here. The quotient is rounded back to Short.
-                    outimage(j) = outimage(j) / pNumImages
+                    outimage(j) = cellsums(j) / pNumImages
                 Next j
             Case "range"
             Case "minimum"
@@ -222,6 +224,7 @@ Partial Public Class ImageAlgebraFunctions
         OutHdr.nbits = 16
         OutHdr.byteorder = "I"
         MapIO.writeArrayToBilFile(outfilename, outimage, OutHdr)
+        Return True
     End Function
 
 End Class
