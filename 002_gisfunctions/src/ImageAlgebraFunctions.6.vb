@@ -104,9 +104,7 @@ Partial Public Class ImageAlgebraFunctions
                             End If
 
                         Next
-                        If imagecounts(i) >= minimumnumber Then
-                            ' When minimumnumber is 0, a pixel with no valid values reaches this
-                            ' line with a count of 0, and 0/0 in Single gives NaN.
+                        If imagecounts(i) > 0 AndAlso imagecounts(i) >= minimumnumber Then
                             outimage(i) = outimage(i) / imagecounts(i)
                         Else
                             outimage(i) = MissingValueOut
@@ -258,11 +256,13 @@ Partial Public Class ImageAlgebraFunctions
                     Else
                         If System.IO.Path.GetExtension(outfilename) <> "" Then
                             outdir = System.IO.Path.GetDirectoryName(outfilename)
+                        Else
+                            outdir = outfilename
+                            System.IO.Directory.CreateDirectory(outdir)
                         End If
                     End If
-                    ' outdir is only set when outfilename is an existing file, an existing
-                    ' directory, or a path with an extension. Any other outfilename leaves it
-                    ' unset here.
+                    ' outdir is the folder of an existing file or of a path with an extension.
+                    ' Any other outfilename is taken as the folder itself, created if missing.
                     If outdir.EndsWith("\") = False Then outdir = outdir & "\"
                     For i = 1 To filleditemcount
 
@@ -375,9 +375,9 @@ Partial Public Class ImageAlgebraFunctions
 
             End Select
 
-            ' Only z-scores skips writing outfilename. For every other operation, outimage is
-            ' written when writeoutputs is set.
-            If listoperation.ToLower <> "z-scores" Then
+            ' The per-image operations (z-scores, pct avg, anomalies, pct anoms) skip writing
+            ' outfilename. For every other operation, outimage is written when writeoutputs is set.
+            If listoperation.ToLower <> "z-scores" AndAlso listoperation.ToLower <> "pct avg" AndAlso listoperation.ToLower <> "anomalies" AndAlso listoperation.ToLower <> "pct anoms" Then
                 If writeoutputs Then
                     Dim refheader As gisTypes.BilHeader = ReferenceHeader
                     refheader.nbits = 33
@@ -390,6 +390,7 @@ Partial Public Class ImageAlgebraFunctions
                 End If      'write outputs
             End If
 
+            ImageListFunctionsNew = True
         End If 'filenames > 0
     End Function
     '*************************************************************************************************************
@@ -439,8 +440,7 @@ Partial Public Class ImageAlgebraFunctions
 
         If filledcount > 0 Then
 
-            ' Pixels that do not reach minimumnumber are never assigned, so they keep the 0 left
-            ' by this ReDim.
+            ' Pixels that do not reach minimumnumber are set to MissingValueOut below.
             ReDim outimage((ReferenceHeader.ncols * ReferenceHeader.nrows) - 1)
             Dim imagecounts(((ReferenceHeader.ncols * ReferenceHeader.nrows)) - 1) As Short
             Dim fillimages(filledcount) As floatarrays
@@ -479,6 +479,8 @@ Partial Public Class ImageAlgebraFunctions
                     ' The Single rank is stored in a Short array, so it is rounded implicitly
                     ' under Option Strict Off.
                     outimage(i) = r
+                Else
+                    outimage(i) = MissingValueOut
                 End If
             Next
             If writeoutputs Then
@@ -489,6 +491,7 @@ Partial Public Class ImageAlgebraFunctions
 
                 MapIO.writeArrayToBilFile(outfilename, outimage, refheader16)
             End If      'write outputs
+            ImageRank = True
         End If          'filenames > 0
     End Function
     '*************************************************************************************************************
@@ -567,7 +570,7 @@ Partial Public Class ImageAlgebraFunctions
                 ' Only pixels with at least minimumnumber valid values get a rate; the rest get
                 ' MissingValueOut.
                 If validcount >= minimumnumber Then
-                    For k As Integer = 0 To valuearray.GetUpperBound(0)
+                    For k As Integer = 0 To validcount - 1
                         ' Both range limits are inclusive.
                         If valuearray(k) >= RangeLowerLimit And valuearray(k) <= RangeUpperLimit Then
                             totalcount = totalcount + 1
@@ -595,6 +598,7 @@ Partial Public Class ImageAlgebraFunctions
                 End If
 
             End If      'write outputs
+            ImageListCountInRangePerDecade = True
         End If          'filenames > 0
     End Function
 
