@@ -78,7 +78,7 @@ Public Shared Function ImageListCountInRange(ByVal imagenamelist() As String, By
             ' Cells below the threshold get MissingValueOut instead of a count.
             If VldCount >= Maxmissingallowed Then
                 'finished adding values to cell array
-                For ccc As Integer = 0 To CellArray.GetUpperBound(0)
+                For ccc As Integer = 0 To VldCount - 1
                     ' Both range limits are inclusive. The count lies between 0 and the number of
                     ' valid values, not the number of images.
                     If CellArray(ccc) >= RangeLowerLimit And CellArray(ccc) <= RangeUpperLimit Then RangeTrueCount += 1
@@ -103,6 +103,7 @@ Public Shared Function ImageListCountInRange(ByVal imagenamelist() As String, By
             End If
 
         End If
+        ImageListCountInRange = True
     End If
 End Function
 
@@ -185,6 +186,7 @@ Public Shared Function ImagePercentileToQuantity(ByVal imagenamelist() As String
 
         End If
 
+        ImagePercentileToQuantity = True
     End If
 
 End Function
@@ -220,7 +222,7 @@ Public Shared Function ImagePercentileToQuantity(ByVal imagenamelist() As String
     ' The percentile grid is checked only against the first existing image's rows, columns and
     ' cell size, not against ReferenceHeader. If they differ, nothing is computed or written and
     ' outimage is left as passed in.
-    If PctileHeader.nrows = BilHeaders(1).nrows And PctileHeader.ncols = BilHeaders(1).ncols And PctileHeader.xdim = BilHeaders(1).xdim Then
+    If ImageCount > 0 AndAlso (PctileHeader.nrows = BilHeaders(1).nrows And PctileHeader.ncols = BilHeaders(1).ncols And PctileHeader.xdim = BilHeaders(1).xdim) Then
         ReDim percentilegrid(ReferenceHeader.ncols * ReferenceHeader.nrows - 1)
         If ImageCount > 0 Then
             ReDim outimage(ReferenceHeader.ncols * ReferenceHeader.nrows - 1)
@@ -272,6 +274,7 @@ Public Shared Function ImagePercentileToQuantity(ByVal imagenamelist() As String
                 End If
             End If
         End If
+        ImagePercentileToQuantity = True
     End If
 
 End Function
@@ -350,6 +353,7 @@ Public Shared Function ImageQuantityToPercentile(ByVal imagenamelist() As String
 
         End If
 
+        ImageQuantityToPercentile = True
     End If
 
 End Function
@@ -383,7 +387,7 @@ Public Shared Function ImageQuantityToPercentile(ByVal imagenamelist() As String
     Dim PctileHeader As BilHeader = MapIO.ReadBilOrFloat_Headerfile(quantileGridFile)
     Dim percentilegrid() As Single
 
-    If PctileHeader.nrows = BilHeaders(1).nrows And PctileHeader.ncols = BilHeaders(1).ncols And PctileHeader.xdim = BilHeaders(1).xdim Then
+    If ImageCount > 0 AndAlso (PctileHeader.nrows = BilHeaders(1).nrows And PctileHeader.ncols = BilHeaders(1).ncols And PctileHeader.xdim = BilHeaders(1).xdim) Then
         ReDim percentilegrid(ReferenceHeader.ncols * ReferenceHeader.nrows - 1)
         'check reference header versus available free memory
         'NOTE THINKING ON THIS FN SUGGESTS THAT LOADING THAT ARRAY INTO MEMORY IN FRAGMENTS WON'T DO ANYTHING
@@ -414,7 +418,7 @@ Public Shared Function ImageQuantityToPercentile(ByVal imagenamelist() As String
             FlaggedImageIsFullCover = True
             Dim FirstImageHeader As BilHeader
             FirstImageHeader = MapIO.ReadBil_HeaderFile(imageFileNames(1))
-            For i As Integer = 0 To imageFileNames.GetUpperBound(0)
+            For i As Integer = 1 To imageFileNames.GetUpperBound(0)
                 If ImageCompare.Image1IsCollocatedWithImage2(FirstImageHeader, MapIO.ReadBil_HeaderFile(imageFileNames(i))) = False Then
                     FlaggedImageIsFullCover = False
                     Exit For
@@ -462,7 +466,7 @@ Public Shared Function ImageQuantityToPercentile(ByVal imagenamelist() As String
             Dim CellArray() As Single = Nothing
 
             For cellcount As Integer = 0 To outimage.GetUpperBound(0)
-
+                CellArray = Nothing
                 For filecount As Integer = 1 To ImageCount
                     If (ImageArray(filecount).arr(cellcount) < MissingValueFrom OrElse ImageArray(filecount).arr(cellcount) > MissingValueTo) Then
 
@@ -496,6 +500,7 @@ Public Shared Function ImageQuantityToPercentile(ByVal imagenamelist() As String
 
         End If
 
+        ImageQuantityToPercentile = True
     End If
 
 End Function
@@ -515,6 +520,7 @@ Public Shared Function ImageRegression(PredictandObs() As Double, PredictorImage
     Dim BilHeaders() As BilHeader
     Dim imageFileNames() As String
 
+    Dim obsIndex() As Integer
     For i As Integer = 0 To PredictorImageFiles.GetUpperBound(0)
         If PredictorImageFiles(i) = "" Then Continue For
         If Not File.Exists(PredictorImageFiles(i)) Then Continue For
@@ -523,6 +529,8 @@ Public Shared Function ImageRegression(PredictandObs() As Double, PredictorImage
         ReDim Preserve imageFileNames(ImageCount)
         BilHeaders(ImageCount) = MapIO.ReadBilOrFloat_Headerfile(PredictorImageFiles(i))
         imageFileNames(ImageCount) = PredictorImageFiles(i)
+        ReDim Preserve obsIndex(ImageCount)
+        obsIndex(ImageCount) = i + 1
         Dim nbits As Integer = BilHeaders(ImageCount).nbits
     Next
 
@@ -551,11 +559,9 @@ Public Shared Function ImageRegression(PredictandObs() As Double, PredictorImage
         For cellcount As Integer = 0 To r2image.GetUpperBound(0)
             For filecount As Integer = 1 To ImageCount
                 If (ImageArray(filecount).arr(cellcount) < MissingValueFrom OrElse ImageArray(filecount).arr(cellcount) > MissingValueTo) Then
-                    ' PredictandObs is indexed by filecount, which counts only non-empty names of
-                    ' files that exist, starting at 1. So element 0 is never read, the array needs
-                    ' at least ImageCount + 1 elements, and a skipped file name shifts which
-                    ' observation pairs with which image.
-                    If (PredictandObs(filecount) < MissingValueFrom OrElse PredictandObs(filecount) > MissingValueTo) Then
+                    ' PredictandObs is 1-based: PredictorImageFiles(i) pairs with PredictandObs(i + 1),
+                    ' so skipped names do not shift the pairing.
+                    If (PredictandObs(obsIndex(filecount)) < MissingValueFrom OrElse PredictandObs(obsIndex(filecount)) > MissingValueTo) Then
 
                         indimagesnvld(cellcount) += 1
                         ' The pair arrays are filled from index 1 and resized to the count on each
@@ -564,7 +570,7 @@ Public Shared Function ImageRegression(PredictandObs() As Double, PredictorImage
                         ReDim Preserve CellXArray(indimagesnvld(cellcount))
                         ReDim Preserve CellYArray(indimagesnvld(cellcount))
                         CellXArray(indimagesnvld(cellcount)) = ImageArray(filecount).arr(cellcount)
-                        CellYArray(indimagesnvld(cellcount)) = PredictandObs(filecount)
+                        CellYArray(indimagesnvld(cellcount)) = PredictandObs(obsIndex(filecount))
                     End If
                 End If
             Next
@@ -632,6 +638,7 @@ Public Shared Function ImageRegression(PredictandObs() As Double, PredictorImage
             Call MapIO.writeArrayTofltFile(intgrid, intimage, outheader)
             Call MapIO.writeArrayTofltFile(r2grid, r2image, outheader)
         End If
+        ImageRegression = True
     End If
 
 End Function
