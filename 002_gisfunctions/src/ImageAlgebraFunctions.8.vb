@@ -241,6 +241,7 @@ Partial Public Class ImageAlgebraFunctions
                 Next
 
             End If
+            Return True
         Else
 
         End If
@@ -253,6 +254,7 @@ Partial Public Class ImageAlgebraFunctions
     ''' </summary>
     Public Shared Function ImageRegression(ByVal PredictandObs As Double(), ByVal PredictorImageFiles As String(), ByVal OutputFolder As String, ByVal OutputPrefix As String, ByVal ReferenceHeader As gisTypes.BilHeader, ByVal OutputAsPctInt As Boolean, ByVal statsarray() As Boolean, Optional ByVal MissingValueFrom As Integer = -9999, Optional ByVal MissingValueTo As Integer = -9999, Optional ByVal MissingValueOut As Integer = -9999, Optional ByVal MaxAllowedMissingPercentage As Integer = 50, Optional ByVal MaskOutStatInsignif As Boolean = False, Optional ByVal StatSignificance As Double = 95.0) As Boolean
         Dim x As Integer
+        Dim PredictorObsIdx() As Integer
         Dim PredictorHeader() As gisTypes.BilHeader
         Dim PredictorFiles() As String
         Dim XsFound As Integer = 0
@@ -260,7 +262,8 @@ Partial Public Class ImageAlgebraFunctions
         For x = 0 To PredictorImageFiles.GetUpperBound(0)
             If Not PredictorImageFiles(x) = "" AndAlso System.IO.File.Exists(PredictorImageFiles(x)) Then
                 XsFound += 1
-                ReDim Preserve PredictorHeader(XsFound), PredictorFiles(XsFound)
+                ReDim Preserve PredictorHeader(XsFound), PredictorFiles(XsFound), PredictorObsIdx(XsFound)
+                PredictorObsIdx(XsFound) = x + 1
                 PredictorHeader(XsFound) = MapIO.ReadBilOrFloat_Headerfile(PredictorImageFiles(x))
                 PredictorFiles(XsFound) = PredictorImageFiles(x)
                 Dim bits As Integer = PredictorHeader(XsFound).nbits
@@ -319,15 +322,14 @@ Partial Public Class ImageAlgebraFunctions
                 ' to cell.
                 For x = 1 To XsFound
                     If Not (allXArrays(x).arr(OutPtr) >= MissingValueFrom And allXArrays(x).arr(OutPtr) <= MissingValueTo) Then
-                        ' PredictandObs is read with the 1-based count of existing predictor
-                        ' files. PredictandObs(0) is never read, and observation x belongs to the
-                        ' x-th existing file, not the x-th entry of PredictorImageFiles.
-                        If Not (PredictandObs(x) >= MissingValueFrom And PredictandObs(x) <= MissingValueTo) Then
+                        ' PredictandObs is 1-based: PredictorImageFiles(i) pairs with
+                        ' PredictandObs(i + 1), so skipped names do not shift the pairing.
+                        If Not (PredictandObs(PredictorObsIdx(x)) >= MissingValueFrom And PredictandObs(PredictorObsIdx(x)) <= MissingValueTo) Then
                             n(OutPtr) += 1
                             ReDim Preserve FirstArray(n(OutPtr)), SecondArray(1, n(OutPtr)), allstats(n(OutPtr))
                             FirstArray(n(OutPtr)) = allXArrays(x).arr(OutPtr)
                             SecondArray(1, n(OutPtr)) = allXArrays(x).arr(OutPtr)
-                            allstats(n(OutPtr)) = PredictandObs(x)
+                            allstats(n(OutPtr)) = PredictandObs(PredictorObsIdx(x))
                         End If
                     End If
                 Next
@@ -427,6 +429,7 @@ Partial Public Class ImageAlgebraFunctions
                 Next
 
             End If
+            Return True
         End If
 
     End Function
@@ -438,6 +441,7 @@ Partial Public Class ImageAlgebraFunctions
     ''' </summary>
     Public Shared Function ImageRegression(ByVal PredictandImageFiles As String(), ByVal PredictorObs As Double(), ByVal OutputFolder As String, ByVal OutputPrefix As String, ByVal ReferenceHeader As gisTypes.BilHeader, ByVal OutputAsPctInt As Boolean, Optional ByVal MissingValueFrom As Integer = -9999, Optional ByVal MissingValueTo As Integer = -9999, Optional ByVal MissingValueOut As Integer = -9999, Optional ByVal MaxAllowedMissingPercentage As Integer = 50) As Boolean
         Dim x As Integer
+        Dim PredictandObsIdx() As Integer
         Dim PredictandHeader() As gisTypes.BilHeader
         Dim PredictandFiles() As String
         Dim YsFound As Integer = 0
@@ -445,7 +449,8 @@ Partial Public Class ImageAlgebraFunctions
         For x = 0 To PredictandImageFiles.GetUpperBound(0)
             If Not PredictandImageFiles(x) = "" AndAlso System.IO.File.Exists(PredictandImageFiles(x)) Then
                 YsFound += 1
-                ReDim Preserve PredictandHeader(YsFound), PredictandFiles(YsFound)
+                ReDim Preserve PredictandHeader(YsFound), PredictandFiles(YsFound), PredictandObsIdx(YsFound)
+                PredictandObsIdx(YsFound) = x + 1
                 PredictandHeader(YsFound) = MapIO.ReadBilOrFloat_Headerfile(PredictandImageFiles(x))
                 PredictandFiles(YsFound) = PredictandImageFiles(x)
                 Dim bits As Integer = PredictandHeader(YsFound).nbits
@@ -480,13 +485,13 @@ Partial Public Class ImageAlgebraFunctions
 
                 For x = 1 To YsFound
                     If Not (allYArrays(x).arr(OutPtr) >= MissingValueFrom And allYArrays(x).arr(OutPtr) <= MissingValueTo) Then
-                        ' PredictorObs is read with the 1-based count of existing predictand
-                        ' files, so PredictorObs(0) is never read.
-                        If Not (PredictorObs(x) >= MissingValueFrom And PredictorObs(x) <= MissingValueTo) Then
+                        ' PredictorObs is 1-based: PredictandImageFiles(i) pairs with
+                        ' PredictorObs(i + 1), so skipped names do not shift the pairing.
+                        If Not (PredictorObs(PredictandObsIdx(x)) >= MissingValueFrom And PredictorObs(PredictandObsIdx(x)) <= MissingValueTo) Then
                             n(OutPtr) += 1
                             ReDim Preserve FirstArray(n(OutPtr)), allstats(n(OutPtr))
                             FirstArray(n(OutPtr)) = allYArrays(x).arr(OutPtr)
-                            allstats(n(OutPtr)) = PredictorObs(x)
+                            allstats(n(OutPtr)) = PredictorObs(PredictandObsIdx(x))
                         End If
                     End If
                 Next
@@ -547,6 +552,7 @@ Partial Public Class ImageAlgebraFunctions
                 MapIO.writeArrayTofltFile(InterceptFile, interceptOut, OutHeader)
                 MapIO.writeArrayTofltFile(R2File, r2Out, OutHeader)
             End If
+            Return True
         End If
 
     End Function
