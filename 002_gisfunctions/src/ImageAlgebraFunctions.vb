@@ -520,7 +520,7 @@ Partial Public Class ImageAlgebraFunctions
         ReDim aDataArray(imgdata.GetUpperBound(0))
         Dim i As Integer
         For i = 0 To imgdata.GetUpperBound(0)
-            If imgdata(i) >= MissingValueFrom And imgdata(i) <= MissingValueTo Then
+            If imgdata(i) >= MissingValueFrom And imgdata(i) <= MissingValueTo Or anumber = 0 Then
                 aDataArray(i) = MissingValueFrom
             Else
                 aDataArray(i) = imgdata(i) / anumber
@@ -550,7 +550,7 @@ Partial Public Class ImageAlgebraFunctions
         End If
         If geocollocated = True Then
             For i = 0 To bil1data.GetUpperBound(0)
-                If bil1data(i) >= MissingValueFrom And bil1data(i) <= MissingValueTo Or bil2data(i) >= MissingValueFrom And bil2data(i) <= MissingValueTo Then
+                If bil1data(i) >= MissingValueFrom And bil1data(i) <= MissingValueTo Or bil2data(i) >= MissingValueFrom And bil2data(i) <= MissingValueTo Or bil2data(i) = 0 Then
                     aDataArray(i) = MissingValueFrom
                 Else
                     aDataArray(i) = bil1data(i) / bil2data(i)
@@ -651,7 +651,7 @@ Partial Public Class ImageAlgebraFunctions
         ReDim aDataArray(afloatarray.GetUpperBound(0))
         Dim i As Integer
         For i = 0 To afloatarray.GetUpperBound(0)
-            If afloatarray(i) >= MissingValueFrom And afloatarray(i) <= MissingValueTo Then
+            If afloatarray(i) >= MissingValueFrom And afloatarray(i) <= MissingValueTo Or anumber = 0 Then
                 aDataArray(i) = MissingValueFrom
             Else
                 aDataArray(i) = (afloatarray(i) / anumber)
