@@ -273,17 +273,21 @@ Partial Public Class Interpolate
                     If Double.IsInfinity(reg_stats.Slope) Or Double.IsNaN(reg_stats.Slope) Then
                         'in case regression is not possible, use weighted average
                         'interpolated value reflects the overall rainshadow ratio
-                        interpolatedarray(i * ahdr.ncols + j) = 0
+                        Dim wmean As Double = 0
                         For stn_i = 1 To stnnum
-                            ' Each += converts the running total back to Int16, so it is rounded
-                            ' after every station, and a total outside -32768 to 32767 raises an
-                            ' OverflowException. Because the weights sum to 1, the result is a
+                            ' The running total is kept as a Double and converted to Int16 once
+                            ' at the end. Because the weights sum to 1, the result is a
                             ' weighted mean of the station values.
-                            interpolatedarray(i * ahdr.ncols + j) += tempsweight(stn_i) * tempswt(stn_i)
+                            wmean += tempsweight(stn_i) * tempswt(stn_i)
                         Next
+                        interpolatedarray(i * ahdr.ncols + j) = wmean
                     Else
                         'interpolated value reflects the overall pattern of the background image. Note that ratio may be very large when background image is near zero, but such anomalies should be picked up by the regression
-                        interpolatedarray(i * ahdr.ncols + j) = vals(i * ahdr.ncols + j) * reg_stats.Slope + reg_stats.Intercept
+                        If vals(i * ahdr.ncols + j) = -9999 Or (vals(i * ahdr.ncols + j) >= missingvalue_from And vals(i * ahdr.ncols + j) <= missingvalue_to) Then
+                            interpolatedarray(i * ahdr.ncols + j) = missingvalue_from
+                        Else
+                            interpolatedarray(i * ahdr.ncols + j) = Max(CDbl(Int16.MinValue), Min(CDbl(Int16.MaxValue), vals(i * ahdr.ncols + j) * reg_stats.Slope + reg_stats.Intercept))
+                        End If
                     End If
                 Else
                     ' A cell with fewer than minstns stations within maxdist is marked with
