@@ -81,6 +81,7 @@ Partial Public Class Interpolate
                 If IEEERemainder(progress, 10) = 0 Then
                     Console.Write(" " & progress)
                 End If
+                progress = progress + 1
 
                 ' Each station starts with a fresh neighbor buffer, and l counts the filled
                 ' slots.
