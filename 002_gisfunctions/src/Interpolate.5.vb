@@ -152,8 +152,11 @@ Partial Public Class Interpolate
 
         'krige the ratios
         ReDim interp2Darray(interpolatedarray.GetUpperBound(0))
-        ' These are sized like interpolatedarray. Entries for stations skipped in the loop below
-        ' stay 0, not missingvalue_from, when the residuals are interpolated.
+        For k As Integer = 0 To interp2Darray.GetUpperBound(0)
+            interp2Darray(k) = missingvalue_from
+        Next
+        ' These are sized like interpolatedarray. Entries of interp2Darray for stations skipped in
+        ' the loop below stay missingvalue_from when the residuals are interpolated.
         ReDim ratioskriged2Darray(interpolatedarray.GetUpperBound(0))
 
         For i As Integer = 1 To numstns
@@ -190,7 +193,9 @@ Partial Public Class Interpolate
 
                     ' The residual is taken against the station-included estimate. It is the input
                     ' to the simple IDW whose two outputs are added back below.
-                    interp2Darray(i) = InterpValuesArray(i) - interpolatedarray(i)
+                    If ratios_at_interp_stns(i) <> missingvalue_from Then
+                        interp2Darray(i) = InterpValuesArray(i) - interpolatedarray(i)
+                    End If
                     ratioskriged2Darray(i) = InterpValuesArray(i) - interpolatedarray1rem(i)
                 End If
             End If
@@ -429,6 +434,9 @@ Partial Public Class Interpolate
 
         'krige the ratios
         ReDim interp2Darray(interpolatedarray.GetUpperBound(0))
+        For k As Integer = 0 To interp2Darray.GetUpperBound(0)
+            interp2Darray(k) = missingvalue_from
+        Next
         ReDim ratioskriged2Darray(interpolatedarray.GetUpperBound(0))
 
         For i As Integer = 1 To numstns
@@ -459,7 +467,9 @@ Partial Public Class Interpolate
                     interpolatedarray(i) = ratiosarray(i) * ratiosallstns(i)
                     interpolatedarray1rem(i) = ratiosarray1rem(i) * ratiosallstns(i)
 
-                    interp2Darray(i) = ValuesArray(i) - interpolatedarray(i)
+                    If ratios_at_interp_stns(i) <> missingvalue_from Then
+                        interp2Darray(i) = ValuesArray(i) - interpolatedarray(i)
+                    End If
                     ratioskriged2Darray(i) = ValuesArray(i) - interpolatedarray1rem(i)
                 End If
             End If
