@@ -72,10 +72,12 @@ Partial Public Class Interpolate
                             ' nearest-neighbour directly and anchor the bilinear block.
                             Projection.ll2xy(lonstep, latstep, inphdr.ulxmap, inphdr.ulymap, inphdr.xdim, inphdr.ydim, ix, iy)
                             ' Both the 3x3 kernel and the 2x2 bilinear block read ix-1 to ix+1 and
-                            ' iy-1 to iy+1, so the whole ring must exist. This test also runs for
-                            ' nearest-neighbour. Output cells that map onto the outermost input
-                            ' row or column are skipped and keep the value 0 that ReDim gave them.
-                            If ix - 1 < 0 OrElse ix + 1 > inparray.GetUpperBound(0) OrElse iy - 1 < 0 OrElse iy + 1 > inparray.GetUpperBound(1) Then
+                            ' iy-1 to iy+1, so the whole ring must exist for them. Nearest-neighbour
+                            ' needs only the cell (ix, iy) itself. Skipped output cells keep the
+                            ' value 0 that ReDim gave them.
+                            If ResTech = gisTypes.ResamplingTechnique.NearestNeighbour Then
+                                If ix < 0 OrElse ix > inparray.GetUpperBound(0) OrElse iy < 0 OrElse iy > inparray.GetUpperBound(1) Then Continue For
+                            ElseIf ix - 1 < 0 OrElse ix + 1 > inparray.GetUpperBound(0) OrElse iy - 1 < 0 OrElse iy + 1 > inparray.GetUpperBound(1) Then
                                 Continue For
                             End If
                             ' A ResampleMethod other than these two writes nothing, so the output
@@ -336,13 +338,9 @@ Partial Public Class Interpolate
 
         Else
 
-            ' The window is refused only when every one of these grouped edge tests fails.
-            ' Otherwise a window that only partly covers the image is accepted, and the uncovered
-            ' cells keep the fill value.
-            If (newwin_startcol >= 0 And (newwin_startrow >= 0 Or newwin_endrow <= inphdr.nrows)) _
-            Or (newwin_startrow >= 0 And (newwin_endcol <= inphdr.ncols Or newwin_startcol >= 0)) _
-            Or (newwin_endcol <= inphdr.ncols And (newwin_startrow >= 0 Or newwin_endrow <= inphdr.nrows)) _
-            Or (newwin_endrow <= inphdr.nrows And (newwin_startcol >= 0 Or newwin_endcol <= inphdr.ncols)) Then
+            ' The window is refused only when it does not overlap the image. A window that only
+            ' partly covers the image is accepted, and the uncovered cells keep the fill value.
+            If newwin_startcol <= inphdr.ncols - 1 And newwin_endcol >= 0 And newwin_startrow <= inphdr.nrows - 1 And newwin_endrow >= 0 Then
 
                 Dim i, j As Integer, counter As Integer = 0
                 ' Every output cell starts at SpatialGapFillValue, so cells that no input cell
@@ -389,8 +387,7 @@ Partial Public Class Interpolate
 
                 Resample = True
             Else
-                ' This is reached only when the window shares no usable edge relation with the
-                ' image.
+                ' This is reached only when the window does not overlap the image.
                 ErrorMsg = ErrorMsg & "New window coordinates completely exclude the current image. Please specify different coords or a different image" & vbCrLf
                 Resample = False
             End If
@@ -452,9 +449,11 @@ Partial Public Class Interpolate
                         For y = 0 To outarray.GetUpperBound(1)
                             Projection.xy_ctr2ll(x, y, newhdr.ulxmap, newhdr.ulymap, newhdr.xdim, newhdr.ydim, lonstep, latstep)
                             Projection.ll2xy(lonstep, latstep, inphdr.ulxmap, inphdr.ulymap, inphdr.xdim, inphdr.ydim, ix, iy)
-                            ' Same ring test as the Byte version. Output cells that map onto the
-                            ' outermost input row or column stay 0 for both methods.
-                            If ix - 1 < 0 OrElse ix + 1 > inparray.GetUpperBound(0) OrElse iy - 1 < 0 OrElse iy + 1 > inparray.GetUpperBound(1) Then
+                            ' Same ring test as the Byte version. Nearest-neighbour needs only the
+                            ' cell (ix, iy) itself; skipped output cells stay 0.
+                            If ResTech = gisTypes.ResamplingTechnique.NearestNeighbour Then
+                                If ix < 0 OrElse ix > inparray.GetUpperBound(0) OrElse iy < 0 OrElse iy > inparray.GetUpperBound(1) Then Continue For
+                            ElseIf ix - 1 < 0 OrElse ix + 1 > inparray.GetUpperBound(0) OrElse iy - 1 < 0 OrElse iy + 1 > inparray.GetUpperBound(1) Then
                                 Continue For
                             End If
                             Select Case ResTech
@@ -671,10 +670,7 @@ Partial Public Class Interpolate
 
         Else
 
-            If (newwin_startcol >= 0 And (newwin_startrow >= 0 Or newwin_endrow <= inphdr.nrows)) _
-            Or (newwin_startrow >= 0 And (newwin_endcol <= inphdr.ncols Or newwin_startcol >= 0)) _
-            Or (newwin_endcol <= inphdr.ncols And (newwin_startrow >= 0 Or newwin_endrow <= inphdr.nrows)) _
-            Or (newwin_endrow <= inphdr.nrows And (newwin_startcol >= 0 Or newwin_endcol <= inphdr.ncols)) Then
+            If newwin_startcol <= inphdr.ncols - 1 And newwin_endcol >= 0 And newwin_startrow <= inphdr.nrows - 1 And newwin_endrow >= 0 Then
 
                 Dim i, j As Integer, counter As Integer = 0
                 ReDim outarray(CInt(newhdr.ncols) - 1, CInt(newhdr.nrows) - 1)
