@@ -426,7 +426,7 @@ Partial Public Class Interpolate
                 'if no interpolation date is included (ie if this is not a monthly data) then use the name of the background grid raster
                 interpolationdatetoprint = System.IO.Path.GetFileNameWithoutExtension(bkgrdfile)
             End If
-            CrossValidateCointerpolation(regressionresults1, regressionresults2, stnratiosarray, stnanomsarray, minstns, maxstns, maxratio, maxdist, maxeffectivedist, forcedLongRangeValue, fuzz_factor, pow_wt, missingvalue_from, missingvalue_to, stnscount, movingstnnames, stnsg16bkrndvaluesxy, stnyvals, stnxvals, bkgrdfile, crossvalarray, stncrossvalarray, outputallstatsfile, appendtoexistingfile, interpolationdatetoprint, outputfile, cointerptype, int_algorithm, 10, 30)
+            CrossValidateCointerpolation(regressionresults1, regressionresults2, stnratiosarray, stnanomsarray, minstns, maxstns, maxratio, maxdist, maxeffectivedist, forcedLongRangeValue, fuzz_factor, pow_wt, missingvalue_from, missingvalue_to, stnscount, movingstnnames, stnsg16bkrndvaluesxy, stnyvals, stnxvals, bkgrdfile, crossvalarray, stncrossvalarray, outputallstatsfile, appendtoexistingfile, interpolationdatetoprint, outputfile, cointerptype, int_algorithm, epsilon, minCrossValDist)
 
             'now map out the point variables to a shapefile
             Dim Stn_Index_Count As Integer = 0
