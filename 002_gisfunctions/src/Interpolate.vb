@@ -663,7 +663,7 @@ Partial Public Class Interpolate
     ''' Kriging functions that hold variogram, uncertainty and interpolation
     ''' </summary>
     Public Sub crossvalidation_kriging(ByRef interpolatedstationarray() As Double, ByRef interpolatedStationArray1rem() As Double, _
-                                       ByVal estimationvariance() As Double, ByVal estimationvariance1rem() As Double, _
+                                       ByRef estimationvariance() As Double, ByRef estimationvariance1rem() As Double, _
                                        ByVal ahdr As BilHeader, _
                                        ByVal minstns As Integer, _
                                        ByVal maxstns As Integer, _
@@ -746,12 +746,12 @@ Partial Public Class Interpolate
 
                     dist = Math.Acos(tmparg) * 6370.997
 
-                    If dist <= maxdist And dist <= minCrossValDist Then
+                    If dist <= maxdist Then
 
                         'does not calculate uncertainty for stations with identical position or extremly close to each other to avoid numerical instability and overestimation of uncertainty
                         'Purely numeric effect may result if location of kriging coincides exactly with location of station which should be avoided.
 
-                        If Not pstn = stn And Not dist <= 0.1 Then
+                        If Not pstn = stn And Not dist <= 0.1 And dist >= minCrossValDist Then
 
                             'Finds x most close values and substitues id for first, second, etc. closest
                             If stncount1rem < maxstns Then
