@@ -46,10 +46,10 @@ Partial Public Class Interpolate
                         For tmpy = 0 To outarray.GetUpperBound(1)
                             Projection.xy2ll(tmpx, tmpy, newhdr.ulxmap, newhdr.ulymap, newhdr.xdim, newhdr.ydim, mnlng, mnlat)
                             Projection.ll2xy(mnlng, mnlat, inphdr.ulxmap, inphdr.ulymap, inphdr.xdim, inphdr.ydim, cx, cy)
-                            ' A cell gets a value only when its source cell has a full 3x3
-                            ' neighbourhood. Output cells that map onto the outer row or column of
-                            ' the input keep the zero left by ReDim.
-                            If cx - 1 >= 0 AndAlso cx + 1 <= inparray.GetUpperBound(0) AndAlso cy - 1 >= 0 AndAlso cy + 1 <= inparray.GetUpperBound(1) Then
+                            ' Bilinear needs a full 3x3 neighbourhood around the source cell and
+                            ' nearest neighbour only the cell itself. Other output cells keep the
+                            ' zero left by ReDim.
+                            If cx >= 0 AndAlso cx <= inparray.GetUpperBound(0) AndAlso cy >= 0 AndAlso cy <= inparray.GetUpperBound(1) AndAlso (ResampleMethod = gisTypes.ResamplingTechnique.NearestNeighbour OrElse cx - 1 >= 0 AndAlso cx + 1 <= inparray.GetUpperBound(0) AndAlso cy - 1 >= 0 AndAlso cy + 1 <= inparray.GetUpperBound(1)) Then
                                 Select Case ResampleMethod
                                     Case gisTypes.ResamplingTechnique.NearestNeighbour
                                         outarray(tmpx, tmpy) = inparray(cx, cy)
@@ -143,7 +143,7 @@ Partial Public Class Interpolate
                 Return False
             End If
         Else
-            If (minnewx >= 0 And (minnewy >= 0 Or maxnewy <= inphdr.nrows)) Or (minnewy >= 0 And (maxnewx <= inphdr.ncols Or minnewx >= 0)) Or (maxnewx <= inphdr.ncols And (minnewy >= 0 Or maxnewy <= inphdr.nrows)) Or (maxnewy <= inphdr.nrows And (minnewx >= 0 Or maxnewx <= inphdr.ncols)) Then
+            If minnewx <= inphdr.ncols - 1 And maxnewx >= 0 And minnewy <= inphdr.nrows - 1 And maxnewy >= 0 Then
                 ' The prefill runs before copying, so any output cell without a source cell keeps
                 ' the fill value, which lies in 0 to 255 because it is a Byte.
                 ReDim outarray(newhdr.ncols - 1, newhdr.nrows - 1)
