@@ -42,6 +42,7 @@ Partial Public Class MapIO
 
         iShapefile = FreeFile()
         FileOpen(iShapefile, aMapset.MapFileName, OpenMode.Binary)
+        Try
         ' The .shp size bounds every CheckCount on its records.
         shapefileLength = LOF(iShapefile)
         'get file header
@@ -65,9 +66,9 @@ Partial Public Class MapIO
         ' read IndexfileName
         indexfilename = Path.GetDirectoryName(aMapfilename)
         ' GetDirectoryName returns a root with its trailing backslash, such as "C:\", so a
-        ' backslash is added only when it is missing. The .shx must sit beside the .shp with the
-        ' same base name.
-        If indexfilename.EndsWith("\") = False Then
+        ' backslash is added only when it is missing from a non-empty directory. The .shx must sit
+        ' beside the .shp with the same base name.
+        If indexfilename <> "" AndAlso indexfilename.EndsWith("\") = False Then
             indexfilename = indexfilename + "\"
         End If
         indexfilename = indexfilename + Path.GetFileNameWithoutExtension(aMapfilename) + ".shx"
@@ -108,6 +109,7 @@ Partial Public Class MapIO
         Next f
         'at this point, the .shp file is open and the header is read
         FileClose(iIndex)
+        iIndex = 0
         aMapset.NumFeatures = IndexRecords
         ' Upper-left pairs Xmin with Ymax and lower-right pairs Xmax with Ymin, treating Y as
         ' increasing upwards.
@@ -244,8 +246,8 @@ Partial Public Class MapIO
                 Next f
                 ReDim aMapset.FeatureVertices(2, inumverticesTotal)
                 aMapset.TotalNumVertices = inumverticesTotal
-                aMapset.FileNameRef = aMapfilename
-                aMapset.MapFileName = Path.GetFileNameWithoutExtension(aMapfilename)
+                aMapset.MapFileName = aMapfilename
+                aMapset.FileNameRef = Path.GetFileNameWithoutExtension(aMapfilename)
 
                 inumverticesTotalFinal = 0
                 For f = 1 To aMapset.NumFeatures
@@ -322,8 +324,8 @@ Partial Public Class MapIO
                 Next f
                 ReDim aMapset.FeatureVertices(2, inumverticesTotal)
                 aMapset.TotalNumVertices = inumverticesTotal
-                aMapset.FileNameRef = aMapfilename
-                aMapset.MapFileName = Path.GetFileNameWithoutExtension(aMapfilename)
+                aMapset.MapFileName = aMapfilename
+                aMapset.FileNameRef = Path.GetFileNameWithoutExtension(aMapfilename)
                 inumverticesTotalFinal = 0
                 For f = 1 To aMapset.NumFeatures
                     aMapset.featureNumberOfVertices(f) = multipointArrayRead(f).NumPoints
@@ -374,8 +376,8 @@ Partial Public Class MapIO
                 Next f
                 ReDim aMapset.FeatureVertices(2, inumverticesTotal)
                 aMapset.TotalNumVertices = inumverticesTotal
-                aMapset.FileNameRef = aMapfilename
-                aMapset.MapFileName = Path.GetFileNameWithoutExtension(aMapfilename)
+                aMapset.MapFileName = aMapfilename
+                aMapset.FileNameRef = Path.GetFileNameWithoutExtension(aMapfilename)
 
                 inumverticesTotalFinal = 0
                 For f = 1 To aMapset.NumFeatures
@@ -459,8 +461,8 @@ Partial Public Class MapIO
                     multiPointMArrayRead(f) = multiPointMRead
                 Next f
                 ReDim aMapset.FeatureVertices(2, inumverticesTotal)
-                aMapset.FileNameRef = aMapfilename
-                aMapset.MapFileName = Path.GetFileNameWithoutExtension(aMapfilename)
+                aMapset.MapFileName = aMapfilename
+                aMapset.FileNameRef = Path.GetFileNameWithoutExtension(aMapfilename)
                 aMapset.TotalNumVertices = inumverticesTotal
 
                 inumverticesTotalFinal = 0
@@ -522,8 +524,8 @@ Partial Public Class MapIO
                 Next f
                 ReDim aMapset.FeatureVertices(2, inumverticesTotal)
                 aMapset.TotalNumVertices = inumverticesTotal
-                aMapset.FileNameRef = aMapfilename
-                aMapset.MapFileName = Path.GetFileNameWithoutExtension(aMapfilename)
+                aMapset.MapFileName = aMapfilename
+                aMapset.FileNameRef = Path.GetFileNameWithoutExtension(aMapfilename)
                 inumverticesTotalFinal = 0
                 For f = 1 To aMapset.NumFeatures
                     aMapset.featureNumberOfVertices(f) = polylineMArrayRead(f).NumPoints
@@ -546,7 +548,10 @@ Partial Public Class MapIO
         Select Case aMapset.MapFeaturesType
         End Select
 
-        FileClose(iShapefile)
+        Finally
+            If iIndex <> 0 Then FileClose(iIndex)
+            FileClose(iShapefile)
+        End Try
     End Sub
 
     ''' <summary>
