@@ -62,6 +62,7 @@ Partial Public Class MapIO
 
         ' Lines are split on LF only, so a CR from CRLF files stays at the end of each line.
         Dim lines() As String = sr.ReadToEnd().Split(ControlChars.Lf)
+        sr.Close()
 
         Dim upBound As Integer = lines.GetUpperBound(0)
 
@@ -337,6 +338,7 @@ Partial Public Class MapIO
         Dim fs As FileStream
         fs = New FileStream(aMapfilename, FileMode.Open, FileAccess.Read)
         Dim sr As New StreamReader(fs)
+        Try
         TotalNumVertices = 0
         aMapset.NumFeatures = 0
 
@@ -392,7 +394,7 @@ Partial Public Class MapIO
             ' BNArowIndex starts at 1 because FeatureVertices is 1-based, and index 0 is left
             ' unused.
             aMapset.featureIndex(rwIndex) = BNArowIndex
-            aMapset.featureNumberOfVertices(rwIndex) = NumVertices
+            aMapset.featureNumberOfVertices(rwIndex) = Abs(NumVertices)
 
             If NumVertices > 0 Then
                 If NumVertices = 1 Then
@@ -405,7 +407,7 @@ Partial Public Class MapIO
 
                 For iRow = BNArowIndex To (BNArowIndex + NumVertices - 1)
 
-                    If NumVertices = 1 And arrayVertex.GetUpperBound(0) > 2 Then
+                    If NumVertices = 1 And arrayVertex.GetUpperBound(0) > 3 Then
                         Pi_Lng = CDbl(arrayVertex(3))
                         Pi_Lat = CDbl(arrayVertex(4))
                     Else
@@ -491,7 +493,7 @@ Partial Public Class MapIO
                 aMapset.FeatureLR(rwIndex).X = CornerLR.X
                 aMapset.FeatureLR(rwIndex).Y = CornerLR.Y
             End If
-            BNArowIndex = BNArowIndex + NumVertices
+            BNArowIndex = BNArowIndex + Abs(NumVertices)
         Next
 
         ReDim aMapset.FeatureMmax(aMapset.NumFeatures)
@@ -523,7 +525,9 @@ Partial Public Class MapIO
         titles(2) = "Sec_ID"
         aMapset.MapDataTable = ReadDataTables.ReadRowColArrayToDataTable(aMapset.Featurenames, titles, False)
 
-        sr.Close()
+        Finally
+            sr.Close()
+        End Try
 
     End Sub
 
