@@ -44,6 +44,7 @@ Partial Public Class MapIO
                 sDataStr = sr.ReadLine()      ' read a line of data
 
                 Try
+                    If sDataStr.Trim = "" Then Continue Do
                     ' rowstart begins at -1, so after the loop it is the index of the last data
                     ' row. For example, three data lines leave it at 2, and the row loop below
                     ' runs 0 to 2. With no data lines it stays -1 and no rows are added.
@@ -132,9 +133,9 @@ After_Read:
             numdatarows = valuesarray.GetUpperBound(0)
             DataUtilities.SetBestDataColumns_CR(dt, valuesarray, columnnames, zerobased)
             If zerobased = True Then
-                For row = 0 To numdatcols - 1 ' read in the data row at a time
+                For row = 0 To numdatcols ' read in the data row at a time
                     dt.Rows.Add()
-                    For col = 0 To numdatarows - 1                                   ' # of data columns
+                    For col = 0 To numdatarows                                   ' # of data columns
                         If valuesarray(col, row) <> "" Then   ' need this test as changing the "" to nothing in the table 
                             dt.Rows(row).Item(col) = valuesarray(col, row)
                         Else
@@ -156,7 +157,7 @@ After_Read:
                 Next
             End If
             ' Read-only is set after filling, for the same reason as in the CSV reader.
-            For col = 0 To numdatarows - 1                                   ' # of data columns
+            For col = 0 To dt.Columns.Count - 1                                   ' # of data columns
                 dt.Columns(col).ReadOnly = True
             Next
             ReadColRowArrayToDataTable = dt
@@ -173,9 +174,9 @@ After_Read:
             numdatcols = valuesarray.GetUpperBound(1)
             DataUtilities.SetBestDataColumns_RC(dt, valuesarray, columnnames, zerobased)
             If zerobased = True Then
-                For row = 0 To numdatrows - 1 ' read in the data row at a time
+                For row = 0 To numdatrows ' read in the data row at a time
                     dt.Rows.Add()
-                    For col = 0 To numdatcols - 1                                   ' # of data columns
+                    For col = 0 To numdatcols                                   ' # of data columns
                         If valuesarray(row, col) <> "" Then   ' need this test as changing the "" to nothing in the table 
                             dt.Rows(row).Item(col) = valuesarray(row, col)
                         Else
@@ -195,7 +196,7 @@ After_Read:
                     Next
                 Next
             End If
-            For col = 0 To numdatcols - 1                                   ' # of data columns
+            For col = 0 To dt.Columns.Count - 1                                   ' # of data columns
                 dt.Columns(col).ReadOnly = True
             Next
             ReadRowColArrayToDataTable = dt
@@ -211,6 +212,7 @@ After_Read:
             ' HDR=Yes takes column names from the first line.
             connectionstring = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & filepath & ";Extended Properties=""text;HDR=Yes;FMT=Delimited;"";"
             Dim objCnx As New System.Data.OleDb.OleDbConnection(connectionstring)
+            Try
             objCnx.Open()
             ' Closing brackets are removed so the name cannot end the bracketed identifier early.
             Dim objCmd As New System.Data.OleDb.OleDbCommand("SELECT * FROM [" & filename.Replace("]", "") & "]", objCnx)
@@ -238,9 +240,12 @@ After_Read:
             For i = 0 To numCols - 1
                 dt.Columns(i).ReadOnly = True
             Next
-            objCnx.Close()
+            Finally
+                objCnx.Close()
+                objCnx.Dispose()
+            End Try
 
-            If System.IO.File.Exists(temp_rootname & "temp.csv") Then
+            If Not String.IsNullOrEmpty(temp_rootname) AndAlso System.IO.File.Exists(temp_rootname & "temp.csv") Then
                 System.IO.File.Delete(temp_rootname & "temp.csv")
             End If
             Return dt
@@ -256,6 +261,7 @@ After_Read:
             ' first row.
             connectionstring = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & filepath & ";Extended Properties=""Excel 8.0;HDR=Yes;"";"
             Dim objCnx As New System.Data.OleDb.OleDbConnection(connectionstring)
+            Try
             objCnx.Open()
             ' The table name is the file name without its extension, with closing brackets
             ' removed.
@@ -281,9 +287,12 @@ After_Read:
             For i = 0 To numCols - 1
                 dt.Columns(i).ReadOnly = True
             Next
-            objCnx.Close()
+            Finally
+                objCnx.Close()
+                objCnx.Dispose()
+            End Try
 
-            If System.IO.File.Exists(temp_rootname & "temp.xls") Then
+            If Not String.IsNullOrEmpty(temp_rootname) AndAlso System.IO.File.Exists(temp_rootname & "temp.xls") Then
                 System.IO.File.Delete(temp_rootname & "temp.xls")
             End If
             Return dt
