@@ -14,8 +14,9 @@ Partial Public Class MapIO
         ' Read ENVI file ...
         ' --- Assume valid header already exists (otherwise create one with other program ...
         envihdr = ReadENVIheader(envifile)
-        Dim aFileInfo As New IO.FileStream(envifile, IO.FileMode.Open, IO.FileAccess.ReadWrite)
+        Dim aFileInfo As New IO.FileStream(envifile, IO.FileMode.Open, IO.FileAccess.Read)
         Dim brReader As BinaryReader = New BinaryReader(aFileInfo)
+        Try
         ' This counts values, one per line, sample and band, not bytes. Only the float case scales
         ' it to bytes. Example: 100 lines, 200 samples and 3 bands give 60000 values.
         Dim NumBytesToRead As Long = envihdr.Lines * envihdr.Samples * envihdr.Bands
@@ -190,15 +191,17 @@ Partial Public Class MapIO
                     Next
                 End If
         End Select
+        Finally
         ' Closing the reader also closes the FileStream.
         brReader.Close()
+        End Try
     End Sub
 
     Public Shared Function ReadBilImageScanLine(ByVal afilename As String, ByRef aDataArray() As Byte, ByVal scanLineNumber As Integer)
         ' ok
         Dim abilhdr As gisTypes.BilHeader = ReadBil_HeaderFile(afilename)
         ReDim aDataArray(abilhdr.ncols - 1)
-        Dim aFileInfo As New IO.FileStream(afilename, IO.FileMode.Open)
+        Dim aFileInfo As New IO.FileStream(afilename, IO.FileMode.Open, IO.FileAccess.Read)
         Dim brReader As BinaryReader = New BinaryReader(aFileInfo)
         ' jump to row in file ....
         brReader.BaseStream.Position = (abilhdr.ncols * (scanLineNumber - 1))
@@ -210,7 +213,7 @@ Partial Public Class MapIO
         Dim abilhdr As gisTypes.BilHeader = ReadBil_HeaderFile(afilename)
         'data is in the form of shorts
         ReDim aDataArray(abilhdr.ncols - 1)
-        Dim aFileInfo As New IO.FileStream(afilename, IO.FileMode.Open)
+        Dim aFileInfo As New IO.FileStream(afilename, IO.FileMode.Open, IO.FileAccess.Read)
         Dim brReader As BinaryReader = New BinaryReader(aFileInfo)
         ' jump to row in file ....
         brReader.BaseStream.Position = (abilhdr.ncols * 2 * (scanLineNumber - 1))
@@ -225,7 +228,7 @@ Partial Public Class MapIO
         ' ok
         Dim abilhdr As gisTypes.BilHeader = ReadBil_HeaderFile(afilename)
         ReDim aDataArray(abilhdr.ncols - 1)
-        Dim aFileInfo As New IO.FileStream(afilename, IO.FileMode.Open)
+        Dim aFileInfo As New IO.FileStream(afilename, IO.FileMode.Open, IO.FileAccess.Read)
         Dim brReader As BinaryReader = New BinaryReader(aFileInfo)
         ' jump to row in file ....
         brReader.BaseStream.Position = (abilhdr.ncols * 4 * (scanLineNumber - 1))
@@ -243,7 +246,7 @@ Partial Public Class MapIO
         ' ok
         Dim abilhdr As gisTypes.BilHeader = ReadBil_HeaderFile(afilename)
         ReDim aDataArray(abilhdr.ncols - 1)
-        Dim aFileInfo As New IO.FileStream(afilename, IO.FileMode.Open)
+        Dim aFileInfo As New IO.FileStream(afilename, IO.FileMode.Open, IO.FileAccess.Read)
         Dim brReader As BinaryReader = New BinaryReader(aFileInfo)
         ' jump to row in file ....
         brReader.BaseStream.Position = (abilhdr.ncols * 4 * (scanLineNumber - 1))
