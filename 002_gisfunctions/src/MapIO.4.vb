@@ -78,7 +78,7 @@ Partial Public Class MapIO
     End Function
     Public Shared Function ReadImgDataFileTo1dArray(ByVal afilename As String, ByRef aByteArray() As Byte, ByVal ahdr As gisTypes.BilHeader, Optional ByVal offset As Integer = 1)
 
-        Dim fs As New FileStream(afilename, FileMode.Open)
+        Dim fs As New FileStream(afilename, FileMode.Open, FileAccess.Read)
         Dim r As New BinaryReader(fs)
         Dim lcBytes(ahdr.bandrowbytes - 1) As Byte
         Dim lcBitsInByte() As Byte
@@ -154,7 +154,7 @@ Partial Public Class MapIO
     End Function
     Private Shared Function ReadDataFileTo2dArray(ByVal afilename As String, ByRef aByteArray(,) As Byte, ByVal ahdr As gisTypes.BilHeader)
 
-        Dim fs As New FileStream(afilename, FileMode.Open)
+        Dim fs As New FileStream(afilename, FileMode.Open, FileAccess.Read)
         Dim r As New BinaryReader(fs)
         Dim lcBytes(ahdr.bandrowbytes - 1) As Byte
         Dim lcBitsInByte() As Byte
@@ -184,7 +184,7 @@ Partial Public Class MapIO
     End Function
     Private Shared Function ReadDataFileTo2dArrayRC(ByVal afilename As String, ByRef aByteArray(,) As Byte, ByVal ahdr As gisTypes.BilHeader)
 
-        Dim fs As New FileStream(afilename, FileMode.Open)
+        Dim fs As New FileStream(afilename, FileMode.Open, FileAccess.Read)
         Dim r As New BinaryReader(fs)
         Dim lcBytes(ahdr.bandrowbytes - 1) As Byte
         Dim lcBitsInByte() As Byte
