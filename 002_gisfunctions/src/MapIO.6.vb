@@ -76,7 +76,7 @@ Partial Public Class MapIO
                         & CStr(aMapset.featureNumberOfVertices(anum))
             Else
                 astring = Chr(34) & aMapset.Featurenames(1, anum) & Chr(34) & delim _
-                        & Chr(34) & aMapset.Featurenames(2, anum) & Chr(34) & "," _
+                        & Chr(34) & aMapset.Featurenames(2, anum) & Chr(34) & delim _
                         & "-" & CStr(aMapset.featureNumberOfVertices(anum))
             End If
             sw.WriteLine(astring)
@@ -135,6 +135,7 @@ Partial Public Class MapIO
         ReDim aVectorMapset.FeatureLR(aVectorMapset.NumFeatures)
         ReDim aVectorMapset.FeatureUL(aVectorMapset.NumFeatures)
         Dim acounter As Integer = 0
+        Dim kept As Integer = 0
         Dim index As Integer
 
         'Load the vertex coordinates of the selected feature from the original data layer
@@ -142,17 +143,20 @@ Partial Public Class MapIO
             ' Any failure on a row is swallowed and the loop moves on to the next row.
             Try
                 afeaturenumber = aMapTable.Rows(i).Item(0)
+                If afeaturenumber = 0 Then Continue For
+                Dim k As Integer = kept + 1
                 ' Start positions are a 1-based running sum of vertex counts: features with 3 and
                 ' 5 vertices start at 1 and 4.
-                aVectorMapset.featureIndex(i + 1) = acounter + 1
-                aVectorMapset.Featurenames(1, i + 1) = aMapTable.Rows(i).Item(1)
-                aVectorMapset.Featurenames(2, i + 1) = aMapTable.Rows(i).Item(2)
-                aVectorMapset.featureNumberOfVertices(i + 1) = aMapTableMapSet.featureNumberOfVertices(afeaturenumber)
-                aVectorMapset.FeatureLR(i + 1) = aMapTableMapSet.FeatureLR(afeaturenumber)
-                aVectorMapset.FeatureUL(i + 1) = aMapTableMapSet.FeatureUL(afeaturenumber)
-                acounter += aVectorMapset.featureNumberOfVertices(i + 1)
-                For j As Integer = aVectorMapset.featureIndex(i + 1) To aVectorMapset.featureIndex(i + 1) + aVectorMapset.featureNumberOfVertices(i + 1) - 1
-                    index = j - aVectorMapset.featureIndex(i + 1)
+                aVectorMapset.featureIndex(k) = acounter + 1
+                aVectorMapset.Featurenames(1, k) = aMapTable.Rows(i).Item(1)
+                aVectorMapset.Featurenames(2, k) = aMapTable.Rows(i).Item(2)
+                aVectorMapset.featureNumberOfVertices(k) = aMapTableMapSet.featureNumberOfVertices(afeaturenumber)
+                aVectorMapset.FeatureLR(k) = aMapTableMapSet.FeatureLR(afeaturenumber)
+                aVectorMapset.FeatureUL(k) = aMapTableMapSet.FeatureUL(afeaturenumber)
+                acounter += aVectorMapset.featureNumberOfVertices(k)
+                kept = k
+                For j As Integer = aVectorMapset.featureIndex(k) To aVectorMapset.featureIndex(k) + aVectorMapset.featureNumberOfVertices(k) - 1
+                    index = j - aVectorMapset.featureIndex(k)
                     aVectorMapset.FeatureVertices(1, j) = aMapTableMapSet.FeatureVertices(1, aMapTableMapSet.featureIndex(afeaturenumber) + index)
                     aVectorMapset.FeatureVertices(2, j) = aMapTableMapSet.FeatureVertices(2, aMapTableMapSet.featureIndex(afeaturenumber) + index)
                     ' Extents are recomputed only when the feature counts differ; when they match,
@@ -259,11 +263,23 @@ Partial Public Class MapIO
         ' copy the subparts
         ReDim Preserve MapSetToCopyTo.featureNumberOfSubFeatures(anum)
         If Not IsNothing(MapSetToCopyFrom.featureNumberOfSubFeatures) Then MapSetToCopyTo.featureNumberOfSubFeatures(anum) = MapSetToCopyFrom.featureNumberOfSubFeatures(FeatureIndex)
-        ' Preserve keeps the first dimension fixed, so a target that already holds these arrays
-        ' must have the same first bound as the source's featureSubFeatureIndex, and the source
-        ' array must not be Nothing.
-        ReDim Preserve MapSetToCopyTo.featureSubFeatureIndex(MapSetToCopyFrom.featureSubFeatureIndex.GetUpperBound(0), anum)
-        ReDim Preserve MapSetToCopyTo.featureSubFeatureNumVertices(MapSetToCopyFrom.featureSubFeatureIndex.GetUpperBound(0), anum)
+        ' Rows are features and columns parts, as the readers fill them. ReDim Preserve can only
+        ' grow the parts, so both arrays are rebuilt with a row for the new feature. The source
+        ' arrays must not be Nothing.
+        Dim nparts As Integer = MapSetToCopyFrom.featureSubFeatureIndex.GetUpperBound(1)
+        If Not IsNothing(MapSetToCopyTo.featureSubFeatureIndex) Then nparts = Math.Max(nparts, MapSetToCopyTo.featureSubFeatureIndex.GetUpperBound(1))
+        Dim subindex(anum, nparts), subnumvertices(anum, nparts) As Integer
+        For f As Integer = 1 To anum
+            Dim fromindex(,) As Integer = If(f < anum, MapSetToCopyTo.featureSubFeatureIndex, MapSetToCopyFrom.featureSubFeatureIndex)
+            Dim fromnumvertices(,) As Integer = If(f < anum, MapSetToCopyTo.featureSubFeatureNumVertices, MapSetToCopyFrom.featureSubFeatureNumVertices)
+            If IsNothing(fromindex) Then Continue For
+            For k As Integer = 0 To fromindex.GetUpperBound(1)
+                subindex(f, k) = fromindex(If(f < anum, f, FeatureIndex), k)
+                subnumvertices(f, k) = fromnumvertices(If(f < anum, f, FeatureIndex), k)
+            Next
+        Next
+        MapSetToCopyTo.featureSubFeatureIndex = subindex
+        MapSetToCopyTo.featureSubFeatureNumVertices = subnumvertices
 
         ReDim Preserve MapSetToCopyTo.FeatureZmax(anum)
         If Not IsNothing(MapSetToCopyFrom.FeatureZmax) Then MapSetToCopyTo.FeatureZmax(anum) = MapSetToCopyFrom.FeatureZmax(FeatureIndex)
@@ -298,7 +314,7 @@ Partial Public Class MapIO
         For index As Integer = 0 To MapSetToCopyFrom.MapDataTable.Columns.Count - 1
             ' copy values over
 
-            MapSetToCopyTo.MapDataTable.Rows(rowindex).Item(index) = MapSetToCopyFrom.MapDataTable.Rows(FeatureIndex).Item(index)
+            MapSetToCopyTo.MapDataTable.Rows(rowindex).Item(index) = MapSetToCopyFrom.MapDataTable.Rows(FeatureIndex - 1).Item(index)
         Next
         Return
     End Sub
@@ -475,7 +491,7 @@ Partial Public Class MapIO
         Dim dbffilename As String = IO.Path.GetDirectoryName(aMapfilename)
         ' GetDirectoryName returns a trailing backslash only for a drive root, such as "C:\" for
         ' "C:\a.shp", so one is added otherwise.
-        If dbffilename.EndsWith("\") = False Then dbffilename = dbffilename & "\"
+        If dbffilename <> "" AndAlso dbffilename.EndsWith("\") = False Then dbffilename = dbffilename & "\"
         dbffilename = dbffilename & IO.Path.GetFileNameWithoutExtension(aMapfilename) & ".dbf"
         Dim afileexists As Boolean = IO.File.Exists(dbffilename)
         ' A missing .dbf yields an empty table rather than Nothing.
@@ -504,7 +520,14 @@ Partial Public Class MapIO
             Throw New Exception
         End If
 
+        For j As Integer = 0 To adatatable.Columns.Count - 1
+            Dim asqltype As String = SystemTypeToSQLtype(adatatable.Columns(j).DataType)
+            If IsNothing(asqltype) Then asqltype = SystemTypeToSQLtype(GetType(String))
+            atabledefinition &= "[" & Replace(adatatable.Columns(j).ColumnName, "]", "]]") & "] " & asqltype & If(j = adatatable.Columns.Count - 1, " )", ", ")
+        Next
+
         adbaseconnection.Open()
+        Try
         Dim adataset As New System.Data.DataSet
         Dim adataAdapter As New System.Data.OleDb.OleDbDataAdapter(atabledefinition, adbaseconnection)
         ' fill the data adapter with empty table
@@ -536,11 +559,15 @@ Partial Public Class MapIO
             Next
 
             Dim amapdataadapter As New System.Data.OleDb.OleDbDataAdapter(insertcommand, adbaseconnection)
+            amapdataadapter.SelectCommand.ExecuteNonQuery()
 
 
         Next
         MsgBox("Exported  Successfully to DBF File.")
         Return True ' succeeded
+        Finally
+            adbaseconnection.Close()
+        End Try
     End Function
 
     ''' <summary>
@@ -575,6 +602,7 @@ Partial Public Class MapIO
         Dim aconnection As New System.Data.OleDb.OleDbConnection
         aconnection.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & afilename
         aconnection.Open()
+        Try
         ' Closing brackets are doubled to keep the table name inside its brackets.
         Dim astring As String = "SELECT * from [" & Replace(aTableName, "]", "]]") & "]"
         Dim adataadapter As New System.Data.OleDb.OleDbDataAdapter(astring, aconnection)
@@ -583,6 +611,9 @@ Partial Public Class MapIO
         ' raise an exception rather than returning False.
         adataadapter.Fill(adatatable)
         Return True
+        Finally
+            aconnection.Close()
+        End Try
     End Function
 
 #End Region
