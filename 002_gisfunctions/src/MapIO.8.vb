@@ -47,8 +47,8 @@ Partial Public Class MapIO
         'Read Index File
         Dim aIndexFilename As String = IO.Path.GetDirectoryName(aMapfilename)
         ' GetDirectoryName keeps the trailing backslash for a drive root such as C:\, so one is
-        ' added only when it is missing.
-        If Not aIndexFilename.EndsWith("\") Then aIndexFilename = aIndexFilename & "\"
+        ' added only when it is missing from a non-empty directory.
+        If Not String.IsNullOrEmpty(aIndexFilename) AndAlso Not aIndexFilename.EndsWith("\") Then aIndexFilename = aIndexFilename & "\"
         aIndexFilename = aIndexFilename & IO.Path.GetFileNameWithoutExtension(aMapfilename) & ".shx"
 
         Indexdata = My.Computer.FileSystem.ReadAllBytes(aIndexFilename)
@@ -304,11 +304,8 @@ NextPolygonM:
                 ReDim aMapset.FeatureMmin(aMapset.NumFeatures)
                 ReDim aMapset.FeatureMmax(aMapset.NumFeatures)
                 aMapset.TotalNumVertices = totNumVertices
-                ' For this type FileNameRef ends up as the full path and MapFileName as the bare
-                ' name, the reverse of what was set at the top. Cases 5, 1 and 21 keep the values
-                ' from the top.
-                aMapset.FileNameRef = aMapfilename
-                aMapset.MapFileName = IO.Path.GetFileNameWithoutExtension(aMapfilename)
+                aMapset.MapFileName = aMapfilename
+                aMapset.FileNameRef = IO.Path.GetFileNameWithoutExtension(aMapfilename)
 
                 Dim p_Index As Integer = 0
                 For i = 1 To aMapset.NumFeatures
@@ -391,17 +388,24 @@ NextPolygonM:
                     Next
 
                     p = p + (mRecord.NumPoints) * 8
-                    ' The M block is optional in this layout. If reading it runs past the end of
-                    ' Data, the exception is caught and Marray is replaced with zeros, so this
+                    ' The M block is optional in this layout. If the record's content length
+                    ' leaves no room for it, Marray is all zeros. If reading it runs past the end
+                    ' of Data, the exception is caught and Marray is replaced with zeros, so this
                     ' feature's M_values become 0.
                     Try
-                        mRecord.Mmin = BitConverter.ToDouble(Data, p)
-                        mRecord.Mmax = BitConverter.ToDouble(Data, p + 8)
-                        p = p + 16
-                        ReDim mRecord.Marray(mRecord.NumPoints)
-                        For j = 1 To mRecord.NumPoints
-                            mRecord.Marray(j) = BitConverter.ToDouble(Data, p + (j - 1) * 8)
-                        Next
+                        If p + 16 + CLng(mRecord.NumPoints) * 8 > Indexrecords(i).Offset * 2 + 8 + CLng(mRecord.FeatureRecordHeader.ContentLength) * 2 Then
+                            mRecord.Mmin = 0
+                            mRecord.Mmax = 0
+                            ReDim mRecord.Marray(mRecord.NumPoints)
+                        Else
+                            mRecord.Mmin = BitConverter.ToDouble(Data, p)
+                            mRecord.Mmax = BitConverter.ToDouble(Data, p + 8)
+                            p = p + 16
+                            ReDim mRecord.Marray(mRecord.NumPoints)
+                            For j = 1 To mRecord.NumPoints
+                                mRecord.Marray(j) = BitConverter.ToDouble(Data, p + (j - 1) * 8)
+                            Next
+                        End If
                     Catch ex As Exception
                         ReDim mRecord.Marray(mRecord.NumPoints)
                     End Try
@@ -434,8 +438,8 @@ NextPolygonZ:
                 ReDim aMapset.FeatureMmin(aMapset.NumFeatures)
                 ReDim aMapset.FeatureMmax(aMapset.NumFeatures)
                 aMapset.TotalNumVertices = totNumVertices
-                aMapset.FileNameRef = aMapfilename
-                aMapset.MapFileName = IO.Path.GetFileNameWithoutExtension(aMapfilename)
+                aMapset.MapFileName = aMapfilename
+                aMapset.FileNameRef = IO.Path.GetFileNameWithoutExtension(aMapfilename)
 
                 Dim p_Index As Integer = 0
                 For i = 1 To aMapset.NumFeatures
@@ -470,6 +474,7 @@ NextPolygonZ:
                 Dim mPlot(aMapset.NumFeatures) As gisTypes.PointRecord
 
                 ReDim aMapset.FeatureVertices(2, aMapset.NumFeatures)   'input all points/vertices in one array
+                aMapset.TotalNumVertices = aMapset.NumFeatures
                 ReDim aMapset.Featurenames(2, aMapset.NumFeatures)      'no actual feature names
                 ReDim aMapset.FeatureUL(aMapset.NumFeatures)            'ul corner for each point
                 ReDim aMapset.FeatureLR(aMapset.NumFeatures)            'lr corner for each point
@@ -564,8 +569,8 @@ NextMultiPoint:
 
                 ReDim aMapset.FeatureVertices(2, totNumVertices)
                 aMapset.TotalNumVertices = totNumVertices
-                aMapset.FileNameRef = aMapfilename
-                aMapset.MapFileName = IO.Path.GetFileNameWithoutExtension(aMapfilename)
+                aMapset.MapFileName = aMapfilename
+                aMapset.FileNameRef = IO.Path.GetFileNameWithoutExtension(aMapfilename)
 
                 Dim p_Index As Integer = 0
                 For i = 1 To aMapset.NumFeatures
@@ -646,8 +651,8 @@ NextPolyLine:
 
                 ReDim aMapset.FeatureVertices(2, totNumVertices)
                 aMapset.TotalNumVertices = totNumVertices
-                aMapset.FileNameRef = aMapfilename
-                aMapset.MapFileName = IO.Path.GetFileNameWithoutExtension(aMapfilename)
+                aMapset.MapFileName = aMapfilename
+                aMapset.FileNameRef = IO.Path.GetFileNameWithoutExtension(aMapfilename)
 
                 Dim p_Index As Integer = 0
                 For i = 1 To aMapset.NumFeatures
@@ -676,6 +681,12 @@ NextPolyLine:
                 Dim mRecord As gisTypes.PointM
                 Dim mPlot(aMapset.NumFeatures) As gisTypes.PointM
 
+                ReDim aMapset.FeatureVertices(2, aMapset.NumFeatures)
+                ReDim aMapset.M_values(aMapset.NumFeatures)
+                ReDim aMapset.FeatureMmin(aMapset.NumFeatures)
+                ReDim aMapset.FeatureMmax(aMapset.NumFeatures)
+                aMapset.TotalNumVertices = aMapset.NumFeatures
+
                 For i = 1 To aMapset.NumFeatures
 
                     p = BitConverter.ToInt32(Data, Indexrecords(i).Offset * 2)
@@ -689,6 +700,20 @@ NextPolyLine:
                     mRecord.X = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 4)
                     mRecord.Y = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 12)
                     mRecord.M = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 20)
+
+                    aMapset.FeatureVertices(1, i) = mRecord.X
+                    aMapset.FeatureVertices(2, i) = mRecord.Y
+                    aMapset.M_values(i) = mRecord.M
+                    aMapset.featureIndex(i) = i
+                    aMapset.featureNumberOfVertices(i) = 1
+                    aMapset.FeatureUL(i).X = mRecord.X
+                    aMapset.FeatureUL(i).Y = mRecord.Y
+                    aMapset.FeatureLR(i).X = mRecord.X
+                    aMapset.FeatureLR(i).Y = mRecord.Y
+                    aMapset.FeatureMmin(i) = mRecord.M
+                    aMapset.FeatureMmax(i) = mRecord.M
+                    aMapset.Featurenames(1, i) = mRecord.FeatureRecordHeader.RecordNumber
+                    aMapset.Featurenames(2, i) = mRecord.FeatureRecordHeader.RecordNumber
 
                     mPlot(i) = mRecord
 NextPointM:
@@ -739,8 +764,11 @@ NextMultiPointM:
                 Next
 
                 ReDim aMapset.FeatureVertices(2, totNumVertices)
-                aMapset.FileNameRef = aMapfilename
-                aMapset.MapFileName = IO.Path.GetFileNameWithoutExtension(aMapfilename)
+                ReDim aMapset.M_values(totNumVertices)
+                ReDim aMapset.FeatureMmin(aMapset.NumFeatures)
+                ReDim aMapset.FeatureMmax(aMapset.NumFeatures)
+                aMapset.MapFileName = aMapfilename
+                aMapset.FileNameRef = IO.Path.GetFileNameWithoutExtension(aMapfilename)
 
                 aMapset.TotalNumVertices = totNumVertices
 
@@ -751,6 +779,8 @@ NextMultiPointM:
                     aMapset.FeatureUL(i).Y = mPlots(i).Ymax
                     aMapset.FeatureLR(i).X = mPlots(i).Xmax
                     aMapset.FeatureLR(i).Y = mPlots(i).Ymin
+                    aMapset.FeatureMmin(i) = mPlots(i).Mmin
+                    aMapset.FeatureMmax(i) = mPlots(i).Mmax
 
                     aMapset.featureIndex(i) = p_Index + 1
                     aMapset.Featurenames(1, i) = mPlots(i).FeatureRecordHeader.RecordNumber
@@ -760,6 +790,7 @@ NextMultiPointM:
                         p_Index = p_Index + 1
                         aMapset.FeatureVertices(1, p_Index) = mPlots(i).Points(j).X
                         aMapset.FeatureVertices(2, p_Index) = mPlots(i).Points(j).Y
+                        aMapset.M_values(p_Index) = mPlots(i).Marray(j)
                     Next j
 
                 Next
@@ -837,8 +868,8 @@ NextPolyLineM:
                 ReDim aMapset.FeatureMmin(aMapset.NumFeatures)
                 ReDim aMapset.FeatureMmax(aMapset.NumFeatures)
                 aMapset.TotalNumVertices = totNumVertices
-                aMapset.FileNameRef = aMapfilename
-                aMapset.MapFileName = IO.Path.GetFileNameWithoutExtension(aMapfilename)
+                aMapset.MapFileName = aMapfilename
+                aMapset.FileNameRef = IO.Path.GetFileNameWithoutExtension(aMapfilename)
 
                 Dim p_Index As Integer = 0
                 For i = 1 To aMapset.NumFeatures
@@ -867,7 +898,7 @@ NextPolyLineM:
 
 
         ' The attribute table shares the base name and directory, with a .dbf extension.
-        Dim dblFilename As String = IO.Path.GetDirectoryName(aMapfilename) & "\" & IO.Path.GetFileNameWithoutExtension(aMapfilename) & ".dbf"
+        Dim dblFilename As String = IO.Path.Combine(IO.Path.GetDirectoryName(aMapfilename), IO.Path.GetFileNameWithoutExtension(aMapfilename) & ".dbf")
         aMapset.MapDataTable = ReadDataTables.ReadDBFtoDataTable(dblFilename)
 
 
