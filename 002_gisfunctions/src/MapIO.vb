@@ -26,7 +26,7 @@ Partial Public Class MapIO
         sw.WriteLine("layout " & abilheader.layout)
         sw.WriteLine("nbits " & abilheader.nbits)
         ' Negative nbits, which mark unsigned types, never get this line, and neither does 8.
-        If abilheader.nbits > 8 Then sw.WriteLine("pixeltype signedint")
+        If abilheader.nbits > 8 AndAlso abilheader.nbits <> 33 AndAlso abilheader.nbits <> 65 Then sw.WriteLine("pixeltype signedint")
         sw.WriteLine("xdim " & abilheader.xdim)
         sw.WriteLine("ydim " & abilheader.ydim)
         sw.WriteLine("ncols " & abilheader.ncols)
@@ -544,7 +544,7 @@ Partial Public Class MapIO
         Dim hdrsuf As String = Left(envifile, Len(envifile) - 3) & "hdr"
         ' The last three characters are replaced, so scene.img and scene.dat both lead to
         ' scene.hdr.
-        Dim fs As New FileStream(hdrsuf, FileMode.Open, FileAccess.ReadWrite)
+        Dim fs As New FileStream(hdrsuf, FileMode.Open, FileAccess.Read)
         Dim sr As New StreamReader(fs)
         Dim larr() As String
         Dim lw As String
@@ -552,6 +552,7 @@ Partial Public Class MapIO
         Dim hdr As New ENVIheader
         Dim arow As Integer
         Dim lsep As String = ProgrammingUtilities.GetRegionListSeparator
+        Try
         ' The first line must read envi exactly, in any case. Otherwise an empty ENVIheader is
         ' returned. An empty file makes ReadLine return Nothing, and ToLower then throws.
         rtn = sr.ReadLine.ToLower
@@ -633,14 +634,19 @@ Partial Public Class MapIO
                     ' and xdim 0.5. Fewer than nine fields throws IndexOutOfRangeException.
                     Dim ls() As String = mprms.Split(lsep)
                     hdr.MapInfo.ProjectionName = ls(0)
-                    hdr.MapInfo.ULpixrow = CDbl(ls(1))
-                    hdr.MapInfo.ULpixcol = CDbl(ls(2))
+                    hdr.MapInfo.ULpixcol = CDbl(ls(1))
+                    hdr.MapInfo.ULpixrow = CDbl(ls(2))
                     hdr.MapInfo.ulxmap = CDbl(ls(3))
                     hdr.MapInfo.ulymap = CDbl(ls(4))
                     hdr.MapInfo.xdim = CDbl(ls(5))
                     hdr.MapInfo.ydim = CDbl(ls(6))
-                    hdr.MapInfo.Datum = ls(7)
-                    hdr.MapInfo.Units = ls(8)
+                    If ls(0).Trim.ToLower = "utm" Then
+                        hdr.MapInfo.Datum = ls(9)
+                        If ls.GetUpperBound(0) > 9 Then hdr.MapInfo.Units = ls(10)
+                    Else
+                        hdr.MapInfo.Datum = ls(7)
+                        hdr.MapInfo.Units = ls(8)
+                    End If
                 End If
 
                 If lw.StartsWith("wavelength units") Then
@@ -679,6 +685,9 @@ Partial Public Class MapIO
         Else
             sr.Close()
         End If
+        Finally
+            sr.Close()
+        End Try
         ' When the first line is not envi, every field keeps its default.
         Return hdr
     End Function
