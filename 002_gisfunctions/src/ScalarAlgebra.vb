@@ -690,8 +690,8 @@ Public Class ScalarAlgebra
                                 If linds(1) - operatorindices(tc) <> 1 Then
                                     uselastalgebraoperator = True
                                     startindex = operatorindices(tc) + 1
-                                    Exit For
                                 End If
+                                Exit For
                             End If
                         Next
                     End If
