@@ -74,8 +74,8 @@ Public Class VectorToRaster
                                     ' is caught below.
                                     anOutArray((row * ahdr.ncols) + col) = aVectorValue(fno)
                                 Catch ex As Exception
-                                    ' Any failure writes 1, the same value mask mode uses.
-                                    anOutArray((row * ahdr.ncols) + col) = 1
+                                    ' Any failure leaves the cell at missingvalue.
+                                    anOutArray((row * ahdr.ncols) + col) = missingvalue
                                 End Try
                             End If
                         End If
@@ -160,7 +160,7 @@ Public Class VectorToRaster
                                 Try
                                     anOutArray((row * ahdr.ncols) + col) = aVectorValue(fno)
                                 Catch ex As Exception
-                                    anOutArray((row * ahdr.ncols) + col) = 1
+                                    anOutArray((row * ahdr.ncols) + col) = missingvalue
                                 End Try
                             End If
                         End If
@@ -223,14 +223,14 @@ Public Class VectorToRaster
                     ' results depend on scan order.
                     If Topology.IsPointinMapPolygon(aVMapSet, aFeatStartFNo, xmap, ymap) Then
                         ' An index of 0 means mask mode. Otherwise the entry is parsed as a
-                        ' number, and text that is not a number writes 1.
+                        ' number, and text that is not a number writes missingvalue.
                         If FeatureIDindexForConversion = 0 Then
                             anOutArray((row * ahdr.ncols) + col) = 1
                         Else
                             Try
                                 anOutArray((row * ahdr.ncols) + col) = CDbl(aVMapSet.Featurenames(FeatureIDindexForConversion, aFeatStartFNo))
                             Catch ex As Exception
-                                anOutArray((row * ahdr.ncols) + col) = 1
+                                anOutArray((row * ahdr.ncols) + col) = missingvalue
                             End Try
                         End If
                     Else
@@ -245,7 +245,7 @@ Public Class VectorToRaster
                                     Try
                                         anOutArray((row * ahdr.ncols) + col) = CDbl(aVMapSet.Featurenames(FeatureIDindexForConversion, fno))
                                     Catch ex As Exception
-                                        anOutArray((row * ahdr.ncols) + col) = 1
+                                        anOutArray((row * ahdr.ncols) + col) = missingvalue
                                     End Try
                                 End If
                                 Exit For
