@@ -270,6 +270,9 @@ Public Class AlgebraTests
         ImageAlgebraFunctions.ImageRegression(Ys(), New Double() {0, 1, 2, 3, 4}, dir, "yobs", Header(3), False)
         AssertCells("1.9,1.9,1", ReadGrid(Path.Combine(dir, "yobs_slp.flt")))
         AssertCells("0,0,0", ReadGrid(Path.Combine(dir, "yobs_int.flt")))
+        Dim x() As String = Xs()
+        ImageAlgebraFunctions.ImageRegression(New Double() {0, 2, M, 4, 5, 8}, {x(0), "", x(1), x(2), x(3)}, dir, "gap", Header(3), False)
+        AssertCells("1.9,-9999,-9999", ReadGrid(Path.Combine(dir, "gap_slp.flt")))
     End Sub
 
     ' ----- List and pair arithmetic -----
@@ -286,6 +289,8 @@ Public Class AlgebraTests
         ImageAlgebraFunctions.ImageListFunctions(files, "sum", outimage, hdr)
         AssertCells("4,-9995", outimage.Select(Function(v) CDbl(v)))
         Assert.Equal(33, hdr.nbits)
+        Assert.True(ImageAlgebraFunctions.ImageListFunctions(files.Take(2).ToArray(), "sum", outimage, hdr, -9999, -9999))
+        AssertCells("4,-9999", outimage.Select(Function(v) CDbl(v)))
     End Sub
 
     <Theory>
@@ -304,6 +309,13 @@ Public Class AlgebraTests
         End Select
         AssertCells(expected, result.Select(Function(v) CDbl(v)))
         Assert.Equal(3, hdr.ncols)
+    End Sub
+
+    <Fact>
+    Public Sub PairDivideIntoShortsMarksZeroDenominatorsMissing()
+        Dim result() As Short = Nothing, hdr As gisTypes.BilHeader
+        ImageAlgebraFunctions.ImageDivide(WriteGrid("p1", 3, 4, M, 1), WriteGrid("p0", 3, 0, 5, 1), result, hdr, -9999, -9999)
+        Assert.Equal(New Short() {M, M, 1}, result)
     End Sub
 
     <Fact>
