@@ -160,17 +160,18 @@ Public Class WindowResampleTests
 
     ' Onto 3 x 3 cells of size 2: target centres (1, 5) and (3, 3) lie on source corners. Nearest
     ' neighbour rounds to source cells (1, 1) and (3, 3); bilinear gives the plane's value at
-    ' those points, 10 * 0.5 + 0.5 and 10 * 2.5 + 2.5. Target column 2 maps to source column 5,
-    ' which lacks the 3 x 3 neighbourhood and stays 0, as it does for techniques with no branch.
+    ' those points, 10 * 0.5 + 0.5 and 10 * 2.5 + 2.5. Target cell (2, 2) maps to source cell
+    ' (5, 5): nearest neighbour takes its 55; it lacks the 3 x 3 neighbourhood bilinear needs
+    ' and stays 0 there, as it does for techniques with no branch.
     <Theory>
-    <InlineData(gisTypes.ResamplingTechnique.NearestNeighbour, 11, 33)>
-    <InlineData(gisTypes.ResamplingTechnique.BilinearInterpolation, 5.5, 27.5)>
-    <InlineData(gisTypes.ResamplingTechnique.CubicConvolution, 0, 0)>
-    Public Sub ResampleOntoCoarserGrid(method As gisTypes.ResamplingTechnique, first As Single, centre As Single)
+    <InlineData(gisTypes.ResamplingTechnique.NearestNeighbour, 11, 33, 55)>
+    <InlineData(gisTypes.ResamplingTechnique.BilinearInterpolation, 5.5, 27.5, 0)>
+    <InlineData(gisTypes.ResamplingTechnique.CubicConvolution, 0, 0, 0)>
+    Public Sub ResampleOntoCoarserGrid(method As gisTypes.ResamplingTechnique, first As Single, centre As Single, last As Single)
         Dim out(,) As Single = Nothing
         Dim err As String = Nothing
         Assert.True(Interpolate.Resample(Plane(), Hdr(6, 6), out, Hdr(3, 3, 2), err, method))
-        Assert.Equal({first, centre, 0}, {out(0, 0), out(1, 1), out(2, 2)})
+        Assert.Equal({first, centre, last}, {out(0, 0), out(1, 1), out(2, 2)})
     End Sub
 
     ' Target cell (0, 0) interpolates source cells (0..1, 0..1), here in a flat 3 x 3 patch of

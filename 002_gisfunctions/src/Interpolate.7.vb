@@ -68,11 +68,10 @@ Partial Public Class Interpolate
                             ' i).
                             Projection.ll2xy(xcoord1, ycoord1, inphdr.ulxmap, inphdr.ulymap, inphdr.xdim, inphdr.ydim, x, y)
 
-                            ' A full 3 by 3 block around (x, y) must exist, because bilinear
-                            ' interpolation reads x ± 1 and y ± 1. Output cells that fail this
-                            ' test, including those that map onto the outer ring of the source,
-                            ' keep the 0 set by ReDim.
-                            If x - 1 >= 0 AndAlso x + 1 <= inparray.GetUpperBound(0) AndAlso y - 1 >= 0 AndAlso y + 1 <= inparray.GetUpperBound(1) Then
+                            ' A full 3 by 3 block around (x, y) must exist for bilinear, because
+                            ' it reads x ± 1 and y ± 1; nearest-neighbour needs only (x, y). Output
+                            ' cells that fail this test keep the 0 set by ReDim.
+                            If x >= 0 AndAlso x <= inparray.GetUpperBound(0) AndAlso y >= 0 AndAlso y <= inparray.GetUpperBound(1) AndAlso (ResampleMethod = gisTypes.ResamplingTechnique.NearestNeighbour OrElse x - 1 >= 0 AndAlso x + 1 <= inparray.GetUpperBound(0) AndAlso y - 1 >= 0 AndAlso y + 1 <= inparray.GetUpperBound(1)) Then
                                 ' A ResampleMethod other than these two leaves the cell at 0.
                                 Select Case ResampleMethod
                                     Case gisTypes.ResamplingTechnique.NearestNeighbour
@@ -325,7 +324,7 @@ Partial Public Class Interpolate
 
         Else
             'FillSpatialGaps = True
-            If (newminx >= 0 And (newminy >= 0 Or newmaxy <= inphdr.nrows)) Or (newminy >= 0 And (newmaxx <= inphdr.ncols Or newminx >= 0)) Or (newmaxx <= inphdr.ncols And (newminy >= 0 Or newmaxy <= inphdr.nrows)) Or (newmaxy <= inphdr.nrows And (newminx >= 0 Or newmaxx <= inphdr.ncols)) Then
+            If newminx <= inphdr.ncols - 1 And newmaxx >= 0 And newminy <= inphdr.nrows - 1 And newmaxy >= 0 Then
                 'Some of the new coords lie within the current image
                 ReDim outarray(newhdr.ncols - 1, newhdr.nrows - 1)
                 ' The whole output is pre-filled, so any cell with no source data keeps
@@ -429,9 +428,9 @@ Partial Public Class Interpolate
                             Projection.xy_ctr2ll(j, i, newhdr.ulxmap, newhdr.ulymap, newhdr.xdim, newhdr.ydim, xcoord1, ycoord1)
                             Projection.ll2xy(xcoord1, ycoord1, inphdr.ulxmap, inphdr.ulymap, inphdr.xdim, inphdr.ydim, x, y)
 
-                            ' As in the Single overload, only cells with a full 3 by 3 source
-                            ' block are written; the rest keep the 0 from ReDim.
-                            If x - 1 >= 0 AndAlso x + 1 <= inparray.GetUpperBound(0) AndAlso y - 1 >= 0 AndAlso y + 1 <= inparray.GetUpperBound(1) Then
+                            ' As in the Single overload, bilinear needs a full 3 by 3 source block
+                            ' and nearest-neighbour only (x, y); the rest keep the 0 from ReDim.
+                            If x >= 0 AndAlso x <= inparray.GetUpperBound(0) AndAlso y >= 0 AndAlso y <= inparray.GetUpperBound(1) AndAlso (ResampleMethod = gisTypes.ResamplingTechnique.NearestNeighbour OrElse x - 1 >= 0 AndAlso x + 1 <= inparray.GetUpperBound(0) AndAlso y - 1 >= 0 AndAlso y + 1 <= inparray.GetUpperBound(1)) Then
                                 Select Case ResampleMethod
                                     Case gisTypes.ResamplingTechnique.NearestNeighbour
                                         'Nearest neighbour
@@ -645,7 +644,7 @@ Partial Public Class Interpolate
 
         Else
             'FillSpatialGaps = True
-            If (newminx >= 0 And (newminy >= 0 Or newmaxy <= inphdr.nrows)) Or (newminy >= 0 And (newmaxx <= inphdr.ncols Or newminx >= 0)) Or (newmaxx <= inphdr.ncols And (newminy >= 0 Or newmaxy <= inphdr.nrows)) Or (newmaxy <= inphdr.nrows And (newminx >= 0 Or newmaxx <= inphdr.ncols)) Then
+            If newminx <= inphdr.ncols - 1 And newmaxx >= 0 And newminy <= inphdr.nrows - 1 And newmaxy >= 0 Then
                 'Some of the new coords lie within the current image
                 ReDim outarray(newhdr.ncols - 1, newhdr.nrows - 1)
                 For i = 0 To outarray.GetUpperBound(0)
