@@ -653,12 +653,8 @@ Public Class WindowGrid
                 Return False
             End If
         Else
-            ' Accepts the window when at least one x edge holds (minx >= 0 or maxx <= ncols) and
-            ' at least one y edge holds (miny >= 0 or maxy <= nrows). The four OR-ed terms reduce
-            ' to exactly that pair of conditions. For example, minx >= 0 together with maxx <=
-            ' ncols and neither y test fails. Only edges are compared here, not the overlap of the
-            ' two rectangles. Failing this test gives the "completely exclude" message.
-            If (minx >= 0 And (miny >= 0 Or maxy <= inphdr.nrows) Or (miny >= 0 And (maxx <= inphdr.ncols Or minx >= 0)) Or (maxx <= inphdr.ncols And (miny >= 0 Or maxy <= inphdr.nrows)) Or (maxy <= inphdr.nrows And (minx >= 0 Or maxx <= inphdr.ncols))) Then
+            ' Accepts the window only when it overlaps the image by at least one cell.
+            If minx <= inphdr.ncols - 1 And maxx >= 0 And miny <= inphdr.nrows - 1 And maxy >= 0 Then
                 ' outarray is sized from the caller's newhdr here too. The window indices, which
                 ' may be negative, only decide which cells receive data.
                 ReDim outarray(newhdr.ncols * newhdr.nrows - 1)
@@ -765,9 +761,8 @@ Public Class WindowGrid
                 Return False
             End If
         Else
-            ' Passes when one x edge test and one y edge test hold; only edges are compared, not
-            ' overlap.
-            If (minx >= 0 And (miny >= 0 Or maxy <= inphdr.nrows) Or (miny >= 0 And (maxx <= inphdr.ncols Or minx >= 0)) Or (maxx <= inphdr.ncols And (miny >= 0 Or maxy <= inphdr.nrows)) Or (maxy <= inphdr.nrows And (minx >= 0 Or maxx <= inphdr.ncols))) Then
+            ' Accepts the window only when it overlaps the image by at least one cell.
+            If minx <= inphdr.ncols - 1 And maxx >= 0 And miny <= inphdr.nrows - 1 And maxy >= 0 Then
                 ReDim outarray(newhdr.ncols * newhdr.nrows - 1)
                 Dim i, j, k, rc As Integer
                 For i = 0 To outarray.GetUpperBound(0)
@@ -873,8 +868,8 @@ Public Class WindowGrid
                 Return False
             End If
         Else
-            ' Requires one x edge and one y edge to hold; there is no overlap test.
-            If (minx >= 0 And (miny >= 0 Or maxy <= inphdr.nrows) Or (miny >= 0 And (maxx <= inphdr.ncols Or minx >= 0)) Or (maxx <= inphdr.ncols And (miny >= 0 Or maxy <= inphdr.nrows)) Or (maxy <= inphdr.nrows And (minx >= 0 Or maxx <= inphdr.ncols))) Then
+            ' Accepts the window only when it overlaps the image by at least one cell.
+            If minx <= inphdr.ncols - 1 And maxx >= 0 And miny <= inphdr.nrows - 1 And maxy >= 0 Then
                 ReDim outarray(newhdr.ncols * newhdr.nrows - 1)
                 Dim i, j, k, rc As Integer
                 For i = 0 To outarray.GetUpperBound(0)
@@ -977,8 +972,8 @@ Public Class WindowGrid
                 Return False
             End If
         Else
-            ' One x edge and one y edge must hold; overlap is not checked.
-            If (minx >= 0 And (miny >= 0 Or maxy <= inphdr.nrows) Or (miny >= 0 And (maxx <= inphdr.ncols Or minx >= 0)) Or (maxx <= inphdr.ncols And (miny >= 0 Or maxy <= inphdr.nrows)) Or (maxy <= inphdr.nrows And (minx >= 0 Or maxx <= inphdr.ncols))) Then
+            ' Accepts the window only when it overlaps the image by at least one cell.
+            If minx <= inphdr.ncols - 1 And maxx >= 0 And miny <= inphdr.nrows - 1 And maxy >= 0 Then
                 ReDim outarray(newhdr.ncols * newhdr.nrows - 1)
                 Dim i, j, k, rc As Integer
                 For i = 0 To outarray.GetUpperBound(0)
@@ -1080,8 +1075,8 @@ Public Class WindowGrid
                 Return False
             End If
         Else
-            ' Requires one x edge and one y edge test to hold.
-            If (minx >= 0 And (miny >= 0 Or maxy <= inphdr.nrows) Or (miny >= 0 And (maxx <= inphdr.ncols Or minx >= 0)) Or (maxx <= inphdr.ncols And (miny >= 0 Or maxy <= inphdr.nrows)) Or (maxy <= inphdr.nrows And (minx >= 0 Or maxx <= inphdr.ncols))) Then
+            ' Accepts the window only when it overlaps the image by at least one cell.
+            If minx <= inphdr.ncols - 1 And maxx >= 0 And miny <= inphdr.nrows - 1 And maxy >= 0 Then
                 ReDim outarray(newhdr.ncols * newhdr.nrows - 1)
                 Dim i, j, k, rc As Integer
                 For i = 0 To outarray.GetUpperBound(0)
@@ -1182,8 +1177,8 @@ Public Class WindowGrid
                 Return False
             End If
         Else
-            ' One x edge and one y edge must hold; only edges are compared.
-            If (minx >= 0 And (miny >= 0 Or maxy <= inphdr.nrows) Or (miny >= 0 And (maxx <= inphdr.ncols Or minx >= 0)) Or (maxx <= inphdr.ncols And (miny >= 0 Or maxy <= inphdr.nrows)) Or (maxy <= inphdr.nrows And (minx >= 0 Or maxx <= inphdr.ncols))) Then
+            ' Accepts the window only when it overlaps the image by at least one cell.
+            If minx <= inphdr.ncols - 1 And maxx >= 0 And miny <= inphdr.nrows - 1 And maxy >= 0 Then
                 ReDim outarray(newhdr.ncols * newhdr.nrows - 1)
                 Dim i, j, k, rc As Integer
                 For i = 0 To outarray.GetUpperBound(0)
@@ -1286,8 +1281,8 @@ Public Class WindowGrid
                 Return False
             End If
         Else
-            ' Passes when one x edge test and one y edge test hold; overlap is not checked.
-            If (minx >= 0 And (miny >= 0 Or maxy <= inphdr.nrows) Or (miny >= 0 And (maxx <= inphdr.ncols Or minx >= 0)) Or (maxx <= inphdr.ncols And (miny >= 0 Or maxy <= inphdr.nrows)) Or (maxy <= inphdr.nrows And (minx >= 0 Or maxx <= inphdr.ncols))) Then
+            ' Accepts the window only when it overlaps the image by at least one cell.
+            If minx <= inphdr.ncols - 1 And maxx >= 0 And miny <= inphdr.nrows - 1 And maxy >= 0 Then
                 ReDim outarray(newhdr.ncols - 1, newhdr.nrows - 1)
                 For i = 0 To outarray.GetUpperBound(0)
                     For j = 0 To outarray.GetUpperBound(1)
@@ -1463,8 +1458,8 @@ Public Class WindowGrid
                 Return False
             End If
         Else
-            ' One x edge and one y edge test must hold.
-            If (minx >= 0 And (miny >= 0 Or maxy <= inphdr.nrows) Or (miny >= 0 And (maxx <= inphdr.ncols Or minx >= 0)) Or (maxx <= inphdr.ncols And (miny >= 0 Or maxy <= inphdr.nrows)) Or (maxy <= inphdr.nrows And (minx >= 0 Or maxx <= inphdr.ncols))) Then
+            ' Accepts the window only when it overlaps the image by at least one cell.
+            If minx <= inphdr.ncols - 1 And maxx >= 0 And miny <= inphdr.nrows - 1 And maxy >= 0 Then
                 ReDim outarray(newhdr.ncols - 1, newhdr.nrows - 1)
                 For i = 0 To outarray.GetUpperBound(0)
                     For j = 0 To outarray.GetUpperBound(1)
@@ -1554,8 +1549,8 @@ Public Class WindowGrid
                 Return False
             End If
         Else
-            ' Requires one x edge and one y edge to hold.
-            If (minx >= 0 And (miny >= 0 Or maxy <= inphdr.nrows) Or (miny >= 0 And (maxx <= inphdr.ncols Or minx >= 0)) Or (maxx <= inphdr.ncols And (miny >= 0 Or maxy <= inphdr.nrows)) Or (maxy <= inphdr.nrows And (minx >= 0 Or maxx <= inphdr.ncols))) Then
+            ' Accepts the window only when it overlaps the image by at least one cell.
+            If minx <= inphdr.ncols - 1 And maxx >= 0 And miny <= inphdr.nrows - 1 And maxy >= 0 Then
                 ReDim outarray(newhdr.ncols - 1, newhdr.nrows - 1)
                 For i = 0 To outarray.GetUpperBound(0)
                     For j = 0 To outarray.GetUpperBound(1)
@@ -1641,8 +1636,8 @@ Public Class WindowGrid
                 Return False
             End If
         Else
-            ' One x edge and one y edge test must hold.
-            If (minx >= 0 And (miny >= 0 Or maxy <= inphdr.nrows) Or (miny >= 0 And (maxx <= inphdr.ncols Or minx >= 0)) Or (maxx <= inphdr.ncols And (miny >= 0 Or maxy <= inphdr.nrows)) Or (maxy <= inphdr.nrows And (minx >= 0 Or maxx <= inphdr.ncols))) Then
+            ' Accepts the window only when it overlaps the image by at least one cell.
+            If minx <= inphdr.ncols - 1 And maxx >= 0 And miny <= inphdr.nrows - 1 And maxy >= 0 Then
                 ReDim outarray(newhdr.ncols - 1, newhdr.nrows - 1)
                 For i = 0 To outarray.GetUpperBound(0)
                     For j = 0 To outarray.GetUpperBound(1)
@@ -1728,8 +1723,8 @@ Public Class WindowGrid
                 Return False
             End If
         Else
-            ' One x edge and one y edge must hold.
-            If (minx >= 0 And (miny >= 0 Or maxy <= inphdr.nrows) Or (miny >= 0 And (maxx <= inphdr.ncols Or minx >= 0)) Or (maxx <= inphdr.ncols And (miny >= 0 Or maxy <= inphdr.nrows)) Or (maxy <= inphdr.nrows And (minx >= 0 Or maxx <= inphdr.ncols))) Then
+            ' Accepts the window only when it overlaps the image by at least one cell.
+            If minx <= inphdr.ncols - 1 And maxx >= 0 And miny <= inphdr.nrows - 1 And maxy >= 0 Then
                 ReDim outarray(newhdr.ncols - 1, newhdr.nrows - 1)
                 For i = 0 To outarray.GetUpperBound(0)
                     For j = 0 To outarray.GetUpperBound(1)
@@ -1815,8 +1810,8 @@ Public Class WindowGrid
                 Return False
             End If
         Else
-            ' One x edge and one y edge must hold.
-            If (minx >= 0 And (miny >= 0 Or maxy <= inphdr.nrows) Or (miny >= 0 And (maxx <= inphdr.ncols Or minx >= 0)) Or (maxx <= inphdr.ncols And (miny >= 0 Or maxy <= inphdr.nrows)) Or (maxy <= inphdr.nrows And (minx >= 0 Or maxx <= inphdr.ncols))) Then
+            ' Accepts the window only when it overlaps the image by at least one cell.
+            If minx <= inphdr.ncols - 1 And maxx >= 0 And miny <= inphdr.nrows - 1 And maxy >= 0 Then
                 ReDim outarray(newhdr.ncols - 1, newhdr.nrows - 1)
                 For i = 0 To outarray.GetUpperBound(0)
                     For j = 0 To outarray.GetUpperBound(1)
