@@ -125,6 +125,7 @@ Public Class AlgebraTests
     <Theory>
     <InlineData("8-2-1", 5)>
     <InlineData("2+3*4", 14)>
+    <InlineData("1+2*(3+4)", 15)>
     <InlineData("-3+1", -2)>
     <InlineData("2*sqrt(16)+1", 9)>
     <InlineData("max(2,7)", 7)>

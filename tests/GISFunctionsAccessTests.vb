@@ -234,6 +234,16 @@ Public Class GISFunctionsAccessTests
         Assert.Equal(New Short() {m, m, m, m, m, m, 6, 8, 9, m, m, 12, 13, 14, m, m, 18, 19, 19, m, m, m, m, m, m}, Cells("lp.bil"))
     End Sub
 
+    ' An 8-bit grid of 1..25 with the same missing value: -9999 does not fit a byte, so the
+    ' border is padded with 0; each 3 x 3 average of the plane is the centre value.
+    <Fact>
+    Public Sub LowPassFilterPadsAn8BitGridWithMissing()
+        Dim v = Enumerable.Range(1, 25).Select(Function(i) CShort(i)).ToArray()
+        Dim acc As New GISFunctionsAccess
+        acc.LowPassFilterAndGridContour(Grid("b5.bil", 5, 0, 5, v, 8), P("lpb.bil"), 3, 0, -9999)
+        Assert.Equal(New Byte() {0, 0, 0, 0, 0, 0, 7, 8, 9, 0, 0, 12, 13, 14, 0, 0, 17, 18, 19, 0, 0, 0, 0, 0, 0}, File.ReadAllBytes(P("lpb.bil")))
+    End Sub
+
     ' ---------------------------------------------------------------- zonal statistics
 
     ' 5 x 5 grid, cells tested at (col, 5 - row). Polygon A holds 1, 2, 5, 10; B holds only

@@ -207,18 +207,20 @@ Public Class WindowResampleTests
     End Sub
 
     ' The Byte and Integer overloads on the same plane; bilinear 5.5 and 27.5 round to 6 and 28.
+    ' Target cell (2, 2) maps to the edge cell (5, 5): nearest neighbour takes its 55, bilinear
+    ' lacks the 3 x 3 neighbourhood and leaves 0.
     <Theory>
-    <InlineData(gisTypes.ResamplingTechnique.NearestNeighbour, 11, 33)>
-    <InlineData(gisTypes.ResamplingTechnique.BilinearInterpolation, 6, 28)>
-    Public Sub ResampleByteAndIntegerOverloads(method As gisTypes.ResamplingTechnique, first As Integer, centre As Integer)
+    <InlineData(gisTypes.ResamplingTechnique.NearestNeighbour, 11, 33, 55)>
+    <InlineData(gisTypes.ResamplingTechnique.BilinearInterpolation, 6, 28, 0)>
+    Public Sub ResampleByteAndIntegerOverloads(method As gisTypes.ResamplingTechnique, first As Integer, centre As Integer, last As Integer)
         Dim b(5, 5) As Byte, n(5, 5) As Integer
         For c = 0 To 5 : For r = 0 To 5 : b(c, r) = CByte(10 * c + r) : n(c, r) = 10 * c + r : Next : Next
         Dim ob(,) As Byte = Nothing, onn(,) As Integer = Nothing
         Dim err As String = Nothing
         Assert.True(Interpolate.Resample(b, Hdr(6, 6), ob, Hdr(3, 3, 2), err, method))
         Assert.True(Interpolate.Resample(n, Hdr(6, 6), onn, Hdr(3, 3, 2), err, method))
-        Assert.Equal({first, centre}, {CInt(ob(0, 0)), CInt(ob(1, 1))})
-        Assert.Equal({first, centre}, {onn(0, 0), onn(1, 1)})
+        Assert.Equal({first, centre, last}, {CInt(ob(0, 0)), CInt(ob(1, 1)), CInt(ob(2, 2))})
+        Assert.Equal({first, centre, last}, {onn(0, 0), onn(1, 1), onn(2, 2)})
     End Sub
 
     <Fact>
