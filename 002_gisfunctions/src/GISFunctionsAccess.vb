@@ -159,7 +159,7 @@ Public Class GISFunctionsAccess
                 MapIO.writeArrayToBilFile(outputfile, bar, aBilHead)
                 ' The error grid sits next to the output and is written with the same header:
                 ' "C:\out\rain.bil" gives "C:\out\rain_err.bil".
-                MapIO.writeArrayToBilFile(System.IO.Path.GetDirectoryName(outputfile) & "\" & System.IO.Path.GetFileNameWithoutExtension(outputfile) & "_err" & System.IO.Path.GetExtension(outputfile), SinglePointErrStatsArray, aBilHead)
+                MapIO.writeArrayToBilFile(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(outputfile), System.IO.Path.GetFileNameWithoutExtension(outputfile) & "_err" & System.IO.Path.GetExtension(outputfile)), SinglePointErrStatsArray, aBilHead)
             End If
         Else
             interpolator.ErrorMessage = "No stations were found. Please check the validity of the station file"

@@ -718,7 +718,7 @@ Public Class Projection
     Public Function Read_prj_paramsFromAssociateFile(ByVal adatafilename As String) As gisTypes.ProjCS
         ' Looks for a .prj with the same base name in the same folder, whatever extension
         ' adatafilename has.
-        Dim filename As String = IO.Path.GetDirectoryName(adatafilename) & "\" & IO.Path.GetFileNameWithoutExtension(adatafilename) & ".prj"
+        Dim filename As String = IO.Path.Combine(IO.Path.GetDirectoryName(adatafilename), IO.Path.GetFileNameWithoutExtension(adatafilename) & ".prj")
         If IO.File.Exists(filename) Then
             Return Read_prj_paramsFrom_prj_file(filename)
         Else
