@@ -241,6 +241,9 @@ Public Class MapIOTests
                                    m.FeatureVertices(1, nverts), m.FeatureVertices(2, nverts), m.MapUL.X, m.MapUL.Y, m.MapLR.X, m.MapLR.Y})
         MapIO.write_bna(m, Path.Combine(dir, "out.bna"))
         Assert.Equal(BnaText(kind), File.ReadAllText(Path.Combine(dir, "out.bna")))
+        Dim m2 As gisTypes.VectorMapSet
+        MapIO.ReadBNA2(m2, Path.Combine(dir, "in.bna"))
+        AssertSameFeatures(m, m2)
     End Sub
 
     <Fact>
@@ -323,11 +326,15 @@ Public Class MapIOTests
         m.MapFeaturesType = type
         m.M_values = {0, 5, 6}
         m.MapDataTable = Nothing
-        Assert.Throws(Of ArgumentNullException)(Sub() MapIO.WriteShapefile(m, Path.Combine(dir, "pts.shp")))
+        Assert.Throws(Of ArgumentNullException)(Sub() MapIO.WriteShapefile(m, Path.Combine(dir, "points_out.shp")))
         Dim r As gisTypes.VectorMapSet
-        MapIO.ReadShapefile3(r, Path.Combine(dir, "pts.shp"))
+        MapIO.ReadShapefile3(r, Path.Combine(dir, "points_out.shp"))
         Assert.Equal(New Object() {type, 2, 2L, m.MapUL, m.MapLR}, New Object() {r.MapFeaturesType, r.NumFeatures, r.TotalNumVertices, r.MapUL, r.MapLR})
         AssertSameFeatures(m, r)
+        Dim r2 As gisTypes.VectorMapSet
+        Assert.Throws(Of FileNotFoundException)(Sub() MapIO.ReadShapefile(r2, Path.Combine(dir, "points_out.shp")))
+        Assert.Equal(2L, r2.TotalNumVertices)
+        AssertSameFeatures(m, r2)
     End Sub
 
     ' The features of r (vertices, their index and counts, corners) are those of m.
@@ -351,6 +358,8 @@ Public Class MapIOTests
         Assert.Equal(New Object() {"c", 3, DBNull.Value}, dt.Rows(2).ItemArray)
         Assert.Equal(DBNull.Value, dt.Rows(1)("count"))
         Assert.Equal(GetType(String), MapIO.ReadDataTables.ReadCSVtoDataTable(f, "count", GetType(String)).Columns(1).DataType)
+        File.AppendAllText(f, vbLf)
+        Assert.Equal(3, MapIO.ReadDataTables.ReadCSVtoDataTable(f).Rows.Count)
     End Sub
 
     <Fact>
