@@ -1280,7 +1280,7 @@ Public Class ProgrammingUtilities
             Else
                 aholder = aholder.Remove(qarryholder(2, i), 1)
                 quarrys(i) = aholder.Substring(qarryholder(1, i), (qarryholder(2, i) - qarryholder(1, i)))
-                aholder = aholder.Replace(quarrys(i), "CodeQuotationStringReplacement15521_" & i)
+                aholder = aholder.Remove(qarryholder(1, i), quarrys(i).Length).Insert(qarryholder(1, i), "CodeQuotationStringReplacement15521_" & i & "_")
             End If
         Loop
 
@@ -1293,11 +1293,12 @@ Public Class ProgrammingUtilities
         aryholder = aholder.Trim.Split(Chr(32))
         'once the line is parsed we must l=again put the qtxtstr back in the array
         If i > 0 Then
-            ' Each placeholder is looked up by value and swapped back for its original text, in
-            ' the order the quotes were found.
+            ' Each placeholder is swapped back for its original text wherever it stands, in the
+            ' order the quotes were found.
             For j = 1 To i
-                itmp2 = Array.IndexOf(aryholder, "CodeQuotationStringReplacement15521_" & j)
-                aryholder(itmp2) = quarrys(j)
+                For itmp2 = 0 To aryholder.GetUpperBound(0)
+                    aryholder(itmp2) = aryholder(itmp2).Replace("CodeQuotationStringReplacement15521_" & j & "_", quarrys(j))
+                Next
             Next
         End If
 
