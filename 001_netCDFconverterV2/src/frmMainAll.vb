@@ -12,30 +12,35 @@ Public Class frmMainAll
     ''' A new form instance is built on every click, so no instance state carries over between runs.
     ''' </summary>
     Private Sub btnnetcdf2bil_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnnetcdf2bil.Click
-        Dim f As New frmNetCDFtoBil
-        f.ShowDialog()
+        Using f As New frmNetCDFtoBil
+            f.ShowDialog()
+        End Using
     End Sub
 
     Private Sub btnbil2netcdf_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnbil2netcdf.Click
-        Dim f As New frmNetCDFfromBil
-        f.ShowDialog()
+        Using f As New frmNetCDFfromBil
+            f.ShowDialog()
+        End Using
     End Sub
 
     ''' <summary>
     ''' This is the same batch form that frmMain opens.
     ''' </summary>
     Private Sub btnManyNetCDF2Bil_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnManyNetCDF2Bil.Click
-        Dim f As New frmNetCDFtoBil_ManyNetCDF
-        f.ShowDialog()
+        Using f As New frmNetCDFtoBil_ManyNetCDF
+            f.ShowDialog()
+        End Using
     End Sub
 
     Private Sub btnManyBilToNetCDF_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnManyBilToNetCDF.Click
-        Dim f As New frmNetCDFfromBil_ManyNetCDF
-        f.ShowDialog()
+        Using f As New frmNetCDFfromBil_ManyNetCDF
+            f.ShowDialog()
+        End Using
     End Sub
 
     Private Sub btnReadNetCDFheader_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnReadNetCDFheader.Click
-        Dim f As New frmReadNetCDFheader
-        f.ShowDialog()
+        Using f As New frmReadNetCDFheader
+            f.ShowDialog()
+        End Using
     End Sub
 End Class
