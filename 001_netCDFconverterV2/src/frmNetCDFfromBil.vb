@@ -105,6 +105,7 @@ Public Class frmNetCDFfromBil
             Exit Sub
         End If
 
+        Try
         'OK, now define the dimensions
 
         '==============================================
@@ -543,7 +544,9 @@ Public Class frmNetCDFfromBil
                 Exit Sub
             End If
         Next indxpos
-        NetCDF.nc_close(nc_file)
+        Finally
+            NetCDF.nc_close(nc_file)
+        End Try
 
     End Sub
     ''' <summary>
@@ -620,6 +623,7 @@ Public Class frmNetCDFfromBil
             Exit Sub
         End If
 
+        Try
         'OK, now define the dimensions
 
         '==============================================
@@ -1042,7 +1046,9 @@ Public Class frmNetCDFfromBil
                 Exit Sub
             End If
         Next indxpos
-        NetCDF.nc_close(nc_file)
+        Finally
+            NetCDF.nc_close(nc_file)
+        End Try
 
         MsgBox("NetCDF file successfully made!", MsgBoxStyle.Information, "NetCDF Conversion")
 
