@@ -315,6 +315,7 @@ ErrOut:
             Dim varsb As New StringBuilder(128)
             LogText(ErrString, "")
             LogText(ErrString, "variables:")
+            Try
             For varnum = 0 To nvars - 1
                 retval = NetCDF.nc_inq_var(ncid_test, varnum, varsb, xtype, _
                         ndims, vardims, ngatts)
@@ -432,7 +433,7 @@ ErrOut:
                     If IsNothing(prevatttext(varattnum)) = False Then
                         If prevatttext(varattnum).ToLower.StartsWith("days since") Then
                             DataTimeUnit = TimeUnitType.Day
-                            Dim tempdatestring As String = prevatttext(varattnum).Replace("days since ", "")
+                            Dim tempdatestring As String = prevatttext(varattnum).Substring("days since".Length).TrimStart()
                             If IsNothing(tempdatestring) Then
                                 tempdatestring = prevatttext(varattnum).Replace("days since", "")
                             End If
@@ -450,7 +451,7 @@ ErrOut:
                             StartDateTime.Second = CDbl(timeSplit(2))
                         ElseIf prevatttext(varattnum).ToLower.StartsWith("hours since") Then
                             DataTimeUnit = TimeUnitType.Hour
-                            Dim tempdatestring As String = prevatttext(varattnum).Replace("hours since ", "")
+                            Dim tempdatestring As String = prevatttext(varattnum).Substring("hours since".Length).TrimStart()
                             If IsNothing(tempdatestring) Then
                                 tempdatestring = prevatttext(varattnum).Replace("hours since", "")
                             End If
@@ -467,7 +468,7 @@ ErrOut:
                             ' "months since" units give a date only. Hour, minute and second keep
                             ' whatever an earlier file left in StartDateTime.
                             DataTimeUnit = TimeUnitType.Month
-                            Dim tempdatestring As String = prevatttext(varattnum).Replace("months since ", "")
+                            Dim tempdatestring As String = prevatttext(varattnum).Substring("months since".Length).TrimStart()
                             If IsNothing(tempdatestring) Then
                                 tempdatestring = prevatttext(varattnum).Replace("months since", "")
                             End If
@@ -480,6 +481,10 @@ ErrOut:
                     End If
                 Next varattnum
             Next
+            Catch
+                NetCDF.nc_close(ncid_test)
+                Throw
+            End Try
             retval = NetCDF.nc_close(ncid_test)
 
             If retval <> 0 Then
@@ -490,6 +495,7 @@ ErrOut:
         End If
 ErrOut:
         MsgBox("error:" + NetCDF.nc_strerror(retval))
+        NetCDF.nc_close(ncid_test)
         Return Nothing
     End Function
 

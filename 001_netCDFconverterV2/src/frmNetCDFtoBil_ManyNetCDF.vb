@@ -916,7 +916,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                         DataTimeUnit = TimeUnitType.Day
                         Dim dstring As String
 
-                        dstring = lengths(j).Replace("days since ", "")
+                        dstring = lengths(j).Substring("days since".Length).TrimStart()
                         If IsNothing(dstring) Then dstring = lengths(j).Replace("days since", "")
                         dataTimeInfo = dstring.Split(" ")
 
@@ -935,7 +935,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                         DataTimeUnit = TimeUnitType.Hour
                         Dim dstring As String
 
-                        dstring = lengths(j).Replace("hours since ", "")
+                        dstring = lengths(j).Substring("hours since".Length).TrimStart()
                         If IsNothing(dstring) Then dstring = lengths(j).Replace("hours since", "")
                         dataTimeInfo = dstring.Split(" ")
                         datetime1 = (dataTimeInfo(0).Split("-"))
