@@ -348,7 +348,7 @@ Public Class BilToNetCDFTests
     ''' Main window, "Bil --> netCDF (many to many)" with no GeoCLIM settings: the dataset choices are
     ''' hidden and the grid folder, prefix, suffix and date format (YYYYMMK) are entered by hand.
     ''' Dekads 1 to 3 of February 2020 have grids for dekads 2 and 3; dekad 3 of a leap February spans
-    ''' days 20 to 28 from the 1st, and its time is 0 days since 2020-2-21.
+    ''' days 0 to 8 since 2020-2-21, and its time is 0.
     ''' </summary>
     <Fact>
     Public Sub ManyToManyDekadalWithoutGeoCLIMSettings()
@@ -384,7 +384,7 @@ Public Class BilToNetCDFTests
         Assert.Equal(Enumerable.Range(21, 6).Select(Function(v) CShort(v)), Values(Of Short)(d3, "maxtemp"))
         Assert.Equal(New Integer() {0}, Values(Of Integer)(d3, "time"))
         Assert.Equal("days since 2020-2-21 00:00:00", Att(d3, "time", "units"))
-        Assert.Equal(New Single() {20, 28}, AttF(d3, "time", "actual_range"))
+        Assert.Equal(New Single() {0, 8}, AttF(d3, "time", "actual_range"))
         AssertAxes(d3)
         Assert.Equal("degrees_celcius", Att(d3, "maxtemp", "units"))
         Assert.Equal("maximum_temperature", Att(d3, "maxtemp", "standard_name"))
@@ -392,6 +392,41 @@ Public Class BilToNetCDFTests
         NetCDF.nc_open(d3, NetCDF.NC_NOWRITE, nc) : NetCDF.nc_inq_varid(nc, "maxtemp", varid)
         NetCDF.nc_get_att_short(nc, varid, "missing_value", missing) : NetCDF.nc_close(nc)
         Assert.Equal(-1S, missing(0))
+    End Sub
+
+    ''' <summary>
+    ''' "bil2netcdf" with a dataset definition that gives an empty prefix as "": the default dataset
+    ''' fills the grid folder, an empty prefix and the suffix.
+    ''' </summary>
+    <Fact>
+    Public Sub ManyToManyDatasetWithEmptyQuotedPrefix()
+        Dim settings As New Dictionary(Of String, String) From {
+            {"climatedatasetdefinitions.txt", String.Join(vbLf, "begin dataset default", "datasetname ""Test Rain""", "datatype ppt", "datafolder " & dir,
+                                                          "dataprefix """"", "datasuffix .bil", "datadateformat YYYYMM", "end dataset")}}
+        Dim fields As String() = Nothing
+        WithGeoCLIMSettings(settings, Sub() RunNestedForms(Sub() MainModule.Main(New String() {"bil2netcdf"}),
+            Sub(f) fields = {Ctl(Of TextBox)(f, "txtDataFolder").Text, Ctl(Of TextBox)(f, "txtGridPrefix").Text, Ctl(Of TextBox)(f, "txtGridSuffix").Text}))
+        Assert.Equal({dir, "", ".bil"}, fields)
+    End Sub
+
+    ''' <summary>
+    ''' Choosing a dataset whose date format is a pentad one (YYYYPT), which the grid date format
+    ''' list does not hold, fills the folder and prefix and keeps the grid date format chosen before.
+    ''' </summary>
+    <Fact>
+    Public Sub ManyToManyDatasetWithPentadFormatKeepsGridFormat()
+        Dim settings As New Dictionary(Of String, String) From {
+            {"climatedatasetdefinitions.txt", String.Join(vbLf, "begin dataset default", "datasetname ""Test Rain""", "datatype ppt", "datadateformat YYYYMM", "end dataset",
+                                                          "begin dataset", "datasetname ""Test Pentads""", "datatype ppt", "datafolder " & dir, "dataprefix p_", "datadateformat YYYYPT", "end dataset")}}
+        Dim prefix As String = Nothing, format As Integer
+        WithGeoCLIMSettings(settings, Sub() RunNestedForms(Sub() MainModule.Main(New String() {"bil2netcdf"}),
+            Sub(f)
+                Ctl(Of ComboBox)(f, "cmbGeoCLIMdataset").SelectedItem = "Test Pentads"
+                prefix = Ctl(Of TextBox)(f, "txtGridPrefix").Text
+                format = Ctl(Of ComboBox)(f, "cmbGridDateFormat").SelectedIndex
+            End Sub))
+        Assert.Equal("p_", prefix)
+        Assert.Equal(7, format)
     End Sub
 
     ' ---- GeoCLIM export ----
@@ -403,7 +438,7 @@ Public Class BilToNetCDFTests
     ''' </summary>
     <Theory>
     <InlineData("month", "2020/1", "2020/3", "rfe_mrg_202001.nc", "rfe_mrg_202003.nc", "days since 2020-3-1 00:00:00", 0, 30, "mm/month")>
-    <InlineData("dekad", "2020/2/2", "2020/2/3", "rfe_mrg_202005.nc", "rfe_mrg_202006.nc", "days since 2020-2-21 00:00:00", 20, 28, "mm/dekad")>
+    <InlineData("dekad", "2020/2/2", "2020/2/3", "rfe_mrg_202005.nc", "rfe_mrg_202006.nc", "days since 2020-2-21 00:00:00", 0, 8, "mm/dekad")>
     Public Sub GeoCLIMExportFromCommandLine(ByVal interval As String, ByVal date1 As String, ByVal date2 As String, ByVal name1 As String, ByVal name2 As String,
                                             ByVal units As String, ByVal rangeFrom As Single, ByVal rangeTo As Single, ByVal precipUnits As String)
         Dim outdir = Directory.CreateDirectory(Path.Combine(dir, "out")).FullName, lst = Path.Combine(dir, "geoclim.txt")

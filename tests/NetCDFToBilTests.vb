@@ -238,6 +238,18 @@ data: time = 0 ; lat = 1, 0 ; lon = 30, 32, 34 ; rfe = " & values & " ; }"
     End Sub
 
     <Fact>
+    Public Sub ReadHeaderTakesCapitalisedTimeUnits()
+        Dim nc = MakeNc("a.nc", FloatCdl.Replace("days since", "Days since"))
+        Dim shown As List(Of String) = Nothing
+        FromMainWindow("btnReadNetCDFheader",
+            Sub(f)
+                Ctl(f, "txtNetCDF").Text = nc
+                shown = Click(f, "btnViewHeader")
+            End Sub)
+        Assert.Contains("units( 27): Days since 2001-01-01 0:0:0", shown.Single())
+    End Sub
+
+    <Fact>
     Public Sub OneToManyHourlyShortGridsAreNamedByHourAndKeepPackedValues()
         Dim nc = MakeNc("h.nc", "netcdf h { dimensions: time = 2 ; lat = 2 ; lon = 2 ;
 variables: double time(time) ; time:units = ""hours since 2001-01-01 00:00:00"" ;
