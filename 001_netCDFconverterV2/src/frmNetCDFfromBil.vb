@@ -38,7 +38,7 @@ Public Class frmNetCDFfromBil
         Dim maxdate As ADate
         Dim temphdr As gisfunctions.gisTypes.BilHeader
         Dim i As Integer
-        Dim onelap As Integer = 0
+        Dim rastercount As Integer = 0
         Dim SingleRstFname As String
         Dim RstFnames() As String 'this will hold the filenames in an array
         Dim rec_loop As Integer
@@ -51,8 +51,8 @@ Public Class frmNetCDFfromBil
 
         Dim dimid_time As Integer
 
-        Dim i_ncol() As Integer
-        Dim i_nrow() As Integer
+        Dim dimslonids() As Integer
+        Dim dimstimeids() As Integer
         Dim id_precip_rate As Integer
         Dim mindeksinceZero As Integer
         Dim hasvalidheader As Boolean = False
@@ -79,12 +79,12 @@ Public Class frmNetCDFfromBil
                         SingleRstFname = arr(i)
                         ' The grid of the last accepted raster defines the whole output file.
                         temphdr = gisfunctions.MapIO.ReadBilOrFloat_Headerfile(SingleRstFname)
-                        onelap += 1
-                        ' The array grows by one for each accepted raster. onelap ends up as the
+                        rastercount += 1
+                        ' The array grows by one for each accepted raster. rastercount ends up as the
                         ' number of time steps.
-                        ReDim Preserve RstFnames(onelap - 1)
+                        ReDim Preserve RstFnames(rastercount - 1)
 
-                        RstFnames(onelap - 1) = SingleRstFname
+                        RstFnames(rastercount - 1) = SingleRstFname
                     End If
                 End If
             Next i
@@ -122,7 +122,7 @@ Public Class frmNetCDFfromBil
             Exit Sub
         End If
         ' The time dimension is fixed at the raster count, not unlimited.
-        retval = NetCDF.nc_def_dim(nc_file, "time", onelap, dimid_time)
+        retval = NetCDF.nc_def_dim(nc_file, "time", rastercount, dimid_time)
         If retval <> NetCDF.nc_error.NC_NOERR Then
             MsgBox("Error creating time dimension")
             Exit Sub
@@ -136,11 +136,11 @@ Public Class frmNetCDFfromBil
 
         'DEFINE VARIABLES TO WRITE THE DATA ONTO
         ReDim dimids(0)
-        ReDim i_ncol(0)
+        ReDim dimslonids(0)
         dimids(0) = dimid_lat
-        i_ncol(0) = dimid_lon
-        ReDim i_nrow(0)
-        i_nrow(0) = dimid_time
+        dimslonids(0) = dimid_lon
+        ReDim dimstimeids(0)
+        dimstimeids(0) = dimid_time
         ' nc_def_var writes the new variable id into dimid_lat. This only works because variables
         ' are defined in the same order as their dimensions, so each variable id equals its
         ' dimension id. If the order is changed, the precip dimensions and the attribute targets
@@ -151,13 +151,13 @@ Public Class frmNetCDFfromBil
             Exit Sub
         End If
 
-        retval = NetCDF.nc_def_var(nc_file, "lon", NetCDF.nc_type.NC_FLOAT, 1, i_ncol, dimid_lon)
+        retval = NetCDF.nc_def_var(nc_file, "lon", NetCDF.nc_type.NC_FLOAT, 1, dimslonids, dimid_lon)
         If retval <> NetCDF.nc_error.NC_NOERR Then
             MsgBox("Error defining var")
             Exit Sub
         End If
 
-        retval = NetCDF.nc_def_var(nc_file, "time", NetCDF.nc_type.NC_INT, 1, i_nrow, dimid_time)
+        retval = NetCDF.nc_def_var(nc_file, "time", NetCDF.nc_type.NC_INT, 1, dimstimeids, dimid_time)
         If retval <> NetCDF.nc_error.NC_NOERR Then
             MsgBox("Error defining var")
             Exit Sub
@@ -340,7 +340,7 @@ Public Class frmNetCDFfromBil
         ' Time step 0 is the first dekad of sdekDate, the date chosen on the form. Each later raster
         ' is one dekad further on, so edekDate is the dekad of the last raster.
         sdekDate = DateFunctions.MakeDekDate(cmbDekadFrom.Text, cmbMonthFrom.Text, cmbYearFrom.Text)
-        edekDate = DateFunctions.AddDekads(sdekDate, onelap - 1)
+        edekDate = DateFunctions.AddDekads(sdekDate, rastercount - 1)
         DateFunctions.GetDekadStartAndEndDays(sdekDate, mindate, stop_t)
         DateFunctions.GetDekadStartAndEndDays(edekDate, maxdate, stop_t)
         ' actual_range for time runs from the first day of the first dekad to that of the last.
@@ -352,8 +352,8 @@ Public Class frmNetCDFfromBil
         DateFunctions.GetDekadStartAndEndDays(sdekDate, start_t, stop_t)
 
 
-        ReDim array_for_1_time(onelap - 1)
-        For rec_loop = 0 To onelap - 1
+        ReDim array_for_1_time(rastercount - 1)
+        For rec_loop = 0 To rastercount - 1
             ' Example: rec_loop 4 is the second dekad of the second month after the start month.
             qdekDate = DateFunctions.AddDekads(sdekDate, rec_loop)
             DateFunctions.GetDekadStartAndEndDays(qdekDate, qstart_t, stop_t)
@@ -529,7 +529,7 @@ Public Class frmNetCDFfromBil
         count_one_elem(0) = 1 'only 1 image at a time
         count_one_elem(1) = temphdr.nrows
         count_one_elem(2) = temphdr.ncols
-        For indxpos = 0 To onelap - 1
+        For indxpos = 0 To rastercount - 1
 
             ' x must hold nrows*ncols shorts on the same grid as temphdr for the slab write to
             ' match.
@@ -564,7 +564,7 @@ Public Class frmNetCDFfromBil
         Dim maxdate As ADate
         Dim temphdr As gisfunctions.gisTypes.BilHeader
         Dim i As Integer
-        Dim onelap As Integer = 0
+        Dim rastercount As Integer = 0
         Dim SingleRstFname As String
         Dim RstFnames() As String 'this will hold the filenames in an array
         Dim rec_loop As Integer
@@ -577,8 +577,8 @@ Public Class frmNetCDFfromBil
 
         Dim dimid_time As Integer
 
-        Dim i_ncol() As Integer
-        Dim i_nrow() As Integer
+        Dim dimslonids() As Integer
+        Dim dimstimeids() As Integer
         Dim id_precip_rate As Integer
         Dim mindeksinceZero As Integer
         Dim hasvalidheader As Boolean = False
@@ -601,10 +601,10 @@ Public Class frmNetCDFfromBil
                         hasvalidheader = True
                         SingleRstFname = arr(i)
                         temphdr = gisfunctions.MapIO.ReadBilOrFloat_Headerfile(SingleRstFname)
-                        onelap += 1
-                        ReDim Preserve RstFnames(onelap - 1)
+                        rastercount += 1
+                        ReDim Preserve RstFnames(rastercount - 1)
 
-                        RstFnames(onelap - 1) = SingleRstFname
+                        RstFnames(rastercount - 1) = SingleRstFname
                     End If
                 End If
             Next i
@@ -628,7 +628,7 @@ Public Class frmNetCDFfromBil
 
         '==============================================
         'define dimensions (1. time, 2. lat, 3. lon, 4. some_bounds dimension...(2 required)
-        retval = NetCDF.nc_def_dim(nc_file, "time", onelap, dimid_time)
+        retval = NetCDF.nc_def_dim(nc_file, "time", rastercount, dimid_time)
         ' Dimensions are defined as time, lat, lon, so their ids are 0, 1 and 2. The variables
         ' below must follow the same order.
         If retval <> NetCDF.nc_error.NC_NOERR Then
@@ -654,12 +654,12 @@ Public Class frmNetCDFfromBil
 
         'DEFINE VARIABLES TO WRITE THE DATA ONTO
         ReDim dimids(0)
-        ReDim i_nrow(0)
+        ReDim dimstimeids(0)
         dimids(0) = dimid_time
-        i_nrow(0) = dimid_time
+        dimstimeids(0) = dimid_time
         ' The variable-id-equals-dimension-id rule applies here as well: time, lat and lon are
         ' defined as dimensions 0, 1 and 2 and as variables 0, 1 and 2, in the same order.
-        retval = NetCDF.nc_def_var(nc_file, "time", NetCDF.nc_type.NC_INT, 1, i_nrow, dimid_time)
+        retval = NetCDF.nc_def_var(nc_file, "time", NetCDF.nc_type.NC_INT, 1, dimstimeids, dimid_time)
         If retval <> NetCDF.nc_error.NC_NOERR Then
             MsgBox("Error defining var")
             Exit Sub
@@ -672,9 +672,9 @@ Public Class frmNetCDFfromBil
             MsgBox("Error defining var")
             Exit Sub
         End If
-        ReDim i_ncol(0)
-        i_ncol(0) = dimid_lon
-        retval = NetCDF.nc_def_var(nc_file, "lon", NetCDF.nc_type.NC_FLOAT, 1, i_ncol, dimid_lon)
+        ReDim dimslonids(0)
+        dimslonids(0) = dimid_lon
+        retval = NetCDF.nc_def_var(nc_file, "lon", NetCDF.nc_type.NC_FLOAT, 1, dimslonids, dimid_lon)
         If retval <> NetCDF.nc_error.NC_NOERR Then
             MsgBox("Error defining var")
             Exit Sub
@@ -854,7 +854,7 @@ Public Class frmNetCDFfromBil
         ' Time step 0 is the first month of sdekDate, the date chosen on the form; edekDate is the
         ' month of the last raster.
         sdekDate = DateFunctions.MakeMonthDate(cmbMonthFrom.Text, cmbYearFrom.Text)
-        edekDate = DateFunctions.AddMonths(sdekDate, onelap - 1)
+        edekDate = DateFunctions.AddMonths(sdekDate, rastercount - 1)
         mindate = DateFunctions.MakeDayDate(1, sdekDate.Month, sdekDate.Year)
         maxdate = DateFunctions.MakeDayDate(1, edekDate.Month, edekDate.Year)
         data_start = DateFunctions.Subtract2Days(mindate, refdate)
@@ -867,8 +867,8 @@ Public Class frmNetCDFfromBil
         startdate.Year = sdekDate.Year
 
 
-        ReDim array_for_1_time(onelap - 1)
-        For rec_loop = 0 To onelap - 1
+        ReDim array_for_1_time(rastercount - 1)
+        For rec_loop = 0 To rastercount - 1
             ' Example: rec_loop 13 is the month after the same month of the next year.
             qdekDate = DateFunctions.AddMonths(sdekDate, rec_loop)
             qdate.Day = 1
@@ -1034,7 +1034,7 @@ Public Class frmNetCDFfromBil
         count_one_elem(0) = 1 'only 1 image at a time
         count_one_elem(1) = temphdr.nrows
         count_one_elem(2) = temphdr.ncols
-        For indxpos = 0 To onelap - 1
+        For indxpos = 0 To rastercount - 1
 
             gisfunctions.MapIO.ReadAnyBilImageTo1D_ShortArray(RstFnames(indxpos), x)
 

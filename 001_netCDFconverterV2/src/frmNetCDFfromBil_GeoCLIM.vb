@@ -71,7 +71,7 @@ Public Class frmNetCDFfromBil_GeoCLIM
         Dim declineOverwrite As Boolean
         Dim output As String
         Dim outputFull As String
-        Dim ancid, latdim, londim, nbnds, timeName, bndsvar As Integer
+        Dim ancid, latdim, londim, nbnds, timedim, bndsvar As Integer
         Dim latid, lonid, err As Integer
         Dim srcGridMissingVal As Integer
         Dim destGridMissingVal As Integer
@@ -161,7 +161,7 @@ Public Class frmNetCDFfromBil_GeoCLIM
 
             Try
             'Set up dimension ids
-            err = NetCDF.nc_def_dim(ancid, "time", 1, timeName)
+            err = NetCDF.nc_def_dim(ancid, "time", 1, timedim)
             If err <> 0 Then
                 MsgBox("Error creating time dimension")
                 Exit Sub
@@ -190,14 +190,14 @@ Public Class frmNetCDFfromBil_GeoCLIM
 
             'Set up large variables
             ReDim dimids(2)
-            ' These copies must be taken before the nc_def_var calls below reuse timeName, latdim
+            ' These copies must be taken before the nc_def_var calls below reuse timedim, latdim
             ' and londim as variable ids.
-            dimids(0) = timeName  'as defined before
+            dimids(0) = timedim  'as defined before
             dimids(1) = latdim
             dimids(2) = londim
 
             Dim dimstime_bndsids(1) As Integer
-            dimstime_bndsids(0) = timeName  'as defined before
+            dimstime_bndsids(0) = timedim  'as defined before
             dimstime_bndsids(1) = nbnds
 
             'Set up small variables
@@ -206,12 +206,12 @@ Public Class frmNetCDFfromBil_GeoCLIM
             Dim dimstimeids(0) As Integer
             dimslatids(0) = latdim
             dimslonids(0) = londim
-            dimstimeids(0) = timeName  'as defined before
+            dimstimeids(0) = timedim  'as defined before
 
 
-            ' From here on timeName, latdim and londim hold variable ids, not dimension ids. All
+            ' From here on timedim, latdim and londim hold variable ids, not dimension ids. All
             ' later attribute and put calls on them address the time, lat and lon variables.
-            err = NetCDF.nc_def_var(ancid, "time", NetCDF.nc_type.NC_INT, 1, dimstimeids, timeName)
+            err = NetCDF.nc_def_var(ancid, "time", NetCDF.nc_type.NC_INT, 1, dimstimeids, timedim)
             If err <> 0 Then
                 MsgBox("Error defining var")
                 Exit Sub
@@ -384,10 +384,10 @@ Public Class frmNetCDFfromBil_GeoCLIM
 
             'time
             timeStr = "days since " & arrayMonthDate.Year & "-" & arrayMonthDate.Month & "-1 00:00:00"
-            err = PutVarTextAttribs(ancid, timeName, "units", timeStr)
+            err = PutVarTextAttribs(ancid, timedim, "units", timeStr)
             If err <> 0 Then Exit Sub
 
-            err = PutVarTextAttribs(ancid, timeName, "long_name", "Time")
+            err = PutVarTextAttribs(ancid, timedim, "long_name", "Time")
             If err <> 0 Then Exit Sub
 
             'reference date
@@ -417,27 +417,27 @@ Public Class frmNetCDFfromBil_GeoCLIM
             ' With fileInterval 0, the range covers day 0 to the month's last day offset.
             numAttValue(1) = noOfDaysInMonth
             nr = numAttValue.GetUpperBound(0) + 1
-            err = NetCDF.nc_put_att_float(ancid, timeName, spvar, NetCDF.nc_type.NC_FLOAT, nr, numAttValue)
+            err = NetCDF.nc_put_att_float(ancid, timedim, spvar, NetCDF.nc_type.NC_FLOAT, nr, numAttValue)
             If err <> 0 Then Exit Sub
 
             'delta_t
-            err = PutVarTextAttribs(ancid, timeName, "delta_t", "0000-01-00 00:00:00")
+            err = PutVarTextAttribs(ancid, timedim, "delta_t", "0000-01-00 00:00:00")
             If err <> 0 Then Exit Sub
 
             'avg_period
-            err = PutVarTextAttribs(ancid, timeName, "avg_period", "0000-01-00 00:00:00")
+            err = PutVarTextAttribs(ancid, timedim, "avg_period", "0000-01-00 00:00:00")
             If err <> 0 Then Exit Sub
 
             'prev_avg_period
-            err = PutVarTextAttribs(ancid, timeName, "prev_avg_period", "0000-10-00 00:00:00")
+            err = PutVarTextAttribs(ancid, timedim, "prev_avg_period", "0000-10-00 00:00:00")
             If err <> 0 Then Exit Sub
 
             'standard_name time
-            err = PutVarTextAttribs(ancid, timeName, "standard_name", "time")
+            err = PutVarTextAttribs(ancid, timedim, "standard_name", "time")
             If err <> 0 Then Exit Sub
 
             'axis
-            err = PutVarTextAttribs(ancid, timeName, "axis", "T")
+            err = PutVarTextAttribs(ancid, timedim, "axis", "T")
             If err <> 0 Then Exit Sub
 
             If err <> 0 Then Exit Sub
@@ -561,7 +561,7 @@ Public Class frmNetCDFfromBil_GeoCLIM
             ' One time step per file, at offset 0 from the units date.
             Ttime(0) = 0
 
-            err = NetCDF.nc_put_var_int(ancid, timeName, Ttime)
+            err = NetCDF.nc_put_var_int(ancid, timedim, Ttime)
             If err <> 0 Then
                 MsgBox("Error inputting time data")
                 Exit Sub
@@ -610,7 +610,7 @@ Public Class frmNetCDFfromBil_GeoCLIM
         Dim declineOverwrite As Boolean
         Dim output As String
         Dim outputFull As String
-        Dim ancid, latdim, londim, nbnds, timeName, bndsvar As Integer
+        Dim ancid, latdim, londim, nbnds, timedim, bndsvar As Integer
         Dim latid, lonid, err As Integer
         Dim srcGridMissingVal As Integer
         Dim destGridMissingVal As Integer
@@ -696,7 +696,7 @@ Public Class frmNetCDFfromBil_GeoCLIM
 
             Try
             'Set up dimension ids
-            err = NetCDF.nc_def_dim(ancid, "time", 1, timeName)
+            err = NetCDF.nc_def_dim(ancid, "time", 1, timedim)
             If err <> 0 Then
                 MsgBox("Error creating time dimension")
                 Exit Sub
@@ -722,14 +722,14 @@ Public Class frmNetCDFfromBil_GeoCLIM
 
             'Set up large variables
             ReDim dimids(2)
-            ' These copies must be taken before the nc_def_var calls below reuse timeName, latdim
+            ' These copies must be taken before the nc_def_var calls below reuse timedim, latdim
             ' and londim as variable ids.
-            dimids(0) = timeName  'as defined before
+            dimids(0) = timedim  'as defined before
             dimids(1) = latdim
             dimids(2) = londim
 
             Dim dimstime_bndsids(1) As Integer
-            dimstime_bndsids(0) = timeName  'as defined before
+            dimstime_bndsids(0) = timedim  'as defined before
             dimstime_bndsids(1) = nbnds
 
             'Set up small variables
@@ -738,12 +738,12 @@ Public Class frmNetCDFfromBil_GeoCLIM
             Dim dimstimeids(0) As Integer
             dimslatids(0) = latdim
             dimslonids(0) = londim
-            dimstimeids(0) = timeName  'as defined before
+            dimstimeids(0) = timedim  'as defined before
 
 
-            ' From here on timeName, latdim and londim hold variable ids, not dimension ids. All
+            ' From here on timedim, latdim and londim hold variable ids, not dimension ids. All
             ' later attribute and put calls on them address the time, lat and lon variables.
-            err = NetCDF.nc_def_var(ancid, "time", NetCDF.nc_type.NC_INT, 1, dimstimeids, timeName)
+            err = NetCDF.nc_def_var(ancid, "time", NetCDF.nc_type.NC_INT, 1, dimstimeids, timedim)
             If err <> 0 Then
                 MsgBox("Error defining var")
                 Exit Sub
@@ -918,10 +918,10 @@ Public Class frmNetCDFfromBil_GeoCLIM
             ' dekad's first day.
             timeStr = "days since " & dekadDate.Year & "-" & dekadDate.Month & "-" & dday1.Day & " 00:00:00"
 
-            err = PutVarTextAttribs(ancid, timeName, "units", timeStr)
+            err = PutVarTextAttribs(ancid, timedim, "units", timeStr)
             If err <> 0 Then Exit Sub
 
-            err = PutVarTextAttribs(ancid, timeName, "long_name", "Time")
+            err = PutVarTextAttribs(ancid, timedim, "long_name", "Time")
             If err <> 0 Then Exit Sub
 
             'reference date
@@ -973,27 +973,27 @@ Public Class frmNetCDFfromBil_GeoCLIM
             numAttValue(0) = 0
             numAttValue(1) = numOfDaysInDekad - fileInterval
             nr = numAttValue.GetUpperBound(0) + 1
-            err = NetCDF.nc_put_att_float(ancid, timeName, spvar, NetCDF.nc_type.NC_FLOAT, nr, numAttValue)
+            err = NetCDF.nc_put_att_float(ancid, timedim, spvar, NetCDF.nc_type.NC_FLOAT, nr, numAttValue)
             If err <> 0 Then Exit Sub
 
             'delta_t
-            err = PutVarTextAttribs(ancid, timeName, "delta_t", "0000-00-10 00:00:00")
+            err = PutVarTextAttribs(ancid, timedim, "delta_t", "0000-00-10 00:00:00")
             If err <> 0 Then Exit Sub
 
             'avg_period
-            err = PutVarTextAttribs(ancid, timeName, "avg_period", "0000-00-10 00:00:00")
+            err = PutVarTextAttribs(ancid, timedim, "avg_period", "0000-00-10 00:00:00")
             If err <> 0 Then Exit Sub
 
             'prev_avg_period
-            err = PutVarTextAttribs(ancid, timeName, "prev_avg_period", "0000-00-10 00:00:00")
+            err = PutVarTextAttribs(ancid, timedim, "prev_avg_period", "0000-00-10 00:00:00")
             If err <> 0 Then Exit Sub
 
             'standard_name time
-            err = PutVarTextAttribs(ancid, timeName, "standard_name", "time")
+            err = PutVarTextAttribs(ancid, timedim, "standard_name", "time")
             If err <> 0 Then Exit Sub
 
             'axis
-            err = PutVarTextAttribs(ancid, timeName, "axis", "T")
+            err = PutVarTextAttribs(ancid, timedim, "axis", "T")
             If err <> 0 Then Exit Sub
 
             If err <> 0 Then Exit Sub
@@ -1115,7 +1115,7 @@ Public Class frmNetCDFfromBil_GeoCLIM
             ' One time step per file, at offset 0 from the units date.
             Ttime(0) = 0
 
-            err = NetCDF.nc_put_var_int(ancid, timeName, Ttime)
+            err = NetCDF.nc_put_var_int(ancid, timedim, Ttime)
             If err <> 0 Then
                 MsgBox("Error inputting time data")
                 Exit Sub

@@ -140,7 +140,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
         Dim txthead As String
         Dim o As String
         Dim n As Integer
-        Dim ddd As Integer
+        Dim ncid As Integer
         Dim latdimid As Integer
         Dim londimid As Integer
         Dim varid As Integer
@@ -151,14 +151,14 @@ Public Class frmNetCDFtoBil_ManyNetCDF
         Dim vartype_in As Integer
         Dim unlimdimid_in As Integer
 
-        Dim latindex(), lonindex(), varstride(), varshape() As Integer
+        Dim varstart(), varcount(), varstride(), varshape() As Integer
 
         Dim netCDFStartDate, LastDateProcessed As MonthDate
 
         Dim netCDFDataDateInterval As Integer
 
         Dim AllCDFfields() As String                'contains the variable name containing the data values
-        Dim zzz As Integer
+        Dim monthoffset As Integer
         Dim netCDFDatalayer As String
         Dim cdfFormatType As NetCDF.nc_type
         Dim TempString As String
@@ -208,8 +208,8 @@ Public Class frmNetCDFtoBil_ManyNetCDF
         RecordsProcessed = 0              ' number of records processed
         ' Offsets run from 0 to the difference inclusive, so a difference of 2 looks for three
         ' files. A negative difference runs the loop zero times and ends with the 0 files message.
-        For zzz = 0 To monthstoconvert
-            datetoProcess = AddMonths(StartDate, zzz)
+        For monthoffset = 0 To monthstoconvert
+            datetoProcess = AddMonths(StartDate, monthoffset)
             tempnetcdfgridpath = netcdffoldername & MakeMonthDateFileName(gridsInputDateFormat, datetoProcess, txtGridPrefix.Text, txtGridSuffix.Text)
             If IO.File.Exists(tempnetcdfgridpath) = True Then
                 ' The file is counted as soon as it exists, before it is read or anything is
@@ -249,15 +249,15 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                 sName = sBuf.ToString
 
                 ' open the file
-                n = NetCDF.nc_open(tempnetcdfgridpath, 0, ddd)
+                n = NetCDF.nc_open(tempnetcdfgridpath, 0, ncid)
                 ' A failure here or in nc_inq ends the whole run at [error]. Later dates are
                 ' skipped, files already written remain, and no summary count is shown.
                 If n <> 0 Then GoTo [error]
 
-                n = NetCDF.nc_inq(ddd, ndims_in, nvars_in, natts_in, unlimdimid_in)
+                n = NetCDF.nc_inq(ncid, ndims_in, nvars_in, natts_in, unlimdimid_in)
                 If n <> 0 Then GoTo [error]
 
-                n = NetCDF.nc_inq_varid(ddd, ValueFieldName, varid)
+                n = NetCDF.nc_inq_varid(ncid, ValueFieldName, varid)
 
                 Dim newarray(,) As Integer
 
@@ -269,18 +269,18 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                 ' nrows and ncols are taken from the named dimensions and size the read buffers.
                 ' The header uses ImgHdr.nrows and ncols from ReadHeader, which come from the same
                 ' dimensions. If a name is not found the count stays 0.
-                NetCDF.nc_inq_dimid(ddd, ImgHdr.latitude_name, latdimid)
-                NetCDF.nc_inq_dimlen(ddd, latdimid, nrows)
+                NetCDF.nc_inq_dimid(ncid, ImgHdr.latitude_name, latdimid)
+                NetCDF.nc_inq_dimlen(ncid, latdimid, nrows)
                 'get columns
                 ncols = 0
-                NetCDF.nc_inq_dimid(ddd, ImgHdr.longitude_name, londimid)
-                NetCDF.nc_inq_dimlen(ddd, londimid, ncols)
+                NetCDF.nc_inq_dimid(ncid, ImgHdr.longitude_name, londimid)
+                NetCDF.nc_inq_dimlen(ncid, londimid, ncols)
 
-                ' For nc_get_vars, latindex is passed as start, lonindex as count and varstride as
-                ' stride. That reads one time step of nrows by ncols cells, so the data variable
+                ' For nc_get_vars, varstart, varcount and varstride as start, count and stride
+                ' read one time step of nrows by ncols cells, so the data variable
                 ' is expected as (time, lat, lon) in that order.
-                latindex = {0, 0, 0}
-                lonindex = {1, nrows, ncols}
+                varstart = {0, 0, 0}
+                varcount = {1, nrows, ncols}
                 varstride = {1, 1, 1}
 
                 newBilHdr = New gisfunctions.gisTypes.BilHeader
@@ -305,14 +305,14 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                 outputBILSuffix = txtOutputSuffix.Text
 
 
-                latindex(0) = 0
+                varstart(0) = 0
                 If ImgHdr.nbits = 8 Then
                     ' The upper bound is the cell count minus one: 400 rows by 500 columns gives
                     ' 200000 elements, indexes 0 to 199999. A count of 0 gives an empty array.
                     ReDim cdfGridValByte(nrows * ncols - 1)
                     ReDim cdfGridValByteOutput(nrows * ncols - 1)
                     If missingvalue = "" Then missingvalue = CByte(255)
-                    n = NetCDF.nc_get_vars_schar(ddd, varid, latindex, lonindex, varstride, cdfGridValByte)
+                    n = NetCDF.nc_get_vars_schar(ncid, varid, varstart, varcount, varstride, cdfGridValByte)
                     For zzy = 0 To cdfGridValByte.GetUpperBound(0)
                         cdfGridValByteOutput(zzy) = cdfGridValByte(zzy)
                         ' Byte grids cannot hold negatives, so a negative nodata value becomes 0;
@@ -332,7 +332,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                     ReDim cdfGridValShort(nrows * ncols - 1)
                     ReDim cdfGridValShortoutput(nrows * ncols - 1)
                     If missingvalue = "" Then missingvalue = CByte(255)
-                    n = NetCDF.nc_get_vars_short(ddd, varid, latindex, lonindex, varstride, cdfGridValShort)
+                    n = NetCDF.nc_get_vars_short(ncid, varid, varstart, varcount, varstride, cdfGridValShort)
                     For zzy = 0 To cdfGridValShort.GetUpperBound(0)
                         cdfGridValShortoutput(zzy) = cdfGridValShort(zzy)
                         ' Only the exact value 32767 (Int16.MaxValue) is treated as missing.
@@ -347,7 +347,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                     ReDim cdfGridValInt(nrows * ncols - 1)
                     ReDim cdfGridValIntOutput(nrows * ncols - 1)
                     If missingvalue = "" Then missingvalue = CByte(255)
-                    n = NetCDF.nc_get_vars_int(ddd, varid, latindex, lonindex, varstride, cdfGridValInt)
+                    n = NetCDF.nc_get_vars_int(ncid, varid, varstart, varcount, varstride, cdfGridValInt)
                     For zzy = 0 To cdfGridValInt.GetUpperBound(0)
                         cdfGridValIntOutput(zzy) = cdfGridValInt(zzy)
                         ' Only Int32.MaxValue, 2147483647, is treated as missing.
@@ -361,7 +361,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                     ReDim cdfGridValFloat(nrows * ncols - 1)
                     ReDim cdfGridValFloatoutput(nrows * ncols - 1)
                     If missingvalue = "" Then missingvalue = CByte(255)
-                    n = NetCDF.nc_get_vars_float(ddd, varid, latindex, lonindex, varstride, cdfGridValFloat)
+                    n = NetCDF.nc_get_vars_float(ncid, varid, varstart, varcount, varstride, cdfGridValFloat)
                     For zzy = 0 To cdfGridValFloat.GetUpperBound(0)
                         cdfGridValFloatoutput(zzy) = cdfGridValFloat(zzy)
                         ' Exact equality with Single.MaxValue is the only missing test, so other
@@ -378,7 +378,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                 End If
 
                 'close file
-                n = NetCDF.nc_close(ddd)
+                n = NetCDF.nc_close(ncid)
             End If
         Next
 
@@ -426,7 +426,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
         Dim txthead As String
         Dim o As String
         Dim n As Integer
-        Dim ddd As Integer
+        Dim ncid As Integer
         Dim latdimid As Integer
         Dim londimid As Integer
         Dim varid As Integer
@@ -437,14 +437,14 @@ Public Class frmNetCDFtoBil_ManyNetCDF
         Dim vartype_in As Integer
         Dim unlimdimid_in As Integer
 
-        Dim latindex(), lonindex(), varstride(), varshape() As Integer
+        Dim varstart(), varcount(), varstride(), varshape() As Integer
 
         Dim netCDFStartDate, LastDateProcessed As DekDate
 
         Dim netCDFDataDateInterval As Integer
 
         Dim AllCDFfields() As String                'contains the variable name containing the data values
-        Dim zzz As Integer
+        Dim dekadoffset As Integer
         Dim netCDFDatalayer As String
         Dim cdfFormatType As NetCDF.nc_type
         Dim TempString As String
@@ -494,8 +494,8 @@ Public Class frmNetCDFtoBil_ManyNetCDF
         Dim RecordsProcessed As Integer
         RecordsProcessed = 0              ' number of records processed
         ' Offsets run from 0 to the difference inclusive; a negative difference processes nothing.
-        For zzz = 0 To dekadstoconvert
-            datetoProcess = AddDekads(StartDate, zzz)
+        For dekadoffset = 0 To dekadstoconvert
+            datetoProcess = AddDekads(StartDate, dekadoffset)
             tempnetcdfgridpath = netcdffoldername & MakeDekadDateFileName(gridsInputDateFormat, datetoProcess, txtGridPrefix.Text, txtGridSuffix.Text)
             If IO.File.Exists(tempnetcdfgridpath) = True Then
                 RecordsProcessed = RecordsProcessed + 1
@@ -528,13 +528,13 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                 sName = sBuf.ToString
 
                 ' open the file
-                n = NetCDF.nc_open(tempnetcdfgridpath, 0, ddd)
+                n = NetCDF.nc_open(tempnetcdfgridpath, 0, ncid)
                 If n <> 0 Then GoTo [error]
 
-                n = NetCDF.nc_inq(ddd, ndims_in, nvars_in, natts_in, unlimdimid_in)
+                n = NetCDF.nc_inq(ncid, ndims_in, nvars_in, natts_in, unlimdimid_in)
                 If n <> 0 Then GoTo [error]
 
-                n = NetCDF.nc_inq_varid(ddd, ValueFieldName, varid)
+                n = NetCDF.nc_inq_varid(ncid, ValueFieldName, varid)
 
                 Dim newarray(,) As Integer
 
@@ -543,15 +543,15 @@ Public Class frmNetCDFtoBil_ManyNetCDF
 
                 '  get the dimensions
                 nrows = 0
-                NetCDF.nc_inq_dimid(ddd, ImgHdr.latitude_name, latdimid)
-                NetCDF.nc_inq_dimlen(ddd, latdimid, nrows)
+                NetCDF.nc_inq_dimid(ncid, ImgHdr.latitude_name, latdimid)
+                NetCDF.nc_inq_dimlen(ncid, latdimid, nrows)
                 'get columns
                 ncols = 0
-                NetCDF.nc_inq_dimid(ddd, ImgHdr.longitude_name, londimid)
-                NetCDF.nc_inq_dimlen(ddd, londimid, ncols)
+                NetCDF.nc_inq_dimid(ncid, ImgHdr.longitude_name, londimid)
+                NetCDF.nc_inq_dimlen(ncid, londimid, ncols)
 
-                latindex = {0, 0, 0}
-                lonindex = {1, nrows, ncols}
+                varstart = {0, 0, 0}
+                varcount = {1, nrows, ncols}
                 varstride = {1, 1, 1}
 
 
@@ -577,12 +577,12 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                 outputBILSuffix = txtOutputSuffix.Text
 
 
-                latindex(0) = 0
+                varstart(0) = 0
                 If ImgHdr.nbits = 8 Then
                     ReDim cdfGridValByte(nrows * ncols - 1)
                     ReDim cdfGridValByteOutput(nrows * ncols - 1)
                     If missingvalue = "" Then missingvalue = CByte(255)
-                    n = NetCDF.nc_get_vars_schar(ddd, varid, latindex, lonindex, varstride, cdfGridValByte)
+                    n = NetCDF.nc_get_vars_schar(ncid, varid, varstart, varcount, varstride, cdfGridValByte)
                     For zzy = 0 To cdfGridValByte.GetUpperBound(0)
                         cdfGridValByteOutput(zzy) = cdfGridValByte(zzy)
                         ' Same byte rule as the monthly routine: negatives become 0, values above
@@ -602,7 +602,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                     ReDim cdfGridValShort(nrows * ncols - 1)
                     ReDim cdfGridValShortoutput(nrows * ncols - 1)
                     If missingvalue = "" Then missingvalue = CByte(255)
-                    n = NetCDF.nc_get_vars_short(ddd, varid, latindex, lonindex, varstride, cdfGridValShort)
+                    n = NetCDF.nc_get_vars_short(ncid, varid, varstart, varcount, varstride, cdfGridValShort)
                     For zzy = 0 To cdfGridValShort.GetUpperBound(0)
                         cdfGridValShortoutput(zzy) = cdfGridValShort(zzy)
                         If cdfGridValShortoutput(zzy) = Int16.MaxValue Then cdfGridValShortoutput(zzy) = CShort(SpecifiedNodataVal)
@@ -616,7 +616,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                     ReDim cdfGridValInt(nrows * ncols - 1)
                     ReDim cdfGridValIntOutput(nrows * ncols - 1)
                     If missingvalue = "" Then missingvalue = CByte(255)
-                    n = NetCDF.nc_get_vars_int(ddd, varid, latindex, lonindex, varstride, cdfGridValInt)
+                    n = NetCDF.nc_get_vars_int(ncid, varid, varstart, varcount, varstride, cdfGridValInt)
                     For zzy = 0 To cdfGridValInt.GetUpperBound(0)
                         cdfGridValIntOutput(zzy) = cdfGridValInt(zzy)
                         If cdfGridValIntOutput(zzy) = Int32.MaxValue Then cdfGridValIntOutput(zzy) = CInt(SpecifiedNodataVal)
@@ -630,7 +630,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                     ReDim cdfGridValFloat(nrows * ncols - 1)
                     ReDim cdfGridValFloatoutput(nrows * ncols - 1)
                     If missingvalue = "" Then missingvalue = CByte(255)
-                    n = NetCDF.nc_get_vars_float(ddd, varid, latindex, lonindex, varstride, cdfGridValFloat)
+                    n = NetCDF.nc_get_vars_float(ncid, varid, varstart, varcount, varstride, cdfGridValFloat)
                     For zzy = 0 To cdfGridValFloat.GetUpperBound(0)
                         cdfGridValFloatoutput(zzy) = cdfGridValFloat(zzy)
                         If cdfGridValFloatoutput(zzy) = Single.MaxValue Then cdfGridValFloatoutput(zzy) = SpecifiedNodataVal
@@ -645,7 +645,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                 End If
 
                 'close file
-                n = NetCDF.nc_close(ddd)
+                n = NetCDF.nc_close(ncid)
             End If
         Next
 
@@ -724,7 +724,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
         Dim temp() As Int32
         Dim londimid As Integer
         Dim latdimname As String
-        Dim latindex(), lonindex(), varstride(), varshape() As Integer
+        Dim varstart(), varcount(), varstride(), varshape() As Integer
         Dim londimname As String
         Dim latdimid As Integer
         Dim ncols, nrows As Integer
@@ -1030,7 +1030,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
         Dim temp() As Int32
         Dim londimid As Integer
         Dim latdimname As String
-        Dim latindex(), lonindex(), varstride(), varshape() As Integer
+        Dim varstart(), varcount(), varstride(), varshape() As Integer
         Dim londimname As String
         Dim latdimid As Integer
         Dim ncols, nrows As Integer

@@ -224,12 +224,12 @@ Public Class frmReadNetCDFheader
                     If varattname(w).ToLower = "actual_range" Then
                         GetNumericAttributes(ncid, v, header, lonrange, w, varattname(w), attvars(w), varatttype)
                         ImgHdr.ulxmap = lonrange(0)
-                        Dim tttzzz As Single = lonrange(1)
+                        Dim lastlon As Single = lonrange(1)
                         ' xdim is the spacing between the first and last longitude values over
                         ' ncols - 1 intervals, so ncols must already have been set by the
                         ' dimension loop above. For an actual_range of -179.5 to 179.5 with 360
                         ' columns, xdim = 359 / 359 = 1.0.
-                        ImgHdr.xdim = (tttzzz - ImgHdr.ulxmap) / (ImgHdr.ncols - 1)
+                        ImgHdr.xdim = (lastlon - ImgHdr.ulxmap) / (ImgHdr.ncols - 1)
                     End If
                 End If
 
@@ -237,11 +237,11 @@ Public Class frmReadNetCDFheader
                     If varattname(w).ToLower = "actual_range" Then
                         GetNumericAttributes(ncid, v, header, latrange, w, varattname(w), attvars(w), varatttype)
                         ImgHdr.ulymap = latrange(1)
-                        Dim tttzzz As Single = latrange(0)
+                        Dim firstlat As Single = latrange(0)
                         ' ulymap takes latrange(1) as the upper edge, so the range is read as
                         ' lowest value first. For -89.5 to 89.5 with 180 rows, ulymap = 89.5 and
                         ' ydim = 179 / 179 = 1.0, a positive step.
-                        ImgHdr.ydim = (ImgHdr.ulymap - tttzzz) / (ImgHdr.nrows - 1)
+                        ImgHdr.ydim = (ImgHdr.ulymap - firstlat) / (ImgHdr.nrows - 1)
                     End If
                 End If
 

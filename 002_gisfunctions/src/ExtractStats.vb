@@ -1616,11 +1616,11 @@ Public Class ExtractStats
         Dim TitleDataArray(totnumvariables) As String
         Dim TitleLayerArray(totnumvariables) As String
         Dim afilename As String
-        Dim zuryya As Integer
-        For zuryya = 1 To totnumvariables
-            TitleDataArray(zuryya) = aListArray(2, zuryya)
-            TitleLayerArray(zuryya) = System.IO.Path.GetFileNameWithoutExtension(aListArray(2, zuryya))
-        Next zuryya
+        Dim varindex As Integer
+        For varindex = 1 To totnumvariables
+            TitleDataArray(varindex) = aListArray(2, varindex)
+            TitleLayerArray(varindex) = System.IO.Path.GetFileNameWithoutExtension(aListArray(2, varindex))
+        Next varindex
 
 
         ' All geometry, and the byte order used for 16-bit reads, come from the first listed

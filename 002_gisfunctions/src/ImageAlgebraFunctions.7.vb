@@ -430,18 +430,18 @@ Public Shared Function ImageQuantityToPercentile(ByVal imagenamelist() As String
             If FlaggedImageIsFullCover = True Then
                 ReferenceHeader = FirstImageHeader
             End If
-            Dim numberOfFluxAndFrequencyImageFragmentPairs As Integer
-            numberOfFluxAndFrequencyImageFragmentPairs = CInt(((FirstImageHeader.ncols * FirstImageHeader.nrows * 4 * (ImageCount + 1) * 2) / AvailableMemory) + 1)
+            Dim numberOfImageFragments As Integer
+            numberOfImageFragments = CInt(((FirstImageHeader.ncols * FirstImageHeader.nrows * 4 * (ImageCount + 1) * 2) / AvailableMemory) + 1)
 
             ' compute the maximum number of cells that can be loaded into memory, given that two rows of data (1 archive grid and 1 flagged grid)
             ' will be indexed over by the same number of cells at a time
             Dim maxNumCellsAtOnce As UInt64
-            maxNumCellsAtOnce = CULng(Math.Ceiling(CDbl(CULng(ReferenceHeader.nrows * ReferenceHeader.ncols - 1)) / numberOfFluxAndFrequencyImageFragmentPairs))
+            maxNumCellsAtOnce = CULng(Math.Ceiling(CDbl(CULng(ReferenceHeader.nrows * ReferenceHeader.ncols - 1)) / numberOfImageFragments))
 
             ' holds the starting cell index for each archive grid and flagged grid fragment
-            Dim toPointNumberArray(numberOfFluxAndFrequencyImageFragmentPairs) As UInt64
+            Dim toPointNumberArray(numberOfImageFragments) As UInt64
             toPointNumberArray(1) = 0
-            For i As Integer = 2 To numberOfFluxAndFrequencyImageFragmentPairs
+            For i As Integer = 2 To numberOfImageFragments
                 toPointNumberArray(i) = toPointNumberArray(i - 1) + maxNumCellsAtOnce
             Next
 

@@ -280,22 +280,22 @@ Partial Public Class Interpolate
         ReDim Values_AllTrueStns(TrueNumStns, 2)
         Dim val1_array() As Double
         Dim val2_array() As Double
-        Dim INption2_array() As Double
+        Dim interpatstn_array() As Double
         ReDim val1_array(TrueNumStns)
         ReDim val2_array(TrueNumStns)
-        ReDim INption2_array(TrueNumStns)
+        ReDim interpatstn_array(TrueNumStns)
         For k = 1 To TrueNumStns
 
             Values_AllTrueStns(k, 1) = allstnsarray(TrueNumStns_array(k), 1)
             Values_AllTrueStns(k, 2) = allstnsarray(TrueNumStns_array(k), 2)
             val1_array(k) = ValuesArray(TrueNumStns_array(k))
             val2_array(k) = stngridvalue(TrueNumStns_array(k))
-            INption2_array(k) = InterpAtStationValue(TrueNumStns_array(k))
+            interpatstn_array(k) = InterpAtStationValue(TrueNumStns_array(k))
         Next k
 
         stattextheader = "Name, Long, Lat, StationValue, " & _
         "InterpAtStationValue, ExtractedValue"
-        Statistics.PrintOutAllGeographicXandY_multiplevariables(StnNames_array, Values_AllTrueStns, val1_array, INption2_array, val2_array, _
+        Statistics.PrintOutAllGeographicXandY_multiplevariables(StnNames_array, Values_AllTrueStns, val1_array, interpatstn_array, val2_array, _
                    stattextheader, TrueNumStns, _
                    outputfile, False, "")
         'third option for following is used so that it returns sumst3
@@ -309,7 +309,7 @@ Partial Public Class Interpolate
         titleofst3 = "Statistical analysis comparing Station Value (X) against Grid Value (Y) for " _
         & outputfile
         Statistics.PrintOutLSqValidationStats(sumst3, outputfile, titleofst3, True, True)
-        Statistics.LeastSquaresSimpleLinear(TrueNumStns, INption2_array, val2_array, sumst3, missingvalue_from, missingvalue_to)
+        Statistics.LeastSquaresSimpleLinear(TrueNumStns, interpatstn_array, val2_array, sumst3, missingvalue_from, missingvalue_to)
         'When Outputfile is called outputallstatsfile, then everything is sent to one file
         titleofst3 = "Comparison statistics for At-Station Interpolated Pixel Value (X) against Grid Value (Y)"
         Statistics.PrintOutLSqValidationStats(sumst3, outputfile, titleofst3, True, True)
@@ -320,7 +320,7 @@ Partial Public Class Interpolate
         ' This copy goes to outputallstatsfile, appended when appendtoexistingfile is True. It
         ' passes the background file name without extension to match the Filename column, which
         ' the first table lacks.
-        Statistics.PrintOutAllGeographicXandY_multiplevariables(StnNames_array, Values_AllTrueStns, val1_array, INption2_array, val2_array, _
+        Statistics.PrintOutAllGeographicXandY_multiplevariables(StnNames_array, Values_AllTrueStns, val1_array, interpatstn_array, val2_array, _
                    stattextheader, TrueNumStns, _
                    outputallstatsfile, appendtoexistingfile, System.IO.Path.GetFileNameWithoutExtension(bkgrdfile))
 

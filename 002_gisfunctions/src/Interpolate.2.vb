@@ -375,7 +375,7 @@ Partial Public Class Interpolate
         Dim goodstnnames() As String
         numStationsForBackground = 0
         Dim goodgridleft As Double = ahdr.ulxmap
-        Dim goodgriright As Double = ahdr.ulxmap + ahdr.xdim * ahdr.ncols
+        Dim goodgridright As Double = ahdr.ulxmap + ahdr.xdim * ahdr.ncols
         Dim goodgridtop As Double = ahdr.ulymap
         Dim goodgridbottom As Double = ahdr.ulymap - ahdr.ydim * ahdr.nrows
         ' extract the grid data at the points and store the station and grid data in a new
@@ -383,7 +383,7 @@ Partial Public Class Interpolate
 
         For stationcounter = 1 To numstns
             ' Stations lying exactly on the grid edge are included.
-            If allstnsarray(stationcounter, 1) >= goodgridleft And allstnsarray(stationcounter, 1) <= goodgriright And
+            If allstnsarray(stationcounter, 1) >= goodgridleft And allstnsarray(stationcounter, 1) <= goodgridright And
             allstnsarray(stationcounter, 2) >= goodgridbottom And allstnsarray(stationcounter, 2) <= goodgridtop And
             Not (StationValuesArray(stationcounter) >= missingvalue_from And StationValuesArray(stationcounter) <= missingvalue_to) Then
 

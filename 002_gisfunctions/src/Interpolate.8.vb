@@ -328,8 +328,8 @@ Partial Public Class Interpolate
             selectedValuesArray(index) = ValuesArray(selectedarraycolumns(index))
             selectedGridValuesArray(index) = delallstnscropvalue(selectedarraycolumns(index))
         Next
-        Dim inftyanomarray() As Single
-        Dim intasintanomarray() As Int16
+        Dim interpanomarray() As Single
+        Dim int16anomarray() As Int16
         If cointerptype = "ratio_and_anom" Then
             ReDim selectedinterpvaluesarray(countgoodrecords)
             ' This samples the ratio-scaled grid at each usable station. The anomaly is the
@@ -342,16 +342,16 @@ Partial Public Class Interpolate
             ' Anomalies are spread with a forced long-range value of 0 and a missing sentinel of
             ' -29999. Cells that get no estimate carry -29999, which the loop below treats as
             ' missing.
-            interpolation_idw_simple(inftyanomarray, ahdr, minstns, maxstns, maxdist, maxeffectivedist, 0, fuzz_factor, pow_wt, countgoodrecords, selectedallstnsarray, anomarray, -29999, -29999)
+            interpolation_idw_simple(interpanomarray, ahdr, minstns, maxstns, maxdist, maxeffectivedist, 0, fuzz_factor, pow_wt, countgoodrecords, selectedallstnsarray, anomarray, -29999, -29999)
             If WriteInterpStats Then
-                ChangeDataPrecision.ConvertTo16bit(inftyanomarray, intasintanomarray)
+                ChangeDataPrecision.ConvertTo16bit(interpanomarray, int16anomarray)
                 ' Left(..., Len - 4) drops a four-character extension, so "out.bil" becomes
                 ' "out.anom.bil".
-                MapIO.writeArrayToBilFile(Left(outputfile, Len(outputfile) - 4) & ".anom" & ".bil", intasintanomarray, ahdr)
+                MapIO.writeArrayToBilFile(Left(outputfile, Len(outputfile) - 4) & ".anom" & ".bil", int16anomarray, ahdr)
             End If
             For index = 0 To interpolatedarray.GetUpperBound(0)
-                If Not (interpolatedarray(index) = missingvalue_from Or inftyanomarray(index) = -29999) Then
-                    interpolatedarray(index) = Round(interpolatedarray(index) + inftyanomarray(index))
+                If Not (interpolatedarray(index) = missingvalue_from Or interpanomarray(index) = -29999) Then
+                    interpolatedarray(index) = Round(interpolatedarray(index) + interpanomarray(index))
                     ' A negative anomaly can take a cell below zero, so the sum is clamped at 0.
                     If interpolatedarray(index) < 0 Then
                         interpolatedarray(index) = 0

@@ -334,11 +334,11 @@ Partial Public Class MapIO
     Public Shared Sub ReadClipResampleAnyBilImageTo1DArray(ByVal afilename As String, ByVal ReferenceHdr As gisTypes.BilHeader, ByRef ImageData As Single(), Optional ByVal MissingValueFrom As Integer = -9999999, Optional ByVal MissingValueTo As Integer = -9999999, Optional ByVal MissingValueOut As Integer = -9999)
         '--- Read image header and convert to geo-coords --- 
         ' Ref bil file
-        Dim refulx, refuly, reflrx, refutly As Double
+        Dim refulx, refuly, reflrx, reflry As Double
         ' Clips the source file to the reference header's extent into ImageData. ImageData is set
         ' to Nothing when the source does not cover that extent. -9999999 in both MissingValueFrom
         ' and MissingValueTo means no replacement was asked for.
-        Dim srculx, srculy, srclrx, srctuly As Double
+        Dim srculx, srculy, srclrx, srclry As Double
 
         refulx = ReferenceHdr.ulxmap
         ' reflrx is the last column's position, one cell short of the outer edge that reflrx2
@@ -348,19 +348,19 @@ Partial Public Class MapIO
         ' comparisons as 0.3.
         reflrx = Math.Round((ReferenceHdr.ulxmap + ((ReferenceHdr.ncols - 1) * ReferenceHdr.xdim)), 5)
         refuly = ReferenceHdr.ulymap
-        refutly = Math.Round((ReferenceHdr.ulymap - ((ReferenceHdr.nrows - 1) * ReferenceHdr.ydim)), 5)
+        reflry = Math.Round((ReferenceHdr.ulymap - ((ReferenceHdr.nrows - 1) * ReferenceHdr.ydim)), 5)
         Dim reflrx2 As Double = Math.Round(ReferenceHdr.ulxmap + ReferenceHdr.ncols * ReferenceHdr.xdim, 5)
-        Dim refutly2 As Double = Math.Round(ReferenceHdr.ulymap - ReferenceHdr.nrows * ReferenceHdr.ydim, 5)
+        Dim reflry2 As Double = Math.Round(ReferenceHdr.ulymap - ReferenceHdr.nrows * ReferenceHdr.ydim, 5)
         Dim srcHdr As gisTypes.BilHeader = ReadBilOrFloat_Headerfile(afilename)
         '--- check for overlap in coords ...
         srculx = srcHdr.ulxmap
         srclrx = Math.Round((srcHdr.ulxmap + (srcHdr.ncols * srcHdr.xdim)), 5)
         srculy = srcHdr.ulymap
-        srctuly = Math.Round((srcHdr.ulymap - (srcHdr.nrows * srcHdr.ydim)), 5)
+        srclry = Math.Round((srcHdr.ulymap - (srcHdr.nrows * srcHdr.ydim)), 5)
         ' The source must contain the whole reference extent: left and top at or beyond the
         ' reference, right and bottom at or beyond the outer edge. Partial overlap also yields
         ' Nothing. Y runs downward from ulymap, so the bottom is the smaller value.
-        If Not (srculx <= refulx And srclrx >= reflrx2 And srctuly <= refutly2 And srculy >= refuly) Then
+        If Not (srculx <= refulx And srclrx >= reflrx2 And srclry <= reflry2 And srculy >= refuly) Then
             '--- Source and reference do not overlap ---
             ImageData = Nothing
         Else
@@ -369,10 +369,10 @@ Partial Public Class MapIO
             ' other.
             If MissingValueFrom = -9999999 And MissingValueTo = -9999999 Then
                 ' read subwindow, geo...
-                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, refutly, reflrx, refuly, -9999, -9999, -9999)
+                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, reflry, reflrx, refuly, -9999, -9999, -9999)
             Else
                 ' replace missing value by other ...
-                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, refutly, reflrx, refuly, MissingValueFrom, MissingValueTo, MissingValueOut)
+                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, reflry, reflrx, refuly, MissingValueFrom, MissingValueTo, MissingValueOut)
             End If
 
         End If
@@ -381,32 +381,32 @@ Partial Public Class MapIO
     Public Shared Sub ReadClipResampleAnyBilImageTo1DArray(ByVal afilename As String, ByVal ReferenceHdr As gisTypes.BilHeader, ByRef ImageData As Short(), Optional ByVal MissingValueFrom As Integer = -9999999, Optional ByVal MissingValueTo As Integer = -9999999, Optional ByVal MissingValueOut As Integer = -9999)
         '--- Read image header and convert to geo-coords --- 
         ' Ref bil file
-        Dim refulx, refuly, reflrx, refutly As Double
+        Dim refulx, refuly, reflrx, reflry As Double
         ' Same steps as the Single overload, returning Short values.
-        Dim srculx, srculy, srclrx, srctuly As Double
+        Dim srculx, srculy, srclrx, srclry As Double
 
         refulx = ReferenceHdr.ulxmap
         reflrx = Math.Round((ReferenceHdr.ulxmap + ((ReferenceHdr.ncols - 1) * ReferenceHdr.xdim)), 5)
         refuly = ReferenceHdr.ulymap
-        refutly = Math.Round((ReferenceHdr.ulymap - ((ReferenceHdr.nrows - 1) * ReferenceHdr.ydim)), 5)
+        reflry = Math.Round((ReferenceHdr.ulymap - ((ReferenceHdr.nrows - 1) * ReferenceHdr.ydim)), 5)
         Dim reflrx2 As Double = Math.Round(ReferenceHdr.ulxmap + ReferenceHdr.ncols * ReferenceHdr.xdim, 5)
-        Dim refutly2 As Double = Math.Round(ReferenceHdr.ulymap - ReferenceHdr.nrows * ReferenceHdr.ydim, 5)
+        Dim reflry2 As Double = Math.Round(ReferenceHdr.ulymap - ReferenceHdr.nrows * ReferenceHdr.ydim, 5)
         Dim srcHdr As gisTypes.BilHeader = ReadBilOrFloat_Headerfile(afilename)
         '--- check for overlap in coords ...
         srculx = srcHdr.ulxmap
         srclrx = Math.Round((srcHdr.ulxmap + (srcHdr.ncols * srcHdr.xdim)), 5)
         srculy = srcHdr.ulymap
-        srctuly = Math.Round((srcHdr.ulymap - (srcHdr.nrows * srcHdr.ydim)), 5)
-        If Not (srculx <= refulx And srclrx >= reflrx2 And srctuly <= refutly2 And srculy >= refuly) Then
+        srclry = Math.Round((srcHdr.ulymap - (srcHdr.nrows * srcHdr.ydim)), 5)
+        If Not (srculx <= refulx And srclrx >= reflrx2 And srclry <= reflry2 And srculy >= refuly) Then
             '--- Source and reference do not overlap ---
             ImageData = Nothing
         Else
             If MissingValueFrom = -9999999 And MissingValueTo = -9999999 Then
                 ' read subwindow, geo...
-                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, refutly, reflrx, refuly, -9999, -9999, -9999)
+                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, reflry, reflrx, refuly, -9999, -9999, -9999)
             Else
                 ' replace missing value by other ...
-                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, refutly, reflrx, refuly, MissingValueFrom, MissingValueTo, MissingValueOut)
+                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, reflry, reflrx, refuly, MissingValueFrom, MissingValueTo, MissingValueOut)
             End If
 
         End If
@@ -419,32 +419,32 @@ Partial Public Class MapIO
     Public Shared Sub ReadClipResampleAnyBilImageTo2DArray(ByVal afilename As String, ByVal ReferenceHdr As gisTypes.BilHeader, ByRef ImageData As Short(,), Optional ByVal MissingValueFrom As Integer = -9999999, Optional ByVal MissingValueTo As Integer = -9999999, Optional ByVal MissingValueOut As Integer = -9999)
         '--- Read image header and convert to geo-coords --- 
         ' Ref bil file
-        Dim refulx, refuly, reflrx, refutly As Double
+        Dim refulx, refuly, reflrx, reflry As Double
         ' Same steps as the Single overload, returning a 2-D Short grid.
-        Dim srculx, srculy, srclrx, srctuly As Double
+        Dim srculx, srculy, srclrx, srclry As Double
 
         refulx = ReferenceHdr.ulxmap
         reflrx = Math.Round((ReferenceHdr.ulxmap + ((ReferenceHdr.ncols - 1) * ReferenceHdr.xdim)), 5)
         refuly = ReferenceHdr.ulymap
-        refutly = Math.Round((ReferenceHdr.ulymap - ((ReferenceHdr.nrows - 1) * ReferenceHdr.ydim)), 5)
+        reflry = Math.Round((ReferenceHdr.ulymap - ((ReferenceHdr.nrows - 1) * ReferenceHdr.ydim)), 5)
         Dim reflrx2 As Double = Math.Round(ReferenceHdr.ulxmap + ReferenceHdr.ncols * ReferenceHdr.xdim, 5)
-        Dim refutly2 As Double = Math.Round(ReferenceHdr.ulymap - ReferenceHdr.nrows * ReferenceHdr.ydim, 5)
+        Dim reflry2 As Double = Math.Round(ReferenceHdr.ulymap - ReferenceHdr.nrows * ReferenceHdr.ydim, 5)
         Dim srcHdr As gisTypes.BilHeader = ReadBilOrFloat_Headerfile(afilename)
         '--- check for overlap in coords ...
         srculx = srcHdr.ulxmap
         srclrx = Math.Round((srcHdr.ulxmap + (srcHdr.ncols * srcHdr.xdim)), 5)
         srculy = srcHdr.ulymap
-        srctuly = Math.Round((srcHdr.ulymap - (srcHdr.nrows * srcHdr.ydim)), 5)
-        If Not (srculx <= refulx And srclrx >= reflrx2 And srctuly <= refutly2 And srculy >= refuly) Then
+        srclry = Math.Round((srcHdr.ulymap - (srcHdr.nrows * srcHdr.ydim)), 5)
+        If Not (srculx <= refulx And srclrx >= reflrx2 And srclry <= reflry2 And srculy >= refuly) Then
             '--- Source and reference do not overlap ---
             ImageData = Nothing
         Else
             If MissingValueFrom = -9999999 And MissingValueTo = -9999999 Then
                 ' read subwindow, geo...
-                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, refutly, reflrx, refuly, -9999, -9999, -9999)
+                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, reflry, reflrx, refuly, -9999, -9999, -9999)
             Else
                 ' replace missing value by other ...
-                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, refutly, reflrx, refuly, MissingValueFrom, MissingValueTo, MissingValueOut)
+                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, reflry, reflrx, refuly, MissingValueFrom, MissingValueTo, MissingValueOut)
             End If
 
         End If
@@ -453,32 +453,32 @@ Partial Public Class MapIO
     Public Shared Sub ReadClipResampleAnyBilImageTo2DArray(ByVal afilename As String, ByVal ReferenceHdr As gisTypes.BilHeader, ByRef ImageData As Byte(,), Optional ByVal MissingValueFrom As Integer = -9999999, Optional ByVal MissingValueTo As Integer = -9999999, Optional ByVal MissingValueOut As Integer = -9999)
         '--- Read image header and convert to geo-coords --- 
         ' Ref bil file
-        Dim refulx, refuly, reflrx, refutly As Double
+        Dim refulx, refuly, reflrx, reflry As Double
         ' Same steps as the Single overload, returning a 2-D Byte grid.
-        Dim srculx, srculy, srclrx, srctuly As Double
+        Dim srculx, srculy, srclrx, srclry As Double
 
         refulx = ReferenceHdr.ulxmap
         reflrx = Math.Round((ReferenceHdr.ulxmap + ((ReferenceHdr.ncols - 1) * ReferenceHdr.xdim)), 5)
         refuly = ReferenceHdr.ulymap
-        refutly = Math.Round((ReferenceHdr.ulymap - ((ReferenceHdr.nrows - 1) * ReferenceHdr.ydim)), 5)
+        reflry = Math.Round((ReferenceHdr.ulymap - ((ReferenceHdr.nrows - 1) * ReferenceHdr.ydim)), 5)
         Dim reflrx2 As Double = Math.Round(ReferenceHdr.ulxmap + ReferenceHdr.ncols * ReferenceHdr.xdim, 5)
-        Dim refutly2 As Double = Math.Round(ReferenceHdr.ulymap - ReferenceHdr.nrows * ReferenceHdr.ydim, 5)
+        Dim reflry2 As Double = Math.Round(ReferenceHdr.ulymap - ReferenceHdr.nrows * ReferenceHdr.ydim, 5)
         Dim srcHdr As gisTypes.BilHeader = ReadBilOrFloat_Headerfile(afilename)
         '--- check for overlap in coords ...
         srculx = srcHdr.ulxmap
         srclrx = Math.Round((srcHdr.ulxmap + (srcHdr.ncols * srcHdr.xdim)), 5)
         srculy = srcHdr.ulymap
-        srctuly = Math.Round((srcHdr.ulymap - (srcHdr.nrows * srcHdr.ydim)), 5)
-        If Not (srculx <= refulx And srclrx >= reflrx2 And srctuly <= refutly2 And srculy >= refuly) Then
+        srclry = Math.Round((srcHdr.ulymap - (srcHdr.nrows * srcHdr.ydim)), 5)
+        If Not (srculx <= refulx And srclrx >= reflrx2 And srclry <= reflry2 And srculy >= refuly) Then
             '--- Source and reference do not overlap ---
             ImageData = Nothing
         Else
             If MissingValueFrom = -9999999 And MissingValueTo = -9999999 Then
                 ' read subwindow, geo...
-                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, refutly, reflrx, refuly, -9999, -9999, -9999)
+                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, reflry, reflrx, refuly, -9999, -9999, -9999)
             Else
                 ' replace missing value by other ...
-                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, refutly, reflrx, refuly, MissingValueFrom, MissingValueTo, MissingValueOut)
+                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, reflry, reflrx, refuly, MissingValueFrom, MissingValueTo, MissingValueOut)
             End If
 
         End If
@@ -487,35 +487,35 @@ Partial Public Class MapIO
     Public Shared Sub ReadClipResampleAnyBilImageTo1DArray(ByVal afilename As String, ByVal ReferenceHdr As gisTypes.BilHeader, ByRef ImageData As Byte(), Optional ByVal MissingValueFrom As Integer = -9999999, Optional ByVal MissingValueTo As Integer = -9999999, Optional ByVal MissingValueOut As Integer = 255)
         '--- Read image header and convert to geo-coords --- 
         ' Ref bil file
-        Dim refulx, refuly, reflrx, refutly As Double
+        Dim refulx, refuly, reflrx, reflry As Double
         ' Same steps as the Single overload. MissingValueOut defaults to 255, the top of the byte
         ' range, and is passed on only when a missing-value range is given.
-        Dim srculx, srculy, srclrx, srctuly As Double
+        Dim srculx, srculy, srclrx, srclry As Double
 
         ' Unlike the other overloads, the reference corner itself is also rounded to 5 places
         ' before the coverage test.
         refulx = Math.Round(ReferenceHdr.ulxmap, 5)
         reflrx = Math.Round((ReferenceHdr.ulxmap + ((ReferenceHdr.ncols - 1) * ReferenceHdr.xdim)), 5)
         refuly = Math.Round(ReferenceHdr.ulymap, 5)
-        refutly = Math.Round((ReferenceHdr.ulymap - ((ReferenceHdr.nrows - 1) * ReferenceHdr.ydim)), 5)
+        reflry = Math.Round((ReferenceHdr.ulymap - ((ReferenceHdr.nrows - 1) * ReferenceHdr.ydim)), 5)
         Dim reflrx2 As Double = Math.Round(ReferenceHdr.ulxmap + ReferenceHdr.ncols * ReferenceHdr.xdim, 5)
-        Dim refutly2 As Double = Math.Round(ReferenceHdr.ulymap - ReferenceHdr.nrows * ReferenceHdr.ydim, 5)
+        Dim reflry2 As Double = Math.Round(ReferenceHdr.ulymap - ReferenceHdr.nrows * ReferenceHdr.ydim, 5)
         Dim srcHdr As gisTypes.BilHeader = ReadBilOrFloat_Headerfile(afilename)
         '--- check for overlap in coords ...
         srculx = srcHdr.ulxmap
         srclrx = Math.Round((srcHdr.ulxmap + (srcHdr.ncols * srcHdr.xdim)), 5)
         srculy = srcHdr.ulymap
-        srctuly = Math.Round((srcHdr.ulymap - (srcHdr.nrows * srcHdr.ydim)), 5)
-        If Not (srculx <= refulx And srclrx >= reflrx2 And srctuly <= refutly2 And srculy >= refuly) Then
+        srclry = Math.Round((srcHdr.ulymap - (srcHdr.nrows * srcHdr.ydim)), 5)
+        If Not (srculx <= refulx And srclrx >= reflrx2 And srclry <= reflry2 And srculy >= refuly) Then
             '--- Source and reference do not overlap ---
             ImageData = Nothing
         Else
             If MissingValueFrom = -9999999 And MissingValueTo = -9999999 Then
                 ' read subwindow, geo...
-                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, refutly, reflrx, refuly, -9999, -9999, -9999)
+                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, reflry, reflrx, refuly, -9999, -9999, -9999)
             Else
                 ' replace missing value by other ...
-                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, refutly, reflrx, refuly, MissingValueFrom, MissingValueTo, MissingValueOut)
+                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, reflry, reflrx, refuly, MissingValueFrom, MissingValueTo, MissingValueOut)
             End If
 
         End If
@@ -524,32 +524,32 @@ Partial Public Class MapIO
     Public Shared Sub ReadClipResampleAnyBilImageTo1DArray(ByVal afilename As String, ByVal ReferenceHdr As gisTypes.BilHeader, ByRef ImageData As Int32(), Optional ByVal MissingValueFrom As Integer = -9999999, Optional ByVal MissingValueTo As Integer = -9999999, Optional ByVal MissingValueOut As Integer = -9999)
         '--- Read image header and convert to geo-coords --- 
         ' Ref bil file
-        Dim refulx, refuly, reflrx, refutly As Double
+        Dim refulx, refuly, reflrx, reflry As Double
         ' Same steps as the Single overload, returning Int32 values.
-        Dim srculx, srculy, srclrx, srctuly As Double
+        Dim srculx, srculy, srclrx, srclry As Double
 
         refulx = ReferenceHdr.ulxmap
         reflrx = Math.Round((ReferenceHdr.ulxmap + ((ReferenceHdr.ncols - 1) * ReferenceHdr.xdim)), 5)
         refuly = ReferenceHdr.ulymap
-        refutly = Math.Round((ReferenceHdr.ulymap - ((ReferenceHdr.nrows - 1) * ReferenceHdr.ydim)), 5)
+        reflry = Math.Round((ReferenceHdr.ulymap - ((ReferenceHdr.nrows - 1) * ReferenceHdr.ydim)), 5)
         Dim reflrx2 As Double = Math.Round(ReferenceHdr.ulxmap + ReferenceHdr.ncols * ReferenceHdr.xdim, 5)
-        Dim refutly2 As Double = Math.Round(ReferenceHdr.ulymap - ReferenceHdr.nrows * ReferenceHdr.ydim, 5)
+        Dim reflry2 As Double = Math.Round(ReferenceHdr.ulymap - ReferenceHdr.nrows * ReferenceHdr.ydim, 5)
         Dim srcHdr As gisTypes.BilHeader = ReadBilOrFloat_Headerfile(afilename)
         '--- check for overlap in coords ...
         srculx = srcHdr.ulxmap
         srclrx = Math.Round(srcHdr.ulxmap + (srcHdr.ncols * srcHdr.xdim), 5)
         srculy = srcHdr.ulymap
-        srctuly = Math.Round(srcHdr.ulymap - (srcHdr.nrows * srcHdr.ydim), 5)
-        If Not (srculx <= refulx And srclrx >= reflrx2 And srctuly <= refutly2 And srculy >= refuly) Then
+        srclry = Math.Round(srcHdr.ulymap - (srcHdr.nrows * srcHdr.ydim), 5)
+        If Not (srculx <= refulx And srclrx >= reflrx2 And srclry <= reflry2 And srculy >= refuly) Then
             '--- Source and reference do not overlap ---
             ImageData = Nothing
         Else
             If MissingValueFrom = -9999999 And MissingValueTo = -9999999 Then
                 ' read subwindow, geo...
-                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, refutly, reflrx, refuly, -9999, -9999, -9999)
+                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, reflry, reflrx, refuly, -9999, -9999, -9999)
             Else
                 ' replace missing value by other ...
-                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, refutly, reflrx, refuly, MissingValueFrom, MissingValueTo, MissingValueOut)
+                WindowGrid.ReadSubWindowGeoCoords(afilename, ImageData, True, ReferenceHdr, True, refulx, reflry, reflrx, refuly, MissingValueFrom, MissingValueTo, MissingValueOut)
             End If
 
         End If

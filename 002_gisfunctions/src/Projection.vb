@@ -1621,16 +1621,16 @@ Public Class Projection
         Loop While i <= 25
         ' After 25 passes flag is set to 1 and -1 is returned. A caller must test flag, because -1
         ' rad is also a valid latitude.
-        p_AN_ERROR("Convergence AN_ERROR", "phi1z-conv")
+        p_error("Convergence AN_ERROR", "phi1z-conv")
         flag = 1
         phi1z = -1
     End Function
 
     ' Function to print error messages when file errors occur. 
     '*****************************************************************************
-    'The C function prototype of output fucntions call:  p_AN_ERROR(ptr, what, where);
-    Private Sub p_AN_ERROR(ByRef what As String, ByRef where As String)
-        ' Both reporting flags start False and are set only by init, so until init runs p_AN_ERROR
+    'The C function prototype of output fucntions call:  p_error(ptr, what, where);
+    Private Sub p_error(ByRef what As String, ByRef where As String)
+        ' Both reporting flags start False and are set only by init, so until init runs p_error
         ' and the report subs output nothing.
         If terminal_e Then Console.WriteLine(where, what)
 
@@ -1673,7 +1673,7 @@ Public Class Projection
                 file_e = False
                 what = "Output file name not specified"
                 where = "report-file"
-                p_AN_ERROR(what, where)
+                p_error(what, where)
                 init = 6
                 Exit Function
             End If
@@ -1701,7 +1701,7 @@ Public Class Projection
                 file_p = False
                 where = "Output file name not specified"
                 what = "report-file"
-                p_AN_ERROR(where, what)
+                p_error(where, what)
                 init = 6
                 Exit Function
             End If
@@ -1733,7 +1733,7 @@ Public Class Projection
             Console.WriteLine(vbCrLf + "PROJECTION PARAMETERS:" + a + vbCrLf)
         End If
 
-        ' Opened and closed per call, as in p_AN_ERROR. Resetting fptr_p to 0 keeps close_file
+        ' Opened and closed per call, as in p_error. Resetting fptr_p to 0 keeps close_file
         ' from closing a unit twice.
         If (file_p) Then
             fptr_p = FreeFile()
@@ -1933,7 +1933,7 @@ Public Class Projection
             End If
             N_CHECK = N_CHECK + 1
         Loop While N_CHECK <= COEFCT
-        p_AN_ERROR("Convergence AN_ERROR", "phi2z-conv")
+        p_error("Convergence AN_ERROR", "phi2z-conv")
         ' On non-convergence flag is set to 2 and 2 is returned. Callers must rely on flag, not on
         ' the returned value.
         flag = 2
@@ -1959,7 +1959,7 @@ Public Class Projection
                 Exit Function
             End If
         Next
-        p_AN_ERROR("Latitude failed to converge after 15 iterations", "PHI3Z-CONV")
+        p_error("Latitude failed to converge after 15 iterations", "PHI3Z-CONV")
         ' Failure is signalled by flag = 3 and a return value of 3. On success flag is 0 and the
         ' latitude is returned in radians.
         flag = 3
@@ -2002,7 +2002,7 @@ Public Class Projection
                 Exit Function
             End If
         Next
-        p_AN_ERROR("Lattitude failed to converge", "phi4z-conv")
+        p_error("Lattitude failed to converge", "phi4z-conv")
         phi4z = 4
     End Function
 
@@ -2064,7 +2064,7 @@ Public Class Projection
         ' 45.5) / 3600 = 120.51264 degrees.
         ideg = CLng(temp_ang / ss)
         If (ideg > 360) Then
-            p_AN_ERROR("Illegal DMS field", "paksz-deg")
+            p_error("Illegal DMS field", "paksz-deg")
             iflg = 1116
             paksz = -1
             Exit Function
@@ -2076,7 +2076,7 @@ Public Class Projection
         ss = 1000.0
         imin = CType(CType(temp_ang, Int64) / ss, Int32)
         If (imin > 60) Then
-            p_AN_ERROR("Illegal DMS field", "paksz-min")
+            p_error("Illegal DMS field", "paksz-min")
             iflg = 1116
             paksz = -1
             Exit Function
@@ -2086,7 +2086,7 @@ Public Class Projection
         temp_ang = temp_ang - (min_Renamed * ss)
 
         If (temp_ang > 60) Then
-            p_AN_ERROR("Illegal DMS field", "paksz-sec")
+            p_error("Illegal DMS field", "paksz-sec")
             iflg = 1116
             paksz = -1
             Exit Function
@@ -2569,7 +2569,7 @@ Public Class Projection
         lon_center = lon0 '      /* Place parameters in Global variables*/
         'assumes ellipsoidal transformations */
         If (Math.Abs(lat1 + lat2) < EPSLN) Then
-            p_AN_ERROR("Equal latitudes for St. Parallels on opposite sides of equator", "alber-forinit")
+            p_error("Equal latitudes for St. Parallels on opposite sides of equator", "alber-forinit")
             alberforint = PROJCT
             Exit Function
         End If
@@ -2820,8 +2820,8 @@ Public Class Projection
             ' reached through sphdz, after define_proj_params has already indexed the 21-entry
             ' tables with the same code.
             If (jsph > DATMCT) Then
-                p_AN_ERROR("Invalid spheroid selection", "INFORMATIONAL")
-                p_AN_ERROR("Reset to 0", "INFORMATIONAL")
+                p_error("Invalid spheroid selection", "INFORMATIONAL")
+                p_error("Reset to 0", "INFORMATIONAL")
 
                 isph = 1
                 jsph = 0

@@ -64,7 +64,7 @@ Public Class ScalarAlgebra
         Dim ol, oc, j As Integer
         Dim left_operand, right_operand As String
         Dim t3, t4 As Integer
-        Dim oloundvar As Boolean
+        Dim leftfound As Boolean
 
         Dim tempvarcount As Integer
         Dim templatevardescription As TaggedDoubleVar()
@@ -76,12 +76,12 @@ Public Class ScalarAlgebra
             For j = 1 To TaggedVars.GetUpperBound(0)
                 If left_operand = TaggedVars(j).VarName Then
                     process_result = TaggedVars(j).VarValue
-                    oloundvar = True
+                    leftfound = True
                 End If
             Next
             ' Text that is not a known name and does not parse as a number evaluates to 0.0
             ' without raising an error.
-            If Not oloundvar Then
+            If Not leftfound Then
                 Try
                     process_result = CDbl(left_operand)
                 Catch ex As Exception
@@ -128,35 +128,35 @@ Public Class ScalarAlgebra
                         End If
 
                         ' find process_part2
-                        oloundvar = False
-                        Dim orloundvar As Boolean = False
+                        leftfound = False
+                        Dim rightfound As Boolean = False
 
                         ' A later match overwrites an earlier one, and temporary results are
                         ' checked after TaggedVars, so they take precedence.
                         For j = 1 To TaggedVars.GetUpperBound(0)
                             If left_operand = TaggedVars(j).VarName Then
                                 process_part1 = TaggedVars(j).VarValue
-                                oloundvar = True
+                                leftfound = True
                             End If
                             If right_operand = TaggedVars(j).VarName Then
                                 process_part2 = TaggedVars(j).VarValue
-                                orloundvar = True
+                                rightfound = True
                             End If
                         Next
                         If Not (templatevardescription Is Nothing) Then
                             For j = 1 To templatevardescription.GetUpperBound(0)
                                 If left_operand = templatevardescription(j).VarName Then
                                     process_part1 = templatevardescription(j).VarValue
-                                    oloundvar = True
+                                    leftfound = True
                                 End If
                                 If right_operand = templatevardescription(j).VarName Then
                                     process_part2 = templatevardescription(j).VarValue
-                                    orloundvar = True
+                                    rightfound = True
                                 End If
                             Next
                         End If
 
-                        If Not oloundvar Then ' must check if this value is a variable, if not must be a constant and try to convert it and if invalid it is set to zero 
+                        If Not leftfound Then ' must check if this value is a variable, if not must be a constant and try to convert it and if invalid it is set to zero 
                             Try
                                 ' An empty operand also ends up as 0.0. For "-3", the left operand
                                 ' is "" and the result is 0-3 = -3.
@@ -165,7 +165,7 @@ Public Class ScalarAlgebra
                                 process_part1 = 0.0
                             End Try
                         End If
-                        If Not orloundvar Then
+                        If Not rightfound Then
                             Try
                                 process_part2 = CDbl(right_operand)
                             Catch ex As Exception
@@ -259,7 +259,7 @@ Public Class ScalarAlgebra
         Dim ol, oc, j As Integer
         Dim left_operand, right_operand As String
         Dim t3, t4 As Integer
-        Dim oloundvar As Boolean
+        Dim leftfound As Boolean
 
         Dim tempvarcount As Integer
         Dim templatevardescription As TaggedDoubleVar()
@@ -269,22 +269,22 @@ Public Class ScalarAlgebra
             For j = 1 To TaggedVars.GetUpperBound(0)
                 If left_operand = TaggedVars(j).VarName Then
                     process_result = TaggedVars(j).VarValue
-                    oloundvar = True
+                    leftfound = True
                     Exit For
                 End If
             Next
-            If Not oloundvar Then
+            If Not leftfound Then
                 ' The second list is used only when the first has no match. This lets bracket
                 ' results passed as TaggedVars take precedence over user variables.
                 For j = 1 To TaggedVars2.GetUpperBound(0)
                     If left_operand = TaggedVars2(j).VarName Then
                         process_result = TaggedVars2(j).VarValue
-                        oloundvar = True
+                        leftfound = True
                         Exit For
                     End If
                 Next
             End If
-            If Not oloundvar Then
+            If Not leftfound Then
                 Try
                     process_result = CDbl(left_operand)
                 Catch ex As Exception
@@ -321,37 +321,37 @@ Public Class ScalarAlgebra
                         End If
 
                         ' find process_part2
-                        oloundvar = False
-                        Dim orloundvar As Boolean = False
+                        leftfound = False
+                        Dim rightfound As Boolean = False
 
                         For j = 1 To TaggedVars.GetUpperBound(0)
                             If left_operand = TaggedVars(j).VarName Then
                                 process_part1 = TaggedVars(j).VarValue
-                                oloundvar = True
+                                leftfound = True
                                 Exit For
                             End If
                         Next
                         For j = 1 To TaggedVars.GetUpperBound(0)
                             If right_operand = TaggedVars(j).VarName Then
                                 process_part2 = TaggedVars(j).VarValue
-                                orloundvar = True
+                                rightfound = True
                                 Exit For
                             End If
                         Next
-                        If Not oloundvar Then
+                        If Not leftfound Then
                             For j = 1 To TaggedVars2.GetUpperBound(0)
                                 If left_operand = TaggedVars2(j).VarName Then
                                     process_part1 = TaggedVars2(j).VarValue
-                                    oloundvar = True
+                                    leftfound = True
                                     Exit For
                                 End If
                             Next
                         End If
-                        If Not orloundvar Then
+                        If Not rightfound Then
                             For j = 1 To TaggedVars2.GetUpperBound(0)
                                 If right_operand = TaggedVars2(j).VarName Then
                                     process_part2 = TaggedVars2(j).VarValue
-                                    orloundvar = True
+                                    rightfound = True
                                     Exit For
                                 End If
                             Next
@@ -362,27 +362,27 @@ Public Class ScalarAlgebra
                             For j = 1 To templatevardescription.GetUpperBound(0)
                                 If left_operand = templatevardescription(j).VarName Then
                                     process_part1 = templatevardescription(j).VarValue
-                                    oloundvar = True
+                                    leftfound = True
                                     Exit For
                                 End If
                             Next
                             For j = 1 To templatevardescription.GetUpperBound(0)
                                 If right_operand = templatevardescription(j).VarName Then
                                     process_part2 = templatevardescription(j).VarValue
-                                    orloundvar = True
+                                    rightfound = True
                                     Exit For
                                 End If
                             Next
                         End If
 
-                        If Not oloundvar Then ' must check if this value is a variable, if not must be a constant and try to convert it and if invalid it is set to zero 
+                        If Not leftfound Then ' must check if this value is a variable, if not must be a constant and try to convert it and if invalid it is set to zero 
                             Try
                                 process_part1 = CDbl(left_operand)
                             Catch ex As Exception
                                 process_part1 = 0.0
                             End Try
                         End If
-                        If Not orloundvar Then
+                        If Not rightfound Then
                             Try
                                 process_part2 = CDbl(right_operand)
                             Catch ex As Exception
