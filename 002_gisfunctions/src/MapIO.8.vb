@@ -115,7 +115,7 @@ Partial Public Class MapIO
         Select Case mShapefileHeader.ShapeType
             'Format in Shapefiles Differ for Each Shapetype. 
 
-            Case 5  'Polygons
+            Case gisTypes.ShapeType.Polygon
 
                 aMapset.MapFeaturesType = gisTypes.ShapeType.Polygon
                 Dim totNumVertices As Integer = 0
@@ -136,7 +136,7 @@ Partial Public Class MapIO
                     ' Type 0 is a null shape. The jump leaves mPolygons(i) at its default, so the
                     ' feature later gets zero vertices, zero bounds and a name of 0 unless the DBF
                     ' step replaces it.
-                    If mRecord.ShapeType = 0 Then GoTo NextPolygon
+                    If mRecord.ShapeType = gisTypes.ShapeType.NullShape Then GoTo NextPolygon
                     ' Content after the record header is laid out as follows: shape type at +0,
                     ' box at +4 to +35 (Xmin, Ymin, Xmax, Ymax), NumParts at +36, NumPoints at
                     ' +40, part starts from +44, then the points.
@@ -234,7 +234,7 @@ NextPolygon:
 
             ' Same layout as Polygon, followed by an M block: Mmin, Mmax, then one double per
             ' point.
-            Case 25 'PolygonM
+            Case gisTypes.ShapeType.PolygonM
 
                 aMapset.MapFeaturesType = gisTypes.ShapeType.PolygonM
                 Dim totNumVertices As Integer = 0
@@ -249,7 +249,7 @@ NextPolygon:
                     p = BitConverter.ToInt32(Data, Indexrecords(i).Offset * 2 + 4)
                     mRecord.FeatureRecordHeader.ContentLength = aUtil.Big2LitlEndian(p)
                     mRecord.ShapeType = BitConverter.ToInt32(Data, Indexrecords(i).Offset * 2 + 8)
-                    If mRecord.ShapeType = 0 Then GoTo NextPolygonM
+                    If mRecord.ShapeType = gisTypes.ShapeType.NullShape Then GoTo NextPolygonM
                     mRecord.Xmin = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 4)
                     mRecord.Ymin = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 12)
                     mRecord.Xmax = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 20)
@@ -334,11 +334,11 @@ NextPolygonM:
 
             ' PolyLineZ records share the PolygonZ byte layout, so both go through this reader and
             ' only MapFeaturesType differs.
-            Case 15, 13 'PolygonZ
+            Case gisTypes.ShapeType.PolygonZ, gisTypes.ShapeType.PolyLineZ
 
-                If mShapefileHeader.ShapeType = 15 Then
+                If mShapefileHeader.ShapeType = gisTypes.ShapeType.PolygonZ Then
                     aMapset.MapFeaturesType = gisTypes.ShapeType.PolygonZ
-                ElseIf mShapefileHeader.ShapeType = 13 Then
+                ElseIf mShapefileHeader.ShapeType = gisTypes.ShapeType.PolyLineZ Then
                     aMapset.MapFeaturesType = gisTypes.ShapeType.PolyLineZ
                 End If
                 Dim totNumVertices As Integer = 0
@@ -354,7 +354,7 @@ NextPolygonM:
                     p = BitConverter.ToInt32(Data, Indexrecords(i).Offset * 2 + 4)
                     mRecord.FeatureRecordHeader.ContentLength = aUtil.Big2LitlEndian(p)
                     mRecord.ShapeType = BitConverter.ToInt32(Data, Indexrecords(i).Offset * 2 + 8)
-                    If mRecord.ShapeType = 0 Then GoTo NextPolygonZ
+                    If mRecord.ShapeType = gisTypes.ShapeType.NullShape Then GoTo NextPolygonZ
                     mRecord.Xmin = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 4)
                     mRecord.Ymin = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 12)
                     mRecord.Xmax = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 20)
@@ -467,7 +467,7 @@ NextPolygonZ:
 
                 Next
 
-            Case 1  'Points
+            Case gisTypes.ShapeType.Point
 
                 aMapset.MapFeaturesType = gisTypes.ShapeType.Point
                 Dim mRecord As gisTypes.PointRecord
@@ -499,7 +499,7 @@ NextPolygonZ:
                     p = BitConverter.ToInt32(Data, Indexrecords(i).Offset * 2 + 4)
                     mRecord.FeatureRecordHeader.ContentLength = aUtil.Big2LitlEndian(p)
                     mRecord.ShapeType = BitConverter.ToInt32(Data, Indexrecords(i).Offset * 2 + 8)
-                    If mRecord.ShapeType = 0 Then GoTo NextPoint
+                    If mRecord.ShapeType = gisTypes.ShapeType.NullShape Then GoTo NextPoint
 
                     'THIS CODE IS HERE TO BYPASS REFERENCING THE DBF FILE
                     aMapset.Featurenames(1, i) = i
@@ -531,7 +531,7 @@ NextPolygonZ:
 NextPoint:
                 Next
 
-            Case 8   'MultiPoint
+            Case gisTypes.ShapeType.MultiPoint
 
                 aMapset.MapFeaturesType = gisTypes.ShapeType.MultiPoint
                 Dim totNumVertices As Integer = 0
@@ -546,7 +546,7 @@ NextPoint:
                     p = BitConverter.ToInt32(Data, Indexrecords(i).Offset * 2 + 4)
                     mRecord.FeatureRecordHeader.ContentLength = aUtil.Big2LitlEndian(p)
                     mRecord.ShapeType = BitConverter.ToInt32(Data, Indexrecords(i).Offset * 2 + 8)
-                    If mRecord.ShapeType = 0 Then GoTo NextMultiPoint
+                    If mRecord.ShapeType = gisTypes.ShapeType.NullShape Then GoTo NextMultiPoint
                     mRecord.Xmin = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 4)
                     mRecord.Ymin = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 12)
                     mRecord.Xmax = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 20)
@@ -592,7 +592,7 @@ NextMultiPoint:
 
                 Next
 
-            Case 3  'PolyLine
+            Case gisTypes.ShapeType.PolyLine
 
                 aMapset.MapFeaturesType = gisTypes.ShapeType.PolyLine
                 Dim totNumVertices As Integer = 0
@@ -608,7 +608,7 @@ NextMultiPoint:
                     p = BitConverter.ToInt32(Data, Indexrecords(i).Offset * 2 + 4)
                     mRecord.FeatureRecordHeader.ContentLength = aUtil.Big2LitlEndian(p)
                     mRecord.ShapeType = BitConverter.ToInt32(Data, Indexrecords(i).Offset * 2 + 8)
-                    If mRecord.ShapeType = 0 Then GoTo NextPolyLine
+                    If mRecord.ShapeType = gisTypes.ShapeType.NullShape Then GoTo NextPolyLine
                     mRecord.Xmin = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 4)
                     mRecord.Ymin = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 12)
                     mRecord.Xmax = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 20)
@@ -675,7 +675,7 @@ NextPolyLine:
 
                 Next
 
-            Case 21 'PointM
+            Case gisTypes.ShapeType.PointM
 
                 aMapset.MapFeaturesType = gisTypes.ShapeType.PointM
                 Dim mRecord As gisTypes.PointM
@@ -694,7 +694,7 @@ NextPolyLine:
                     p = BitConverter.ToInt32(Data, Indexrecords(i).Offset * 2 + 4)
                     mRecord.FeatureRecordHeader.ContentLength = aUtil.Big2LitlEndian(p)
                     mRecord.ShapeType = BitConverter.ToInt32(Data, Indexrecords(i).Offset * 2 + 8)
-                    If mRecord.ShapeType = 0 Then GoTo NextPointM
+                    If mRecord.ShapeType = gisTypes.ShapeType.NullShape Then GoTo NextPointM
 
                     ' X, Y and M sit at content bytes 4, 12 and 20.
                     mRecord.X = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 4)
@@ -720,7 +720,7 @@ NextPointM:
                 Next
 
 
-            Case 28 'MultiPointM
+            Case gisTypes.ShapeType.MultiPointM
 
                 aMapset.MapFeaturesType = gisTypes.ShapeType.MultiPointM
                 Dim totNumVertices As Integer = 0
@@ -735,7 +735,7 @@ NextPointM:
                     p = BitConverter.ToInt32(Data, Indexrecords(i).Offset * 2 + 4)
                     mRecord.FeatureRecordHeader.ContentLength = aUtil.Big2LitlEndian(p)
                     mRecord.ShapeType = BitConverter.ToInt32(Data, Indexrecords(i).Offset * 2 + 8)
-                    If mRecord.ShapeType = 0 Then GoTo NextMultiPointM
+                    If mRecord.ShapeType = gisTypes.ShapeType.NullShape Then GoTo NextMultiPointM
                     mRecord.Xmin = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 4)
                     mRecord.Ymin = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 12)
                     mRecord.Xmax = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 20)
@@ -795,7 +795,7 @@ NextMultiPointM:
 
                 Next
 
-            Case 23  'PolyLineM
+            Case gisTypes.ShapeType.PolyLineM
 
                 aMapset.MapFeaturesType = gisTypes.ShapeType.PolyLineM
                 Dim totNumVertices As Integer = 0
@@ -812,7 +812,7 @@ NextMultiPointM:
                     p = BitConverter.ToInt32(Data, Indexrecords(i).Offset * 2 + 4)
                     mRecord.FeatureRecordHeader.ContentLength = aUtil.Big2LitlEndian(p)
                     mRecord.ShapeType = BitConverter.ToInt32(Data, Indexrecords(i).Offset * 2 + 8)
-                    If mRecord.ShapeType = 0 Then GoTo NextPolyLineM
+                    If mRecord.ShapeType = gisTypes.ShapeType.NullShape Then GoTo NextPolyLineM
                     mRecord.Xmin = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 4)
                     mRecord.Ymin = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 12)
                     mRecord.Xmax = BitConverter.ToDouble(Data, Indexrecords(i).Offset * 2 + 8 + 20)

@@ -372,7 +372,7 @@ Partial Public Class MapIO
         ' Dispatches on the numeric shape type codes listed in the table above. Offset * 2
         ' converts a record's word offset into its byte position in ByteArray.
         Select Case MainFileHeader.ShapeType
-            Case 3, 5
+            Case gisTypes.ShapeType.PolyLine, gisTypes.ShapeType.Polygon
                 For IndexMain = 1 To aMapset.NumFeatures
                     ' Record header: a big-endian 1-based record number, then the same big-endian
                     ' content length that the index entry holds.
@@ -409,7 +409,7 @@ Partial Public Class MapIO
                     Next
                 Next IndexMain
 
-            Case 23, 25
+            Case gisTypes.ShapeType.PolyLineM, gisTypes.ShapeType.PolygonM
                 For IndexMain = 1 To aMapset.NumFeatures
                     PutVarInByteArray(MapFunctions.ReverseEndian(IndexMain), MainDataRecords(IndexMain).Offset * 2, ByteArray)
                     PutVarInByteArray(MainDataRecordsI(IndexMain).ContentLength, MainDataRecords(IndexMain).Offset * 2 + 4, ByteArray)
@@ -445,7 +445,7 @@ Partial Public Class MapIO
                     Next
                 Next IndexMain
 
-            Case 13, 15
+            Case gisTypes.ShapeType.PolyLineZ, gisTypes.ShapeType.PolygonZ
                 For IndexMain = 1 To aMapset.NumFeatures
                     PutVarInByteArray(MapFunctions.ReverseEndian(IndexMain), MainDataRecords(IndexMain).Offset * 2, ByteArray)
                     PutVarInByteArray(MainDataRecordsI(IndexMain).ContentLength, MainDataRecords(IndexMain).Offset * 2 + 4, ByteArray)
@@ -494,7 +494,7 @@ Partial Public Class MapIO
 
                 Next IndexMain
 
-            Case 1
+            Case gisTypes.ShapeType.Point
                 For IndexMain = 1 To aMapset.NumFeatures
                     PutVarInByteArray(MapFunctions.ReverseEndian(IndexMain), _
                                       MainDataRecords(IndexMain).Offset * 2, _
@@ -515,7 +515,7 @@ Partial Public Class MapIO
                                       MainDataRecords(IndexMain).Offset * 2 + 4 + 4 * 2 + 8, _
                                       ByteArray)
                 Next IndexMain
-            Case 21
+            Case gisTypes.ShapeType.PointM
                 For IndexMain = 1 To aMapset.NumFeatures
                     PutVarInByteArray(MapFunctions.ReverseEndian(IndexMain), _
                                       MainDataRecords(IndexMain).Offset * 2, _
@@ -538,7 +538,7 @@ Partial Public Class MapIO
                                       ByteArray)
                 Next IndexMain
 
-            Case 11
+            Case gisTypes.ShapeType.PointZ
                 For IndexMain = 1 To aMapset.NumFeatures
                     PutVarInByteArray(MapFunctions.ReverseEndian(IndexMain), MainDataRecords(IndexMain).Offset * 2, ByteArray)
                     PutVarInByteArray(MainDataRecordsI(IndexMain).ContentLength, MainDataRecords(IndexMain).Offset * 2 + 4, ByteArray)
@@ -549,7 +549,7 @@ Partial Public Class MapIO
                     PutVarInByteArray(aMapset.Z_values(IndexMain), MainDataRecords(IndexMain).Offset * 2 + 4 * 5 + 8, ByteArray)
                     PutVarInByteArray(aMapset.M_values(IndexMain), MainDataRecords(IndexMain).Offset * 2 + 4 * 7 + 8, ByteArray)
                 Next IndexMain
-            Case 8
+            Case gisTypes.ShapeType.MultiPoint
 
                 For IndexMain = 1 To aMapset.NumFeatures
 
@@ -576,7 +576,7 @@ Partial Public Class MapIO
 
                 Next IndexMain
 
-            Case 28
+            Case gisTypes.ShapeType.MultiPointM
                 For IndexMain = 1 To aMapset.NumFeatures
                     PutVarInByteArray(MapFunctions.ReverseEndian(IndexMain), MainDataRecords(IndexMain).Offset * 2, ByteArray)
                     PutVarInByteArray(MainDataRecordsI(IndexMain).ContentLength, MainDataRecords(IndexMain).Offset * 2 + 4, ByteArray)
@@ -608,7 +608,7 @@ Partial Public Class MapIO
                         PutVarInByteArray(aMapset.M_values(SubFeatureIndx), Offset + (SubFeatureIndx - FeatureIndx) * 8, ByteArray)
                     Next
                 Next IndexMain
-            Case 18
+            Case gisTypes.ShapeType.MultiPointZ
                 For IndexMain = 1 To aMapset.NumFeatures
                     PutVarInByteArray(MapFunctions.ReverseEndian(IndexMain), MainDataRecords(IndexMain).Offset * 2, ByteArray)
                     PutVarInByteArray(MainDataRecordsI(IndexMain).ContentLength, MainDataRecords(IndexMain).Offset * 2 + 4, ByteArray)
