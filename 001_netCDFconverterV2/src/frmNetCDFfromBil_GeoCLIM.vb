@@ -151,7 +151,7 @@ Public Class frmNetCDFfromBil_GeoCLIM
             ancid = 1
             ' Mode 0 overwrites an existing file with the same name. Two list entries that give
             ' the same file name therefore leave only the last one.
-            err = NetCDF.nc_create(outputFull, 0, ancid)
+            err = NetCDF.nc_create(outputFull, NetCDF.nc_flag.NC_CLOBBER, ancid)
             ' Any failure from here on stops the whole batch. Files already written in earlier
             ' passes are kept.
             If err <> 0 Then
@@ -688,7 +688,7 @@ Public Class frmNetCDFfromBil_GeoCLIM
             ancid = 1
             ' Mode 0 overwrites an existing file with the same name. Two list entries that give
             ' the same file name therefore leave only the last one.
-            err = NetCDF.nc_create(outputFull, 0, ancid)
+            err = NetCDF.nc_create(outputFull, NetCDF.nc_flag.NC_CLOBBER, ancid)
             If err <> 0 Then
                 MsgBox("Error creating netcdf file")
                 Exit Sub

@@ -242,7 +242,7 @@ Public Class frmNetCDFfromBil_ManyNetCDF
                 ' Mode 0 is the netCDF default, which creates a classic-format file and overwrites
                 ' any existing file of the same name. ncfileType then holds the id the library
                 ' returns, and 1 is only its starting value.
-                returnstatus = NetCDF.nc_create(M1bilfile, 0, ncfileType)
+                returnstatus = NetCDF.nc_create(M1bilfile, NetCDF.nc_flag.NC_CLOBBER, ncfileType)
                 If returnstatus <> 0 Then
                     MsgBox("Error creating netcdf file")
                     Exit Sub
@@ -887,7 +887,7 @@ Public Class frmNetCDFfromBil_ManyNetCDF
 
 
                 ncfileType = 1
-                returnstatus = NetCDF.nc_create(bilfile, 0, ncfileType)
+                returnstatus = NetCDF.nc_create(bilfile, NetCDF.nc_flag.NC_CLOBBER, ncfileType)
                 If returnstatus <> 0 Then
                     MsgBox("Error creating netcdf file")
                     Exit Sub

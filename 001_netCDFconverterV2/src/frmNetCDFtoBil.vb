@@ -148,7 +148,7 @@ Public Class frmNetCDFtoBil
         Dim vardims(1) As Integer
         Dim dimsb As New StringBuilder(128)
         Dim dimname As String = dimsb.ToString
-        retval = NetCDF.nc_open(netCDFfile, 0, ncid_test)
+        retval = NetCDF.nc_open(netCDFfile, NetCDF.NC_NOWRITE, ncid_test)
         ' A failed open falls through to ErrOut below and returns Nothing.
         If retval <> 0 Then
         Else
@@ -257,7 +257,7 @@ ErrOut:
         Dim dimsb As New StringBuilder(128)
         Dim dimname As String = dimsb.ToString
 
-        retval = NetCDF.nc_open(netCDFfile, 0, ncid_test)
+        retval = NetCDF.nc_open(netCDFfile, NetCDF.NC_NOWRITE, ncid_test)
         If retval <> 0 Then
         Else
 
@@ -752,7 +752,7 @@ ErrOut:
             Next varindex
 
             Dim ncid_test As Integer
-            retval = NetCDF.nc_open(SelectedNetCDFfile, 0, ncid_test)
+            retval = NetCDF.nc_open(SelectedNetCDFfile, NetCDF.NC_NOWRITE, ncid_test)
 
             If retval <> 0 Then
                 GoTo ErrOut
@@ -894,7 +894,7 @@ ErrOut:
             Dim theheader As String = ReadHeader(SelectedNetCDFfile)
 
             Dim ncid_test As Integer
-            retval = NetCDF.nc_open(SelectedNetCDFfile, 0, ncid_test)
+            retval = NetCDF.nc_open(SelectedNetCDFfile, NetCDF.NC_NOWRITE, ncid_test)
 
             If retval <> 0 Then
                 GoTo ErrOut
@@ -1091,7 +1091,7 @@ ErrOut:
 
                 ' The unit is read from the combo as text and must match one of the export cases
                 ' exactly.
-                Dim timeunit As String = CStr(cmbTimeType.Text)
+                Dim timeunit As String = cmbTimeType.Text
                 If lstVars.SelectedIndex = -1 Then
                     MsgBox("Please select a variable to export")
                     Exit Sub
@@ -1108,7 +1108,7 @@ ErrOut:
                         Dim theheader As String = ReadHeader(netcdffile)
 
                         Dim ncid_test As Integer
-                        retval = NetCDF.nc_open(netcdffile, 0, ncid_test)
+                        retval = NetCDF.nc_open(netcdffile, NetCDF.NC_NOWRITE, ncid_test)
 
                         If retval <> 0 Then
                             GoTo ErrOut

@@ -249,7 +249,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                 sName = sBuf.ToString
 
                 ' open the file
-                n = NetCDF.nc_open(tempnetcdfgridpath, 0, ncid)
+                n = NetCDF.nc_open(tempnetcdfgridpath, NetCDF.NC_NOWRITE, ncid)
                 ' A failure here or in nc_inq ends the whole run at [error]. Later dates are
                 ' skipped, files already written remain, and no summary count is shown.
                 If n <> 0 Then GoTo [error]
@@ -262,7 +262,6 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                 Dim newarray(,) As Integer
 
                 Dim ncols, nrows As Integer
-                Dim firstzz As Integer
 
                 '  get the dimensions
                 nrows = 0
@@ -528,7 +527,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                 sName = sBuf.ToString
 
                 ' open the file
-                n = NetCDF.nc_open(tempnetcdfgridpath, 0, ncid)
+                n = NetCDF.nc_open(tempnetcdfgridpath, NetCDF.NC_NOWRITE, ncid)
                 If n <> 0 Then GoTo [error]
 
                 n = NetCDF.nc_inq(ncid, ndims_in, nvars_in, natts_in, unlimdimid_in)
@@ -539,7 +538,6 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                 Dim newarray(,) As Integer
 
                 Dim ncols, nrows As Integer
-                Dim firstzz As Integer
 
                 '  get the dimensions
                 nrows = 0
@@ -746,7 +744,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
         Dim fieldstring As String
 
         ' open the file
-        retval = NetCDF.nc_open(netCDFfile, 0, ncid)
+        retval = NetCDF.nc_open(netCDFfile, NetCDF.NC_NOWRITE, ncid)
         If retval <> 0 Then GoTo [error]
 
         retval = NetCDF.nc_inq(ncid, ndims_in, nvars_in, natts_in, unlimdimid_in)
@@ -1052,7 +1050,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
         Dim netcdfvariables() As String
 
         ' open the file
-        retval = NetCDF.nc_open(netCDFfile, 0, ncid)
+        retval = NetCDF.nc_open(netCDFfile, NetCDF.NC_NOWRITE, ncid)
         If retval <> 0 Then GoTo [error]
 
         retval = NetCDF.nc_inq(ncid, ndims_in, nvars_in, natts_in, unlimdimid_in)

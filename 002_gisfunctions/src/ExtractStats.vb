@@ -450,12 +450,9 @@ Public Class ExtractStats
         Dim PU As New ProgrammingUtilities
         Dim rowcount As Integer
         Dim colcount As Integer
-        Dim targetribbonno As Integer
-        Dim actualribbonno As Integer
         Dim targetfeatureno As Integer
         Dim actualfeatureno As Integer
         Dim vertexno As Integer
-        Dim veresp As Double
         Dim lcolno As Integer
         Dim toprowno As Integer
         Dim rcolno As Integer
@@ -740,12 +737,9 @@ Public Class ExtractStats
 
         Dim aPixValue As Double
         Dim colcount As Integer
-        Dim targetribbonno As Integer
-        Dim actualribbonno As Integer
         Dim targetfeatureno As Integer
         Dim actualfeatureno As Integer
         Dim vertexno As Integer
-        Dim veresp As Double
         Dim lcolno As Integer
         Dim toprowno As Integer
         Dim rcolno As Integer
@@ -1103,12 +1097,9 @@ Public Class ExtractStats
         Dim PU As New ProgrammingUtilities
         Dim rowcount As Integer
         Dim colcount As Integer
-        Dim targetribbonno As Integer
-        Dim actualribbonno As Integer
         Dim targetfeatureno As Integer
         Dim actualfeatureno As Integer
         Dim vertexno As Integer
-        Dim veresp As Double
         Dim lcolno As Integer
         Dim toprowno As Integer
         Dim rcolno As Integer
@@ -1367,7 +1358,6 @@ Public Class ExtractStats
         Dim tot_grids As Integer
         tot_grids = ListArray.GetUpperBound(1)
 
-        Dim loopayerno As Integer
         ReDim uvalues_array(0 To 0)
         ' The zone map is read as Int16, so zone codes are 16-bit values.
         ReadAnyBilImageTo1D_ShortArray(zonesmapfile, tempzonesvaluearray)
@@ -1640,8 +1630,6 @@ Public Class ExtractStats
         Dim feature_pixref_ordered(0 To (imghdr1.ncols * imghdr1.nrows - 1)) As Integer
         Dim vertexcount As Integer
         Dim colcount As Integer
-        Dim targetribbonno As Integer
-        Dim actualribbonno As Integer
         Dim targetfeatureno As Integer
         Dim actualfeatureno As Integer
         Dim vertexno As Integer
@@ -2027,12 +2015,9 @@ Public Class ExtractStats
 
         Dim aPixValue As Byte
 
-        Dim targetribbonno As Integer
-        Dim actualribbonno As Integer
         Dim targetfeatureno As Integer
         Dim actualfeatureno As Integer
         Dim vertexno As Integer
-        Dim veresp As Double
         Dim lcolno As Integer
         Dim toprowno As Integer
         Dim rcolno As Integer
@@ -2294,12 +2279,9 @@ Public Class ExtractStats
         Dim PU As New ProgrammingUtilities
         Dim rowcount As Integer
         Dim colcount As Integer
-        Dim targetribbonno As Integer
-        Dim actualribbonno As Integer
         Dim targetfeatureno As Integer
         Dim actualfeatureno As Integer
         Dim vertexno As Integer
-        Dim veresp As Double
         Dim lcolno As Integer
         Dim toprowno As Integer
         Dim rcolno As Integer
