@@ -165,29 +165,28 @@ Partial Public Class ImageAlgebraFunctions
                 ReadAnyBilImageTo1D_FloatArray(filename(i), filearrays(i).arr)
             Next
 
+            Dim cellsums(outimage.GetUpperBound(0)) As Double
             Select Case listoperation.ToLower
                 Case "sum"
-                    Dim cellsum(outimage.GetUpperBound(0)) As Double
                     For j = 0 To outimage.GetUpperBound(0)
                         For i = 1 To filecount
                             ' The sum is kept in Double and rounded to Int16 once; it must stay
                             ' within -32768 to 32767 or the conversion throws OverflowException.
-                            cellsum(j) = cellsum(j) + filearrays(i).arr(j)
+                            cellsums(j) = cellsums(j) + filearrays(i).arr(j)
                         Next
-                        outimage(j) = CShort(cellsum(j))
+                        outimage(j) = CShort(cellsums(j))
                     Next
                 Case "average"
-                    Dim avgsum(outimage.GetUpperBound(0)) As Double
                     For j = 0 To outimage.GetUpperBound(0)
                         For i = 1 To filecount
-                            avgsum(j) = avgsum(j) + filearrays(i).arr(j)
+                            cellsums(j) = cellsums(j) + filearrays(i).arr(j)
                         Next
                     Next
                     For j = 0 To outimage.GetUpperBound(0)
                         ' The sums are kept in Double and only the average is rounded to Int16.
                         ' For example, three grids of 1.4 give a sum of 4.2, and then 4.2 / 3 = 1.4
                         ' is stored as 1.
-                        outimage(j) = CShort((avgsum(j)) / (filecount))
+                        outimage(j) = CShort((cellsums(j)) / (filecount))
                     Next
                 Case "range"
                 Case "minimum"
