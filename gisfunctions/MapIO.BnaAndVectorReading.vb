@@ -273,7 +273,6 @@ Partial Public Class MapIO
         ' set.
         aMapset.MapDataTable = ReadDataTables.ReadColRowArrayToDataTable(aMapset.Featurenames, titles, False)
 
-        sr.Close()
         Return True
     End Function
 

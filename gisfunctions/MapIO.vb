@@ -682,8 +682,6 @@ Partial Public Class MapIO
                 End If
 
             Next
-        Else
-            sr.Close()
         End If
         Finally
             sr.Close()
