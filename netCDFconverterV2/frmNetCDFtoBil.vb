@@ -437,15 +437,14 @@ ErrOut:
                             If IsNothing(tempdatestring) Then
                                 tempdatestring = prevatttext(varattnum).Replace("days since", "")
                             End If
-                            ' The units text must be "<date> <time>" with a space between, a date
-                            ' of the form Y-M-D and a time of the form H:M:S. If the time part is
-                            ' missing, splittext1(1) throws.
+                            ' The units text is "<date> <time>" with a space between, a date of the
+                            ' form Y-M-D and a time of the form H:M:S. A date alone means midnight.
                             Dim splittext1() As String = tempdatestring.Split(" "c)
                             Dim datestringSplit() As String = splittext1(0).Split("-"c)
                             StartDateTime.Year = CInt(datestringSplit(0))
                             StartDateTime.Month = CInt(datestringSplit(1))
                             StartDateTime.Day = CInt(datestringSplit(2))
-                            Dim timeSplit() As String = splittext1(1).Split(":"c)
+                            Dim timeSplit() As String = If(splittext1.Length > 1, splittext1(1), "0:0:0").Split(":"c)
                             StartDateTime.Hour = CInt(timeSplit(0))
                             StartDateTime.Minute = CInt(timeSplit(1))
                             StartDateTime.Second = CDbl(timeSplit(2))
@@ -460,7 +459,7 @@ ErrOut:
                             StartDateTime.Year = CInt(datestringSplit(0))
                             StartDateTime.Month = CInt(datestringSplit(1))
                             StartDateTime.Day = CInt(datestringSplit(2))
-                            Dim timeSplit() As String = splittext1(1).Split(":"c)
+                            Dim timeSplit() As String = If(splittext1.Length > 1, splittext1(1), "0:0:0").Split(":"c)
                             StartDateTime.Hour = CInt(timeSplit(0))
                             StartDateTime.Minute = CInt(timeSplit(1))
                             StartDateTime.Second = CDbl(timeSplit(2))

@@ -906,10 +906,10 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                     ' lengths(j) is filled only for NC_CHAR attributes, and numeric ones leave it
                     ' Nothing, hence the check above. Any text attribute of any variable that
                     ' starts with "days since" or "hours since" sets the time unit and origin, not
-                    ' only one named units. The text must hold a date and a time separated by a
-                    ' space, as in "days since YYYY-MM-DD hh:mm:ss". The date splits on "-" into
-                    ' year, month and day, and the time splits on ":" into hour, minute and
-                    ' seconds.
+                    ' only one named units. The text holds a date and a time separated by a
+                    ' space, as in "days since YYYY-MM-DD hh:mm:ss", or a date alone for
+                    ' midnight. The date splits on "-" into year, month and day, and the time
+                    ' splits on ":" into hour, minute and seconds.
                     If lengths(j).ToLower.StartsWith("days since") Then
                         DataTimeUnit = TimeUnitType.Day
                         Dim dstring As String
@@ -923,7 +923,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                         StartDateTime.Year = CInt(datetime1(0))
                         StartDateTime.Month = CInt(datetime1(1))
                         StartDateTime.Day = CInt(datetime1(2))
-                        latatt7 = (dataTimeInfo(1).Split(":"))
+                        latatt7 = (If(dataTimeInfo.Length > 1, dataTimeInfo(1), "0:0:0").Split(":"))
 
                         StartDateTime.Hour = CInt(latatt7(0))
                         StartDateTime.Minute = CInt(latatt7(1))
@@ -941,7 +941,7 @@ Public Class frmNetCDFtoBil_ManyNetCDF
                         StartDateTime.Year = CInt(datetime1(0))
                         StartDateTime.Month = CInt(datetime1(1))
                         StartDateTime.Day = CInt(datetime1(2))
-                        latatt7 = (dataTimeInfo(1).Split(":"))
+                        latatt7 = (If(dataTimeInfo.Length > 1, dataTimeInfo(1), "0:0:0").Split(":"))
 
                         StartDateTime.Hour = CInt(latatt7(0))
                         StartDateTime.Minute = CInt(latatt7(1))

@@ -316,6 +316,30 @@ data: time = 0, 30 ; lat = 1, 0 ; lon = 30, 32 ; rain = 1, 2, 3, 4, 5, 32767, -3
         Assert.Equal(New Single() {11, 12, 13, 14, 15, -9999}, Singles(Path.Combine(outdir, "tmp2001020100.bil")))
     End Sub
 
+    ' Time units that give a date alone mean midnight of that date, in both netCDF --> Bil forms.
+    <Fact>
+    Public Sub TimeUnitsWithADateAloneStartAtMidnight()
+        Dim nc = MakeNc("a.nc", FloatCdl.Replace(" 0:0:0", ""))
+        FromMainWindow("btnnetcdf2bil",
+            Sub(f)
+                Browse(f, "btnBowseNetCDF", nc)
+                Ctl(f, "cmbTimeType").SelectedItem = "Hour"
+                Assert.Empty(Click(f, "btnUpdateTimeList"))
+                Assert.Equal({"2001/01/01:00", "2001/02/01:00", "2001/03/01:00"}, Items(Ctl(f, "lstDates").Items))
+            End Sub)
+        MakeNc("rfe200101.nc", OneStepCdl("short", "32767s", "1, 2, 3, 4, 5, 6").Replace(" 00:00:00", ""))
+        Dim outdir = Directory.CreateDirectory(Path.Combine(dir, "out")).FullName
+        Dim shown As List(Of String) = Nothing
+        FromMainWindow("btnManyNetCDF2Bil",
+            Sub(f)
+                SetManyToMany(f, "rfe", 7, outdir, 8)
+                Ctl(f, "cmbMonthFrom").Text = "01" : Ctl(f, "cmbYearFrom").Text = "2001"
+                Ctl(f, "cmbMonthTo").Text = "01" : Ctl(f, "cmbYearTo").Text = "2001"
+                shown = Click(f, "bntOK")
+            End Sub)
+        Assert.Equal({"1 bil files successfully generated from netCDF files!"}, shown)
+    End Sub
+
     ' ---- the error paths the forms check ----
 
     <Fact>
