@@ -541,17 +541,14 @@ Partial Public Class MapIO
         If TempBillFileHeader.byteorder = "M" Or TempBillFileHeader.byteorder = "m" Then
             ''Reading big-endian Integers, so it must be swapped for use in VB.
             Dim cellx, celly As Integer _
-              , bytehold() As Byte, tempVal1 As Byte, _
-              tempVal2 As Byte
+              , bytehold() As Byte
 
             For celly = 0 To TempBillFileHeader.nrows - 1
                 For cellx = 0 To TempBillFileHeader.ncols - 1
                     bytehold = System.BitConverter.GetBytes(aDataArray(cellx, celly))
-                    tempVal1 = bytehold(0)
-                    tempVal2 = bytehold(1)
-                    bytehold(0) = tempVal2
-                    bytehold(1) = tempVal1
-                    aDataArray(cellx, celly) = System.BitConverter.ToInt16(bytehold _
+                    ' All eight bytes are reversed.
+                    Array.Reverse(bytehold)
+                    aDataArray(cellx, celly) = System.BitConverter.ToInt64(bytehold _
                       , 0)
                 Next
             Next
@@ -680,25 +677,23 @@ Partial Public Class MapIO
         ' reads a 32 bit image to an integer array
         Dim TempBillFileHeader As BilHeader
         TempBillFileHeader = ReadBil_HeaderFile(afilename)
-        ReDim aDataArray(TempBillFileHeader.nrows - 1, TempBillFileHeader.ncols - 1)
+        ReDim aDataArray(TempBillFileHeader.ncols - 1, TempBillFileHeader.nrows - 1)
         ReadDataFileTo2dArray(afilename, aDataArray)
         If TempBillFileHeader.byteorder = "M" Or TempBillFileHeader.byteorder = "m" Then
             ''Reading big-endian Integers, so it must be swapped for use in VB.
             Dim cellx, celly As Integer _
-              , bytehold() As Byte, tempVal1 As Byte, _
-              tempVal2 As Byte
+              , bytehold() As Byte
             For celly = 0 To TempBillFileHeader.nrows - 1
                 For cellx = 0 To TempBillFileHeader.ncols - 1
                     bytehold = System.BitConverter.GetBytes(aDataArray(cellx, celly))
-                    tempVal1 = bytehold(0)
-                    tempVal2 = bytehold(1)
-                    bytehold(0) = tempVal2
-                    bytehold(1) = tempVal1
-                    aDataArray(cellx, celly) = System.BitConverter.ToInt16(bytehold _
+                    Array.Reverse(bytehold)
+                    aDataArray(cellx, celly) = System.BitConverter.ToInt64(bytehold _
                       , 0)
                 Next
             Next
         End If
+        ' Read as (column, row) like the overloads above, then copied to (row, column).
+        aDataArray = ColumnRowToRowColumn(aDataArray)
     End Function
     Public Shared Function ReadFloatImageTo2D_FloatArray(ByVal afilename As String, _
             ByRef aDataArray(,) As Single)

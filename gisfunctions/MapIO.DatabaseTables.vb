@@ -5,7 +5,7 @@ Partial Public Class MapIO
 #Region "read support: read files to datatable"
 
     Public Shared Function DeleteDataTableFromMDB(ByRef aTableName As String, ByVal afilename As String) As Boolean
-        'purpose:   Prepare a delete of the rows (Sec_ID >= '0') of a table in an .MDB database
+        'purpose:   Delete the rows (Sec_ID >= '0') of a table in an .MDB database
         'inputs:    aTableName - tablename to delete rows from
         '           afilename - fully qualified path name of the .MDB file
         'returns:   boolean flag  
@@ -20,10 +20,11 @@ Partial Public Class MapIO
         Dim sqlstring As String = "DELETE FROM " & aTableName & " WHERE Sec_ID >= '0'"
 
         Dim dataadapter As New System.Data.OleDb.OleDbDataAdapter(sqlstring, connection)
+        dataadapter.SelectCommand.ExecuteNonQuery()
 
         connection.Close()
-        ' True is returned whenever Open succeeded; a failed Open throws instead of returning
-        ' False.
+        ' True is returned once the delete has run; a failed Open or delete throws instead of
+        ' returning False.
         Return True
     End Function
 
@@ -205,7 +206,7 @@ Partial Public Class MapIO
         Dim Done As Boolean = False
         Dim countit As Long = 0
         Dim TimeOut As Boolean = False
-        ' Create Table is retried on any exception until it succeeds or the counter passes 10^10.
+        ' Create Table is retried on any exception until it succeeds or the counter passes 10.
         ' Only then is TimeOut set, and the method returns False without copying.
         While Done = False
             Try
@@ -214,7 +215,7 @@ Partial Public Class MapIO
                 Done = True
             Catch ex As Exception
                 countit = countit + 1
-                If countit > 10000000000 Then
+                If countit > 10 Then
                     Done = True
                     TimeOut = True
                 End If

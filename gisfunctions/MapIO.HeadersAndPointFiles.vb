@@ -409,7 +409,7 @@ Partial Public Class MapIO
                 arrayfromline = linefromfile.Split(CChar(delimiter))
                 ' Case at least Stn Number, y, x, z
                 Dim ShowThisOne As Boolean = True
-                For i = 1 To numLines
+                For i = 3 To numLines
                     If CDbl(arrayfromline(i - 1)) <> missingvalue Then
                         ShowThisOne = False
                         'exit this for loop early

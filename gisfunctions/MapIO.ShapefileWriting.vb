@@ -239,7 +239,7 @@ Partial Public Class MapIO
                     ' Y, M).
                     MainByteArrayTotalSize = MainByteArrayTotalSize + 68 + aMapset.featureNumberOfSubFeatures(IndexMain) * 4 + aMapset.featureNumberOfVertices(IndexMain) * 24
                     'content length is num of 16-bit words
-                    ContentLength(IndexMain) = (52)
+                    ContentLength(IndexMain) = (68)
                     For SubFeatureIndx = 1 To aMapset.featureNumberOfSubFeatures(IndexMain)
                         ContentLength(IndexMain) = ContentLength(IndexMain) + aMapset.featureSubFeatureNumVertices(IndexMain, SubFeatureIndx) * 24 + 4
                     Next
@@ -253,7 +253,7 @@ Partial Public Class MapIO
                     MainByteArrayTotalSize = MainByteArrayTotalSize + 84 + aMapset.featureNumberOfSubFeatures(IndexMain) * 4 + aMapset.featureNumberOfVertices(IndexMain) * 32
 
                     'content length is num of 16-bit words
-                    ContentLength(IndexMain) = (52)
+                    ContentLength(IndexMain) = (84)
                     For SubFeatureIndx = 1 To aMapset.featureNumberOfSubFeatures(IndexMain)
                         ContentLength(IndexMain) = ContentLength(IndexMain) + aMapset.featureSubFeatureNumVertices(IndexMain, SubFeatureIndx) * 32 + 4
                     Next

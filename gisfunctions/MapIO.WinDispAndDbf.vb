@@ -13,7 +13,8 @@ Partial Public Class MapIO
     ''' are 1-based, and index 0 is unused.
     ''' </summary>
     Public Shared Sub ReadBNA_old(ByRef aMapset As gisTypes.VectorMapSet, ByVal aMapfilename As String)
-        Dim aDelim As String = ProgrammingUtilities.GetRegionListSeparator
+        ' Input reads the fields below at commas, so the name lines are split at commas too.
+        Dim aDelim As String = ","
         Dim aMinMapBoundingBOx As gisTypes.MapPoint
         Dim aMaxMapBoundingBOx As gisTypes.MapPoint
         Dim newminmax As gisTypes.MapPoint

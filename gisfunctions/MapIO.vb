@@ -551,7 +551,10 @@ Partial Public Class MapIO
         Dim rtn As String
         Dim hdr As New ENVIheader
         Dim arow As Integer
-        Dim lsep As String = ProgrammingUtilities.GetRegionListSeparator
+        ' ENVI headers separate list items with commas and write numbers with a decimal point,
+        ' whatever the region, so lists are split at commas and numbers read in the invariant
+        ' culture.
+        Dim lsep As String = ","
         Try
         ' The first line must read envi exactly, in any case. Otherwise an empty ENVIheader is
         ' returned. An empty file makes ReadLine return Nothing, and ToLower then throws.
@@ -628,18 +631,17 @@ Partial Public Class MapIO
                     ' can also span several lines, which is why all lines are read into larr
                     ' before parsing.
                     Dim mprms As String = ProgrammingUtilities.FormatParametersFromPotentialMultipleLines(larr, arow, "{", "}", "map info", False)
-                    ' The split uses the current region's list separator, and CDbl follows the
-                    ' current culture. A geographic header such as {Geographic Lat/Lon, 1, 1,
+                    ' A geographic header such as {Geographic Lat/Lon, 1, 1,
                     ' 10.0, 50.0, 0.5, 0.5, WGS-84, units=Degrees} gives ulxmap 10, ulymap 50
                     ' and xdim 0.5. Fewer than nine fields throws IndexOutOfRangeException.
                     Dim ls() As String = mprms.Split(lsep)
                     hdr.MapInfo.ProjectionName = ls(0)
-                    hdr.MapInfo.ULpixcol = CDbl(ls(1))
-                    hdr.MapInfo.ULpixrow = CDbl(ls(2))
-                    hdr.MapInfo.ulxmap = CDbl(ls(3))
-                    hdr.MapInfo.ulymap = CDbl(ls(4))
-                    hdr.MapInfo.xdim = CDbl(ls(5))
-                    hdr.MapInfo.ydim = CDbl(ls(6))
+                    hdr.MapInfo.ULpixcol = Double.Parse(ls(1), Globalization.CultureInfo.InvariantCulture)
+                    hdr.MapInfo.ULpixrow = Double.Parse(ls(2), Globalization.CultureInfo.InvariantCulture)
+                    hdr.MapInfo.ulxmap = Double.Parse(ls(3), Globalization.CultureInfo.InvariantCulture)
+                    hdr.MapInfo.ulymap = Double.Parse(ls(4), Globalization.CultureInfo.InvariantCulture)
+                    hdr.MapInfo.xdim = Double.Parse(ls(5), Globalization.CultureInfo.InvariantCulture)
+                    hdr.MapInfo.ydim = Double.Parse(ls(6), Globalization.CultureInfo.InvariantCulture)
                     If ls(0).Trim.ToLower = "utm" Then
                         hdr.MapInfo.Datum = ls(9)
                         If ls.GetUpperBound(0) > 9 Then hdr.MapInfo.Units = ls(10)
@@ -656,14 +658,14 @@ Partial Public Class MapIO
 
                 If lw.StartsWith("data ignore value") Then
                     Dim ls() As String = lw.Split("=")
-                    hdr.dataIgnoreValue = CDbl(ls(1))
+                    hdr.dataIgnoreValue = Double.Parse(ls(1), Globalization.CultureInfo.InvariantCulture)
                 End If
 
                 If lw.StartsWith("pixel size") Then
                     Dim mprms As String = ProgrammingUtilities.FormatParametersFromPotentialMultipleLines(larr, arow, "{", "}", "pixel size", False)
                     Dim ls() As String = mprms.Split(lsep)
-                    hdr.pixelSize.x_size = CDbl(ls(0))
-                    hdr.pixelSize.y_size = CDbl(ls(1))
+                    hdr.pixelSize.x_size = Double.Parse(ls(0), Globalization.CultureInfo.InvariantCulture)
+                    hdr.pixelSize.y_size = Double.Parse(ls(1), Globalization.CultureInfo.InvariantCulture)
                     ' Units are optional and are read only when a third field exists.
                     If ls.GetUpperBound(0) > 1 Then hdr.pixelSize.units = ls(2)
                 End If

@@ -116,6 +116,19 @@ Public Class MapIOTests
         Assert.Equal(New String() {"1,2,3,4", "5,6,7,8"}, {0, 1}.Select(Function(r) String.Join(",", {0, 1, 2, 3}.Select(Function(c) g.GetValue(r, c)))))
     End Sub
 
+    ' 64-bit big-endian cells 258, -2, 3 in one row, read into Long arrays (column, row) and
+    ' (row, column).
+    <Fact>
+    Public Sub BigEndianCellsAreSwappedIntoLongArrays()
+        Dim data As Byte() = {258L, -2L, 3L}.SelectMany(Function(v) BitConverter.GetBytes(v).Reverse()).ToArray()
+        Dim f As String = WriteGrid(NewTempDir(), "be.bil", data, "byteorder M", "nbits 64", "ncols 3", "nrows 1", "xdim 1", "ydim 1")
+        Dim g As Long(,), rc As Long(,)
+        MapIO.ReadBilImageTo2DArray(f, g)
+        MapIO.ReadBilImageTo2DArrayRC(f, rc)
+        Assert.Equal(New Long() {258, -2, 3}, {g(0, 0), g(1, 0), g(2, 0)})
+        Assert.Equal(New Long() {258, -2, 3}, {rc(0, 0), rc(0, 1), rc(0, 2)})
+    End Sub
+
     <Theory>
     <InlineData(0.0F, 200.0F, 8)>
     <InlineData(-1.0F, 100.0F, 16)>
@@ -193,6 +206,28 @@ Public Class MapIOTests
         Assert.Equal(0, MapIO.ReadENVIheader(f).Samples)
     End Sub
 
+    ''' <summary>Runs work in the de-DE region, whose decimal mark is a comma and whose lists are split at semicolons.</summary>
+    Private Shared Sub InGermanRegion(ByVal work As Action)
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
+        Try
+            work()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub EnviHeaderIsReadAlikeInAnyRegion()
+        Dim f As String = Path.Combine(NewTempDir(), "scene.img")
+        File.WriteAllLines(Path.ChangeExtension(f, ".hdr"), {"ENVI", "samples = 2", "map info = {Geographic Lat/Lon, 1, 1, 10.5, 50.25, 0.5, 0.25, WGS-84, units=Degrees}",
+                                                             "pixel size = {0.5, 0.25, units=Degrees}", "data ignore value = -9999.5"})
+        Dim h As gisTypes.ENVIheader
+        InGermanRegion(Sub() h = MapIO.ReadENVIheader(f))
+        Assert.Equal(New Double() {10.5, 50.25, 0.5, 0.25, 0.5, 0.25, -9999.5},
+                     New Double() {h.MapInfo.ulxmap, h.MapInfo.ulymap, h.MapInfo.xdim, h.MapInfo.ydim, h.pixelSize.x_size, h.pixelSize.y_size, h.dataIgnoreValue})
+    End Sub
+
     <Theory>
     <InlineData("a.bil", True)>
     <InlineData("nohdr.bil", False)>
@@ -246,6 +281,16 @@ Public Class MapIOTests
         AssertSameFeatures(m, m2)
     End Sub
 
+    ' ReadBNA_old takes the fields at commas, whatever the region's list separator.
+    <Fact>
+    Public Sub OldBnaReaderReadsACommaBnaInAnyRegion()
+        Dim f As String = Path.Combine(NewTempDir(), "in.bna")
+        File.WriteAllText(f, BnaText("polygons"))
+        Dim m As gisTypes.VectorMapSet
+        InGermanRegion(Sub() MapIO.ReadBNA_old(m, f))
+        Assert.Equal(New Object() {2, 7L, "B", 6.0, -1.0}, New Object() {m.NumFeatures, m.TotalNumVertices, m.Featurenames(1, 2), m.FeatureVertices(1, 6), m.FeatureVertices(2, 6)})
+    End Sub
+
     <Fact>
     Public Sub BnaNamesBecomeADataTable()
         Dim f As String = Path.Combine(NewTempDir(), "names.bna")
@@ -295,6 +340,26 @@ Public Class MapIOTests
         Assert.Equal(index, {Big(shx, 100), Big(shx, 104), Big(shx, 108), Big(shx, 112)})
         Assert.Equal({1, index(1), 2, index(3)}, {Big(shp, index(0) * 2), Big(shp, index(0) * 2 + 4), Big(shp, index(2) * 2), Big(shp, index(2) * 2 + 4)})
         Assert.Equal(shp.Length, 2 * (index(2) + 4 + index(3)))
+    End Sub
+
+    ' The two lines of 3 and 2 vertices with M, and with Z and M: 60 + 24 per vertex, and
+    ' 76 + 32 per vertex, bytes of content after a part index of 4.
+    <Theory>
+    <InlineData(gisTypes.ShapeType.PolyLineM, New Integer() {50, 68, 122, 56})>
+    <InlineData(gisTypes.ShapeType.PolyLineZ, New Integer() {50, 88, 142, 72})>
+    Public Sub MeasuredLineRecordsGiveTheLengthOfTheirContent(ByVal type As gisTypes.ShapeType, ByVal index As Integer())
+        Dim dir As String = NewTempDir()
+        File.WriteAllText(Path.Combine(dir, "in.bna"), BnaText("lines"))
+        Dim m As gisTypes.VectorMapSet
+        MapIO.ReadVectorFile(m, Path.Combine(dir, "in.bna"))
+        m.MapFeaturesType = type
+        m.FeatureMmin = New Double(2) {} : m.FeatureMmax = New Double(2) {} : m.FeatureZmin = New Double(2) {} : m.FeatureZmax = New Double(2) {}
+        m.M_values = New Double(5) {} : m.Z_values = New Double(5) {}
+        m.MapDataTable = Nothing
+        Assert.Throws(Of ArgumentNullException)(Sub() MapIO.WriteShapefile(m, Path.Combine(dir, "out.shp")))
+        Dim shx As Byte() = File.ReadAllBytes(Path.Combine(dir, "out.shx"))
+        Assert.Equal(index, {100, 104, 108, 112}.Select(Function(at) System.Net.IPAddress.NetworkToHostOrder(BitConverter.ToInt32(shx, at))))
+        Assert.Equal(New FileInfo(Path.Combine(dir, "out.shp")).Length, 2 * (index(2) + 4 + index(3)))
     End Sub
 
     ' MultiPoint records of 3 and 2 points: 40 bytes of type, box and count and 16 per point.
@@ -383,6 +448,16 @@ Public Class MapIOTests
         Assert.Equal(3.0, xy(2, 1))
         File.WriteAllText(Path.Combine(dir, "b.csv"), "name,x,y,z" & vbLf & "StnB,3,4,20" & vbLf)
         Assert.Equal(0, MapIO.read_xyz(xy, v, Path.Combine(dir, "b.csv"), ",", -9999, names))
+    End Sub
+
+    ' A row is left out when all of its values are missing; its coordinates are not values.
+    <Fact>
+    Public Sub MultiValueStationFileSkipsRowsWhoseValuesAreAllMissing()
+        Dim f As String = Path.Combine(NewTempDir(), "multi.csv")
+        File.WriteAllText(f, "1,2,-9999,-9999" & vbLf & "3,4,5,-9999" & vbLf)
+        Dim xy As Double(,), z As Double(,), nz As Integer
+        Assert.Equal(1, MapIO.read_xy_multi_z(xy, z, f, nz, ",", -9999))
+        Assert.Equal(New Double() {3, 4, 5, -9999}, New Double() {xy(1, 1), xy(1, 2), z(1, 1), z(1, 2)})
     End Sub
 
 End Class
