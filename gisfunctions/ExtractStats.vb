@@ -1417,7 +1417,7 @@ Public Class ExtractStats
                 ' The loop below pairs element n of tempoutpixels with element n of
                 ' tempzonesvaluearray, so the layer is read against zonehdr. This call sits inside
                 ' the zone loop, so each layer is read once per zone.
-                ReadClipResampleAnyBilImageTo1DArray(ListArray(2, layerno), _
+                ReadClipResampleAnyBilImageTo1DArray(ListArray(2, layerno + 1), _
                                                      zonehdr, _
                                                      tempoutpixels, _
                                                      -9999999, -9999999, -9999)

@@ -802,10 +802,12 @@ Public Class GISFunctionsAccess
             MapIO.ReadBNA(avectormap, amapfilename)
         Else
             ErrorMessage = "The vector file specified is not valid."
+            StrMReader.Close()
             Exit Sub
         End If
         If avectormap.NumFeatures = 0 Then
             ErrorMessage = "The vector file specified is not valid."
+            StrMReader.Close()
             Exit Sub
         End If
 

@@ -312,6 +312,12 @@ Public Class GeoStatistics
             Dim numrows As Integer
             Dim NumFactorCols As Integer = 2
             MapIO.read_xy_multi_z(xyzarray, factors, stationfile, NumFactorHeaders, NumFactorCols, numrows, delimiter, missingvalue, False, factornames, stncolnum, "")
+            ' The values are the factor column FactorCol of the z columns read.
+            ReDim values(xyzarray.GetUpperBound(0))
+            For i As Integer = 1 To values.GetUpperBound(0)
+                values(i) = factors(i, FactorCol)
+            Next
+            distances = CalculateDistances(xyzarray, IsLatLong)
         End If
         minmaxdist = CalcMinMaxDist(distances)
         If maxdist = 0 Then maxdist = minmaxdist(2)

@@ -147,6 +147,7 @@ Partial Public Class Interpolate
         End If
         'firstly extract crop values for each station in the background grid data -> cropvalue()
         ExtractGridValuesAtStationPoints(delallstnscropvalue, bkgrdfile, ahdr, missingvalue_from, missingvalue_to, numstns, allstnsarray, backshortarray, backfloatarray, backintegerarray)
+        If ErrorMessage <> "" Then Exit Sub
         Console.WriteLine("Point stats extracted from " & bkgrdfile)
         ' The grids are row-major, so a cell's index is row * ncols + col.
         ReDim ratiosarray(ahdr.nrows * ahdr.ncols - 1)
@@ -466,9 +467,8 @@ Partial Public Class Interpolate
             MapIO.WriteShapefile(mapset, mapset.MapFileName)
 
         End If
-        ' Reaching this line leaves ErrorMessage empty, including any message set by
-        ' ExtractGridValuesAtStationPoints during this call. Only the early exit after the header
-        ' read returns with a message.
+        ' Reaching this line leaves ErrorMessage empty. The early exits after the header read and
+        ' after a background read that returns nothing keep their message.
         ErrorMessage = ""
     End Sub
 

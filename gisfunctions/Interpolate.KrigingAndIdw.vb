@@ -611,16 +611,19 @@ Partial Public Class Interpolate
                         ' using the normalised weights. ErrorArrayx100 is not written here, so it
                         ' keeps the 0 it got from ReDim.
                         If Double.IsInfinity(RegressionStats.Slope) Or Double.IsNaN(RegressionStats.Slope) Then
-                            interpolatedarray(row * ahdr.ncols + col) = 0
+                            Dim weightedmean As Double = 0
                             For i = 1 To numgoodstns
-                                interpolatedarray(row * ahdr.ncols + col) += useStnvals(i) * usestnwt(i)
+                                weightedmean += useStnvals(i) * usestnwt(i)
                             Next
+                            interpolatedarray(row * ahdr.ncols + col) = CShort(weightedmean)
                             ' The bounds are inclusive, and a value equal to a bound is simply
                             ' reassigned the same value.
                             If interpolatedarray(row * ahdr.ncols + col) <= minpermissiblevalue Then interpolatedarray(row * ahdr.ncols + col) = CShort(minpermissiblevalue)
                             If interpolatedarray(row * ahdr.ncols + col) >= maxpermissiblevalue Then interpolatedarray(row * ahdr.ncols + col) = CShort(maxpermissiblevalue)
                         Else
-                            interpolatedarray(row * ahdr.ncols + col) = CShort(bgarray(row * ahdr.ncols + col) * RegressionStats.Slope + RegressionStats.Intercept)
+                            ' The regressed value is clamped to the permissible range before it is
+                            ' stored, so a steep slope can't overflow the Short cell.
+                            interpolatedarray(row * ahdr.ncols + col) = CShort(Math.Min(Math.Max(bgarray(row * ahdr.ncols + col) * RegressionStats.Slope + RegressionStats.Intercept, minpermissiblevalue), maxpermissiblevalue))
                             ' interpolate regressionstats.R-squared values also
                             Try
                                 ' R-squared is stored times 100, so 0.873 becomes 87. Any

@@ -463,7 +463,7 @@ Partial Public Class Interpolate
                                     Projection.xy_ctr2ll(ix, iy, inphdr.ulxmap, inphdr.ulymap, inphdr.xdim, inphdr.ydim, cx, cy)
                                     If Not missingval_from = -9999999 And Not missingval_to = -9999999 Then
                                         'If first calculate a missingvalue-free local average filter with 3x3 kernel
-                                        Dim kern(3, 3) As Short '' The kernel
+                                        Dim kern(3, 3) As Integer '' The kernel
                                         'Ensure that there are less than 5 missingvalues around. If less that 5 then calculate the kernel raster values replacing MV with average of closest neighbours (Moving window of 3 X 3)
                                         Dim counter As Integer = 0
                                         Dim ki, kj As Integer
@@ -481,9 +481,9 @@ Partial Public Class Interpolate
                                                     Dim py As Integer = iy + c
                                                     If inparray(px, py) >= missingval_from And inparray(px, py) <= missingval_to Then
                                                         'Replace the rater value that is a missingvalue with the average local 3x3 local area
-                                                        Dim filterwin(9) As Short '' Holds the current 3x3 window values
+                                                        Dim filterwin(9) As Double '' Holds the current 3x3 window values
                                                         For k = 0 To 9
-                                                            filterwin(k) = CShort(missingval_from)
+                                                            filterwin(k) = missingval_from
                                                         Next
                                                         Dim w As Integer = 0
                                                         Dim u, v As Integer
@@ -493,17 +493,15 @@ Partial Public Class Interpolate
                                                                 ' px+u can be two cells from ix, so this bound check
                                                                 ' is still needed at the grid edges.
                                                                 If px + u >= 0 AndAlso py + v >= 0 And px + u <= inparray.GetUpperBound(0) And py + v <= inparray.GetUpperBound(1) Then
-                                                                    ' The same Short limit applies to every neighbour
-                                                                    ' placed in the averaging window.
-                                                                    filterwin(w) = CShort(inparray(px + u, py + v))
-                                                                    If filterwin(w) >= missingval_from And filterwin(w) <= missingval_to Then filterwin(w) = CShort(missingval_from)
+                                                                    filterwin(w) = inparray(px + u, py + v)
+                                                                    If filterwin(w) >= missingval_from And filterwin(w) <= missingval_to Then filterwin(w) = missingval_from
                                                                 End If
                                                             Next
                                                         Next
-                                                        kern(r + 2, c + 2) = CShort(ImageGlobalStatistics.Average(filterwin, missingval_from))
+                                                        kern(r + 2, c + 2) = CInt(ImageGlobalStatistics.Average(filterwin, missingval_from))
                                                     Else
                                                         'If not MV then use original raster value
-                                                        kern(r + 2, c + 2) = CShort(inparray(px, py))
+                                                        kern(r + 2, c + 2) = inparray(px, py)
                                                     End If
                                                 Next
                                             Next

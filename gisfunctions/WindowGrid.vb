@@ -1768,7 +1768,7 @@ Public Class WindowGrid
     Public Shared Function ReadSubWindowGeoCoords(ByVal inparray(,) As Array, ByVal inphdr As gisTypes.BilHeader, ByRef outarray(,) As Array, ByVal newhdr As gisTypes.BilHeader, ByRef ErrorMsg As String, Optional ByVal CorrectSpatialOverflow As Boolean = True, Optional ByVal FillSpatialGaps As Boolean = True, Optional ByVal SpatialGapFillValue As Byte = 255, Optional ByVal minlon As Double = -9999, Optional ByVal minlat As Double = -9999, Optional ByVal maxlon As Double = -9999, Optional ByVal maxlat As Double = -9999) As Boolean
         Dim inparray_short() As Short
         Dim convertstart As System.Converter(Of Short, Array)
-        System.Array.ConvertAll(inparray_short, convertstart)
+        If Not IsNothing(inparray_short) Then System.Array.ConvertAll(inparray_short, convertstart)
         ErrorMsg = ""
         ' Clamping is off while filling gaps.
         If FillSpatialGaps = True Then CorrectSpatialOverflow = False

@@ -1193,6 +1193,7 @@ Public Class Topology
         ReDim subfeat_p1(amapset.featureNumberOfSubFeatures(featureIdx))
         Dim partParentPolyNum As Integer()
         ReDim partParentPolyNum(amapset.featureNumberOfSubFeatures(featureIdx))
+        aPoly.NumFeatures = amapset.featureNumberOfSubFeatures(featureIdx)
 
         Dim newPoly As VectorMapSet
         Dim newPolyIdx As Integer = 0
@@ -1219,6 +1220,7 @@ Public Class Topology
 
                 aPoly.FeatureVertices(1, i - startIdx + 1) = amapset.FeatureVertices(1, i)
                 aPoly.FeatureVertices(2, i - startIdx + 1) = amapset.FeatureVertices(2, i)
+                aPoly.TotalNumVertices += 1
 
 
                 If (i - p1 = 1) Then
@@ -1259,6 +1261,8 @@ Public Class Topology
         ReDim newPoly.featureNumberOfSubFeatures(numMainPolys)
         ReDim newPoly.featureSubFeatureIndex(numMainPolys, 1)
         ReDim newPoly.Featurenames(2, numMainPolys)
+        newPoly.NumFeatures = numMainPolys
+        newPoly.TotalNumVertices = aPoly.TotalNumVertices + numCombinedpolys
 
         For j As Integer = 1 To numMainPolys
             newPoly.featureNumberOfSubFeatures(j) = 1
@@ -1269,9 +1273,9 @@ Public Class Topology
 
         newPolyIdx = 0
         Dim writtenToNewPoly As Boolean() = New Boolean(aPoly.NumFeatures) {}
+        Dim vertcnt As Integer = 0
 
         For j As Integer = 1 To aPoly.NumFeatures
-            Dim vertcnt As Integer = 0
             writtenToNewPoly(j) = False
 
             If partParentPolyNum(j) = 0 Then
@@ -1301,6 +1305,7 @@ Public Class Topology
                         newPoly.FeatureVertices(2, newPolyIdx) = aPoly.FeatureVertices(2, subFeaturep1lastVertNum)
                     End If
                 Next
+                newPoly.featureNumberOfVertices(vertcnt) = newPolyIdx - newPoly.featureIndex(vertcnt) + 1
 
             End If
 

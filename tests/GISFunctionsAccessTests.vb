@@ -146,6 +146,30 @@ Public Class GISFunctionsAccessTests
         Assert.Equal("ncols 6 nrows 6 ulxmap 10 ulymap 3", Hdr("r.hdr"))
         Dim c = Cells("r.bil")
         Assert.Equal(New Short() {100, 200}, {c(0), c(35)})
+        ' Resampled onto a window beside the background, nothing is read: that is reported and
+        ' nothing is written.
+        acc.CointerpolateAndWrite(Stations("A,13.5,2.5,50", "B,14.5,1.5,200"), ",", 1, 10, 5000, 5000, -9999, 5, 0, 2, -9999, -9999, bg,
+                                  P("x.bil"), "ratio", "idw_o", False, sg, P("all.txt"), False, cv, scv, 13, 3, 15, 1, "", 1)
+        Assert.StartsWith("There was an error. Probably the backgroundfile " & bg & " is outside", acc.ErrorMessage)
+        Assert.False(File.Exists(P("x.bil")))
+    End Sub
+
+    ' Least squares on a 3 x 3 grid, up to the station shapefile (stopped as below). A flat
+    ' background gives no slope, so the centre takes the weighted mean of four stations of 1,
+    ' each weighted about 1/4. Backgrounds 100 and 101 at the stations give a slope of 30000,
+    ' and the centre's 102 is cut to the largest permissible value.
+    <Theory>
+    <InlineData("100,100,100,100,100,100,100,100,100", "A,10.4,2.6,1;B,12.6,2.6,1;C,10.4,0.4,1;D,12.6,0.4,1", 1)>
+    <InlineData("100,102,102,102,102,102,102,102,101", "A,10.5,2.5,0;B,12.5,0.5,30000", 32767)>
+    Public Sub CointerpolateByLeastsquaresKeepsTheCentreInRange(ByVal background As String, ByVal stationLines As String, ByVal centre As Short)
+        Directory.CreateDirectory(P("ls.shp"))
+        Dim names() As String = Nothing, xy(,) As Double = Nothing, v() As Double = Nothing
+        MapIO.read_xyz(xy, v, Stations(stationLines.Split(";"c)), ",", names)
+        Dim bg = Grid("bg.bil", 3, 10, 3, background.Split(","c).Select(Function(x) CShort(x)).ToArray())
+        Dim bar() As Short = Nothing, errs() As Short = Nothing, h As gisTypes.BilHeader
+        Dim ip As New Interpolate
+        Record.Exception(Sub() ip.CointerpolateByLeastsquares(bar, errs, bg, h, 1, 10, 5000, xy.GetUpperBound(0), names, xy, v, cv, scv, sg, P("ls.txt"), P("all.txt"), False, -9999, -9999))
+        Assert.Equal(centre, bar(4))
     End Sub
 
     ' "regression" with three stations gets through the station estimates to the station
@@ -324,6 +348,25 @@ Public Class GISFunctionsAccessTests
         Assert.Equal({"a2", "b2", "c2"}, Column(table, 1).Skip(1))
         Assert.Equal({"1", "-9999", "11"}, Column(table, 2).Skip(1))
         Assert.Equal({"two", "2", "-9999", "22"}, Column(table, 3))
+        ' A map that is neither .shp nor .bna is refused, and the list is closed each time.
+        For k = 1 To 2
+            acc.ExtractManyStats(P("zones.txt"), "", P("list.txt"), again, -9999, -9999, P("x.csv"))
+            Assert.Equal("The vector file specified is not valid.", acc.ErrorMessage)
+        Next
+    End Sub
+
+    ' Zones 1 and 2 of a one-row zone grid over the two layers of a list whose rows start at 1, as
+    ' the collocation check reads them.
+    <Fact>
+    Public Sub RasterZonalStatsTakeEachLayerOfTheList()
+        Dim zones = Grid("z.bil", 2, 0, 1, New Short() {1, 2})
+        Dim list(2, 2) As String
+        list(2, 1) = Grid("l1.bil", 2, 0, 1, New Short() {10, 20})
+        list(2, 2) = Grid("l2.bil", 2, 0, 1, New Short() {30, 40})
+        Dim values(,) As Double = Nothing, codes() As Integer = Nothing, o(), s(), n() As Integer, refd As Integer, first As Boolean = True
+        Call New ExtractStats().ExtractRasterZonalStats(list, zones, values, codes, -9999, -9999, o, s, n, refd, first, gisTypes.SummaryType.Sum)
+        Assert.Equal({1, 2}, codes)
+        Assert.Equal(New Double() {10, 20, 30, 40}, {values(0, 0), values(1, 0), values(0, 1), values(1, 1)})
     End Sub
 
     ' 10 x 8 grid whose cell (col, row) holds 10 * row + col, tested at (col, 8 - row). R reaches

@@ -44,6 +44,16 @@ Public Class GeoStatisticsTests
         Next
     End Sub
 
+    ' The same stations in a file with a header, two text columns and two value columns: the
+    ' factor column 2 holds the values, and the classes are those above in km.
+    <Fact>
+    Public Sub ExperimentalVariogramTakesTheValuesOfTheFactorColumn()
+        Dim stations = Path.Combine(dir, "multi.csv")
+        File.WriteAllText(stations, "name,kind,x,y,a,b" & vbLf & "A,k,0,0,9,1" & vbLf & "B,k,1,0,9,2" & vbLf & "C,k,3,0,9,4" & vbLf & "D,k,7,0,9,8" & vbLf)
+        Dim v = GeoStatistics.CalcExperimentalVariogramIntoArray(stations, ",", -9999, False, numclasses:=2, FactorCol:=2)
+        Assert.Equal(New Double() {2 / 3, 2, 14 / 9, 17 / 3}, New Double() {v(1, 1), v(1, 2), v(2, 1), v(2, 2)}, New RoundedComparer(6))
+    End Sub
+
     <Fact>
     Public Sub VariogramWithFlagsLeavesOutPairsOfDifferentFlags()
         Dim xyz = Stations(0, 0, 1, 0, 3, 0, 7, 0)

@@ -133,6 +133,16 @@ Public Class TopologyTests
         Assert.Equal({False, True}, {Topology.IsPointinMapPolygon(r, 1, 6, 6), Topology.IsPointinMapPolygon(r, 2, 6, 6)})
     End Sub
 
+    ' Part 2 is a hole in part 1 and part 3 stands alone: outer 5 + hole 5 + a return to the
+    ' outer ring's last vertex make feature 1 of 11 vertices, and part 3 is feature 2.
+    <Fact>
+    Public Sub MultipartFeatureWithHoleSplitsIntoFeaturesThatKeepTheHole()
+        Dim m = Map({Sq(9, 9, 10, 10)}, {Sq(0, 0, 4, 4), Sq(1, 1, 3, 3), Sq(10, 0, 11, 1)})
+        Dim r = Topology.SplitMultiPartHolesPolyToSeparateFeatures(m, 2)
+        Assert.Equal({2, 16, 1, 11, 12, 5}, {r.NumFeatures, CInt(r.TotalNumVertices), r.featureIndex(1), r.featureNumberOfVertices(1), r.featureIndex(2), r.featureNumberOfVertices(2)})
+        Assert.Equal({True, False, True}, {Topology.IsPointinMapPolygon(r, 1, 3.5, 0.5), Topology.IsPointinMapPolygon(r, 1, 2, 2), Topology.IsPointinMapPolygon(r, 2, 10.5, 0.5)})
+    End Sub
+
     ' Small squares 1 and 3 lie in big features 2 and 1; square 2 lies in neither (0).
     <Fact>
     Public Sub SmallPolygonsFindTheBigPolygonHoldingThem()

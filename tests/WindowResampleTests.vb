@@ -93,6 +93,11 @@ Public Class WindowResampleTests
         Dim out2(,) As Byte = Nothing
         Assert.True(WindowGrid.ReadSubWindowGeoCoords(in2, inp, out2, newhdr, err, True, False, 255, 1, 1, 2, 2))
         Assert.Equal({11, 12, 21, 22}, {out2(0, 0), out2(1, 0), out2(0, 1), out2(1, 1)})
+        Dim in3(3, 2) As Array
+        For r = 0 To 2 : For c = 0 To 3 : in3(c, r) = {10 * r + c} : Next : Next
+        Dim out3(,) As Array = Nothing
+        Assert.True(WindowGrid.ReadSubWindowGeoCoords(in3, inp, out3, newhdr, err, True, False, 255, 1, 1, 2, 2))
+        Assert.Equal({11, 12, 21, 22}, {out3(0, 0)(0), out3(1, 0)(0), out3(0, 1)(0), out3(1, 1)(0)})
     End Sub
 
     ' A 3 x 3 window that hangs over the south-east (then north-west) corner of the 4 x 3 grid:
@@ -223,16 +228,19 @@ Public Class WindowResampleTests
         Assert.Equal({first, centre, last}, {onn(0, 0), onn(1, 1), onn(2, 2)})
     End Sub
 
-    <Fact>
-    Public Sub ResampleIntegerBilinearReplacesMissingCellByItsValidNeighbours()
-        ' Flat patch of 20 with source cell (0, 0) missing: its valid neighbours average 20.
+    ' Flat patch of v with source cell (0, 0) missing: its valid neighbours average v, also
+    ' beyond the 16-bit range.
+    <Theory>
+    <InlineData(20)>
+    <InlineData(40000)>
+    Public Sub ResampleIntegerBilinearReplacesMissingCellByItsValidNeighbours(v As Integer)
         Dim n(5, 5) As Integer
-        For c = 0 To 2 : For r = 0 To 2 : n(c, r) = 20 : Next : Next
+        For c = 0 To 2 : For r = 0 To 2 : n(c, r) = v : Next : Next
         n(0, 0) = -1
         Dim o(,) As Integer = Nothing
         Dim err As String = Nothing
         Assert.True(Interpolate.Resample(n, Hdr(6, 6), o, Hdr(3, 3, 2), err, gisTypes.ResamplingTechnique.BilinearInterpolation, missingval_from:=-1))
-        Assert.Equal(20, o(0, 0))
+        Assert.Equal(v, o(0, 0))
     End Sub
 
 End Class
