@@ -1341,6 +1341,7 @@ Public Class GISFunctionsAccess
                 End If
 
             End While
+            StrMReader.Close()
             ' statsArray gets one column per readable grid in the list.
             ReDim statsArray(0 To aMapset.NumFeatures, 0 To RecordCount)
         End If

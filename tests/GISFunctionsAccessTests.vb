@@ -348,6 +348,15 @@ Public Class GISFunctionsAccessTests
         Assert.Equal({"a2", "b2", "c2"}, Column(table, 1).Skip(1))
         Assert.Equal({"1", "-9999", "11"}, Column(table, 2).Skip(1))
         Assert.Equal({"two", "2", "-9999", "22"}, Column(table, 3))
+        ' The older form reads a list that has a header beside it, and closes it too. Point P sits
+        ' on the cell of 1.
+        File.Copy(Path.ChangeExtension(g, ".hdr"), P("list.hdr"))
+        File.WriteAllLines(P("pts.bna"), {"""P"",""p2"",1", "1.5,3.5"})
+        Dim map As gisTypes.VectorMapSet, v() As Double = Nothing
+        MapIO.ReadBNA(map, P("pts.bna"))
+        For k = 1 To 2
+            Assert.Equal({"two", "2"}, Column(acc.ExtractAnyStatsToValuesArray_old(map, "Prim_ID", P("list.txt"), -9999, -9999, v, P("x.csv")), 3))
+        Next
         ' A map that is neither .shp nor .bna is refused, and the list is closed each time.
         For k = 1 To 2
             acc.ExtractManyStats(P("zones.txt"), "", P("list.txt"), again, -9999, -9999, P("x.csv"))
