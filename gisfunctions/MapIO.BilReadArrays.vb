@@ -530,10 +530,10 @@ Partial Public Class MapIO
             Next
         End If
     End Function
-    ' long32
+    ' long64
     Public Shared Function ReadBilImageTo2DArray(ByVal afilename As String, _
                  ByRef aDataArray(,) As Long)
-        ' reads a 32 bit image to an integer array
+        ' reads a 64 bit image to a Long array
         Dim TempBillFileHeader As BilHeader
         TempBillFileHeader = ReadBil_HeaderFile(afilename)
         ReDim aDataArray(TempBillFileHeader.ncols - 1, TempBillFileHeader.nrows - 1)
@@ -674,7 +674,7 @@ Partial Public Class MapIO
     ' read long image
     Public Shared Function ReadBilImageTo2DArrayRC(ByVal afilename As String, _
                  ByRef aDataArray(,) As Long)
-        ' reads a 32 bit image to an integer array
+        ' reads a 64 bit image to a Long array
         Dim TempBillFileHeader As BilHeader
         TempBillFileHeader = ReadBil_HeaderFile(afilename)
         ReDim aDataArray(TempBillFileHeader.ncols - 1, TempBillFileHeader.nrows - 1)
