@@ -632,9 +632,6 @@ Partial Public Class Interpolate
                             Catch ex As Exception
                                 ErrorArrayx100(row * ahdr.ncols + col) = -1
                             End Try
-
-                            If interpolatedarray(row * ahdr.ncols + col) <= minpermissiblevalue Then interpolatedarray(row * ahdr.ncols + col) = CShort(minpermissiblevalue)
-                            If interpolatedarray(row * ahdr.ncols + col) >= maxpermissiblevalue Then interpolatedarray(row * ahdr.ncols + col) = CShort(maxpermissiblevalue)
                         End If
                     Else
                         interpolatedarray(row * ahdr.ncols + col) = CShort(missingvalue_from)
