@@ -508,6 +508,7 @@ Public Class ExtractStats
                                 If IsPointinMapPolygon(the_map, actualfeatureno, tempulxmap, tempulymap2) Then
                                     aPixValue = aByteArray(rowno * imghdr1.ncols + colno)
                                     totnumpixrefd += 1
+                                    If totnumpixrefd > feature_pixref_ordered.GetUpperBound(0) Then ReDim Preserve feature_pixref_ordered(0 To 2 * totnumpixrefd)
                                     totnumpix_infeature(actualfeatureno) += 1
                                     ' The stored value is the 0-based index into aByteArray. The
                                     ' counter is incremented first, so slot 0 is never written and
@@ -811,6 +812,7 @@ Public Class ExtractStats
                                     Dim singledataval As Single
 
                                     totnumpixrefd += 1
+                                    If totnumpixrefd > feature_pixref_ordered.GetUpperBound(0) Then ReDim Preserve feature_pixref_ordered(0 To 2 * totnumpixrefd)
 
                                     totnumpix_infeature(actualfeatureno) += 1
                                     If imgfilehdr.nbits = 8 Or imgfilehdr.nbits = 1 Then
@@ -1145,6 +1147,7 @@ Public Class ExtractStats
                                 If IsPointinMapPolygon(the_map, actualfeatureno, tempulxmap, tempulymap2) Then
                                     aPixValue = aShortArray(rowno * imghdr1.ncols + colno)
                                     totnumpixrefd += 1
+                                    If totnumpixrefd > feature_pixref_ordered.GetUpperBound(0) Then ReDim Preserve feature_pixref_ordered(0 To 2 * totnumpixrefd)
                                     totnumpix_infeature(actualfeatureno) += 1
                                     ' The stored value is the 0-based index into aShortArray,
                                     ' written from slot 1 on.
@@ -1438,9 +1441,9 @@ Public Class ExtractStats
                 For pixelno As Integer = 0 To tempzonesvaluearray.GetUpperBound(0)
                     ' Only cells whose zone code equals this zone exactly are gathered.
                     If tempzonesvaluearray(pixelno) = uvalues_array(uvi) Then
-                        countkeeper += 1
                         ReDim Preserve zonepixels(0 To (countkeeper))
                         zonepixels(countkeeper) = tempoutpixels(pixelno)
+                        countkeeper += 1
 
                     End If
                 Next pixelno
@@ -1682,6 +1685,7 @@ Public Class ExtractStats
                                         If IsPointinMapPolygon(the_map, targetfeatureno, tempulxmap, tempulymap2) = True Then
                                             FileGet(filenumber, ibyte, (rowno * imghdr1.ncols + colno + 1))
                                             totnumpixrefd = totnumpixrefd + 1
+                                            If totnumpixrefd > feature_pixref_ordered.GetUpperBound(0) Then ReDim Preserve feature_pixref_ordered(0 To 2 * totnumpixrefd)
                                             totnumpix_infeature(targetfeatureno) += 1
                                             ' The stored value is a 1-based byte position for the
                                             ' first layer's depth: one byte per cell here, two
@@ -1716,6 +1720,7 @@ Public Class ExtractStats
                                                 ishort = PU.Big2LitlEndian(ishort)
                                             End If
                                             totnumpixrefd = totnumpixrefd + 1
+                                            If totnumpixrefd > feature_pixref_ordered.GetUpperBound(0) Then ReDim Preserve feature_pixref_ordered(0 To 2 * totnumpixrefd)
                                             totnumpix_infeature(targetfeatureno) += 1
                                             feature_pixref_ordered(totnumpixrefd) = (rowno * imghdr1.ncols + colno) * 2 + 1
                                             If totnumpix_infeature(targetfeatureno) = 1 Then
@@ -2067,6 +2072,7 @@ Public Class ExtractStats
                                 If IsPointinMapPolygon(the_map, actualfeatureno, tempulxmap, tempulymap2) Then
                                     aPixValue = aByteArray(rowno * imghdr1.ncols + colno)
                                     totnumpixrefd += 1
+                                    If totnumpixrefd > feature_pixref_ordered.GetUpperBound(0) Then ReDim Preserve feature_pixref_ordered(0 To 2 * totnumpixrefd)
                                     totnumpix_infeature(actualfeatureno) += 1
                                     feature_pixref_ordered(totnumpixrefd) = (rowno * imghdr1.ncols + colno)
                                     If totnumpix_infeature(actualfeatureno) = 1 Then
@@ -2331,6 +2337,7 @@ Public Class ExtractStats
                                 If IsPointinMapPolygon(the_map, actualfeatureno, tempulxmap, tempulymap2) Then
                                     aPixValue = aShortArray(rowno * imghdr1.ncols + colno)
                                     totnumpixrefd += 1
+                                    If totnumpixrefd > feature_pixref_ordered.GetUpperBound(0) Then ReDim Preserve feature_pixref_ordered(0 To 2 * totnumpixrefd)
                                     totnumpix_infeature(actualfeatureno) += 1
                                     feature_pixref_ordered(totnumpixrefd) = (rowno * imghdr1.ncols + colno)
                                     If totnumpix_infeature(actualfeatureno) = 1 Then

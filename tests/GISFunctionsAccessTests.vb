@@ -364,7 +364,7 @@ Public Class GISFunctionsAccessTests
         Next
     End Sub
 
-    ' Zones 1 and 2 of a one-row zone grid over the two layers of a list whose rows start at 1, as
+    ' Zones 1 and 2 of a one-row zone grid, averaged over the two layers of a list whose rows start at 1, as
     ' the collocation check reads them.
     <Fact>
     Public Sub RasterZonalStatsTakeEachLayerOfTheList()
@@ -373,7 +373,7 @@ Public Class GISFunctionsAccessTests
         list(2, 1) = Grid("l1.bil", 2, 0, 1, New Short() {10, 20})
         list(2, 2) = Grid("l2.bil", 2, 0, 1, New Short() {30, 40})
         Dim values(,) As Double = Nothing, codes() As Integer = Nothing, o(), s(), n() As Integer, refd As Integer, first As Boolean = True
-        Call New ExtractStats().ExtractRasterZonalStats(list, zones, values, codes, -9999, -9999, o, s, n, refd, first, gisTypes.SummaryType.Sum)
+        Call New ExtractStats().ExtractRasterZonalStats(list, zones, values, codes, -9999, -9999, o, s, n, refd, first, gisTypes.SummaryType.Average)
         Assert.Equal({1, 2}, codes)
         Assert.Equal(New Double() {10, 20, 30, 40}, {values(0, 0), values(1, 0), values(0, 1), values(1, 1)})
     End Sub
@@ -391,6 +391,29 @@ Public Class GISFunctionsAccessTests
         Dim acc As New GISFunctionsAccess
         acc.ExtractAnyStatsToValuesArray(P("edge.bna"), "Prim_ID", g, table, -9999, -9999, s, o, n, refd, first, bits, "", CInt(gisTypes.SummaryType.Sum))
         Assert.Equal({"e", "798", "138", "438"}, Column(table, 2))
+    End Sub
+
+    ' Two copies of one polygon over the 16 cells of rows and columns 1-4 store 32 cell references,
+    ' more than the 8-bit grid has cells. Each copy sums those cells of a grid holding its index: 240.
+    <Fact>
+    Public Sub OverlappingPolygonsEachKeepTheirCells()
+        File.WriteAllLines(P("twice.bna"), {"""A"",""a"",5", "0.5,4.5", "4.5,4.5", "4.5,0.5", "0.5,0.5", "0.5,4.5",
+                                            """B"",""b"",5", "0.5,4.5", "4.5,4.5", "4.5,0.5", "0.5,0.5", "0.5,4.5"})
+        Dim v() As Byte = Enumerable.Range(0, 25).Select(Function(i) CByte(i)).ToArray()
+        Dim g = Grid("t.bil", 5, 0, 5, v.Select(Function(b) CShort(b)).ToArray(), 8)
+        Dim table(,) As String = Nothing, s(), o(), n() As Integer, refd, bits As Integer, first As Boolean = True
+        Call New GISFunctionsAccess().ExtractAnyStatsToValuesArray(P("twice.bna"), "Prim_ID", g, table, -9999, -9999, s, o, n, refd, first, bits, "", CInt(gisTypes.SummaryType.Sum))
+        Assert.Equal({"240", "240"}, Column(table, 2).Skip(1))
+        Dim map As gisTypes.VectorMapSet
+        MapIO.ReadBNA(map, P("twice.bna"))
+        Dim inMemory(2, 0) As Double
+        first = True
+        Call New ExtractStats().ExtractPolygonStats(v, MapIO.ReadBil_HeaderFile(g), map, inMemory, -9999, -9999, o, s, n, refd, first, gisTypes.SummaryType.Sum)
+        Assert.Equal({240.0, 240.0}, {inMemory(1, 1), inMemory(2, 1)})
+        Dim list(2, 1) As String, layers(,) As Double = Nothing
+        list(2, 1) = g
+        Call New ExtractStats().ExtractPolygonStats(list, P("twice.bna"), layers, -9999, -9999, gisTypes.SummaryType.Sum)
+        Assert.Equal({240.0, 240.0}, {layers(1, 1), layers(1, 2)})
     End Sub
 
     ' The second grid reads the cells found on the first at its own bit depth. Each cell holds
