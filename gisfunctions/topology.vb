@@ -1000,6 +1000,8 @@ Public Class Topology
 
             Else
                 'if the vertex is a hole (overlaps the start coord) then dont add it to the poly
+                ' nor count it, so that the next vertex starts a new part.
+                indexVerticesNoHole = 0
                 If subfeaturenumVertices = amapset.featureNumberOfVertices(featureIdx) Then
 
 

@@ -108,6 +108,9 @@ Public Class TopologyTests
                                               r.featureSubFeatureIndex(1, 2), r.featureSubFeatureNumVertices(1, 2), r.featureNumberOfVertices(1), r.featureIndex(2)})
         Assert.Equal({1.0, 1.0, 10, 0}, {r.FeatureVertices(1, 6), r.FeatureVertices(2, 6), r.FeatureVertices(1, 11), r.FeatureVertices(2, 11)})
         Assert.Equal(15, r.TotalNumVertices)
+        ' A second hole after the returning A starts a third part.
+        Dim two = Topology.FormatBNAmapsetHolesIntoMultipart(Map({Sq(0, 0, 6, 6).Concat(Sq(1, 1, 2, 2)).Concat({0.0, 0.0}).Concat(Sq(3, 3, 4, 4)).Concat({0.0, 0.0}).ToArray()}))
+        Assert.Equal({3, 11, 5, 15}, {two.featureNumberOfSubFeatures(1), two.featureSubFeatureIndex(1, 3), two.featureSubFeatureNumVertices(1, 3), two.featureNumberOfVertices(1)})
     End Sub
 
     <Fact>
