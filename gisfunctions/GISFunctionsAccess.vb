@@ -694,6 +694,9 @@ Public Class GISFunctionsAccess
             MapIO.ReadShapefileAndCombineHoles(avectormap, mapfile)
         ElseIf System.IO.Path.GetExtension(mapfile).ToLower() = ".bna" Then
             MapIO.ReadBNA(avectormap, mapfile)
+        Else
+            ErrorMessage = "The vector file specified is not valid."
+            Exit Sub
         End If
         If aFieldName <> "" Then
             If Not avectormap.MapDataTable.Columns.Contains(aFieldName) Then
@@ -1289,7 +1292,8 @@ Public Class GISFunctionsAccess
         Dim bkgrndfiles() As String, RecordCount As Integer = 0, i As Integer
 
         aBilHead = MapIO.ReadBil_HeaderFile(bkgrdfile)
-        If aBilHead.xdim = 0 Then
+        ' Only a grid must have a header; a list file's grids are checked as they are read.
+        If aBilHead.xdim = 0 And (System.IO.Path.GetExtension(bkgrdfile).ToLower() = ".bil" Or System.IO.Path.GetExtension(bkgrdfile).ToLower() = ".flt") Then
             aBilHead = MapIO.ReadFlt_HeaderFile(bkgrdfile)
             If aBilHead.xdim = 0 Then
                 ErrorMessage = ErrorMessage & "GISFunctions Error: Could not read the Bil header file for " & bkgrdfile & vbCrLf

@@ -326,6 +326,9 @@ Public Class GISFunctionsAccessTests
         table = Nothing
         acc.ExtractAnyStatsToValuesArray(Zones(), "NoSuchField", g, table, -9999, -9999, s, o, n, refd, first, bits)
         Assert.Equal({"Feature", "A", "B", "C"}, Column(table, 1))
+        ' A map that is neither .shp nor .bna is refused by field name as by number.
+        acc.ExtractAnyStatsToValuesArray(P("zones.txt"), "Prim_ID", g, table, -9999, -9999, s, o, n, refd, first, bits)
+        Assert.Equal("The vector file specified is not valid.", acc.ErrorMessage)
     End Sub
 
     ' A list of "title,grid" lines gives one column per grid, titled from the list.
@@ -348,9 +351,7 @@ Public Class GISFunctionsAccessTests
         Assert.Equal({"a2", "b2", "c2"}, Column(table, 1).Skip(1))
         Assert.Equal({"1", "-9999", "11"}, Column(table, 2).Skip(1))
         Assert.Equal({"two", "2", "-9999", "22"}, Column(table, 3))
-        ' The older form reads a list that has a header beside it, and closes it too. Point P sits
-        ' on the cell of 1.
-        File.Copy(Path.ChangeExtension(g, ".hdr"), P("list.hdr"))
+        ' The older form reads the list too, and closes it. Point P sits on the cell of 1.
         File.WriteAllLines(P("pts.bna"), {"""P"",""p2"",1", "1.5,3.5"})
         Dim map As gisTypes.VectorMapSet, v() As Double = Nothing
         MapIO.ReadBNA(map, P("pts.bna"))
