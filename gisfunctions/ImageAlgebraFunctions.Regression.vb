@@ -201,10 +201,10 @@ Partial Public Class ImageAlgebraFunctions
                                     If statsarray(i) Then OutImages(i).VarArray(r2idx) = MissingValueOut
                                 Next
                             End If
-                        Else
-                            ' With masking on, cells that fail the F test are written as 0 rather
-                            ' than MissingValueOut. This also covers cells that were never fitted,
-                            ' because their OutValid stays False.
+                        ElseIf OutR2(r2idx) <> MissingValueOut Then
+                            ' With masking on, fitted cells that fail the F test are written as 0
+                            ' rather than MissingValueOut. Cells that were never fitted keep
+                            ' MissingValueOut.
                             For i = 1 To 15
                                 If statsarray(i) Then OutImages(i).VarArray(r2idx) = 0.0F
                             Next
@@ -394,7 +394,7 @@ Partial Public Class ImageAlgebraFunctions
                                     If statsarray(i) Then OutImages(i).VarArray(r2idx) = MissingValueOut
                                 Next
                             End If
-                        Else
+                        ElseIf OutR2(r2idx) <> MissingValueOut Then
                             For i = 1 To 15
                                 If statsarray(i) Then OutImages(i).VarArray(r2idx) = 0.0F
                             Next

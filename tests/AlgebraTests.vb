@@ -247,15 +247,18 @@ Public Class AlgebraTests
     End Sub
 
     ' F = 18.05 / (0.7 / 2) = 51.57 on 1 and 2 degrees of freedom, P(F > 51.57) = 0.019: the fit
-    ' passes at 95 % and is masked to 0 at 99 %.
+    ' passes at 95 % and is masked to 0 at 99 %. The cells that can't be fitted keep the missing
+    ' value -1.
     <Theory>
     <InlineData(95, 190)>
     <InlineData(99, 0)>
     Public Sub ImageRegressionMasksInsignificantFitsInPercentOutput(ByVal significance As Double, ByVal expectedSlope As Double)
         Dim chosen(15) As Boolean
         chosen(6) = True
-        ImageAlgebraFunctions.ImageRegression(Ys(), Xs(), dir, "reg", Header(3), True, chosen, MaskOutStatInsignif:=True, StatSignificance:=significance)
-        Assert.Equal(expectedSlope, ReadGrid(Path.Combine(dir, "reg_Slope.bil"))(0))
+        ImageAlgebraFunctions.ImageRegression(Ys(), Xs(), dir, "reg", Header(3), True, chosen, MissingValueOut:=-1, MaskOutStatInsignif:=True, StatSignificance:=significance)
+        AssertCells(expectedSlope & ",-1,-1", ReadGrid(Path.Combine(dir, "reg_Slope.bil")))
+        ImageAlgebraFunctions.ImageRegression(New Double() {0, 2, 4, 5, 8}, Xs(), dir, "obs", Header(3), True, chosen, MissingValueOut:=-1, MaskOutStatInsignif:=True, StatSignificance:=significance)
+        AssertCells(expectedSlope & ",-1,-1", ReadGrid(Path.Combine(dir, "obs_Slope.bil")))
     End Sub
 
     <Fact>
