@@ -38,10 +38,9 @@ Partial Public Class MapIO
         Dim success As Boolean
 
         Dim adataset As New System.Data.DataSet
-        ' A DataTable can belong to only one DataSet, so Add throws if adatatable is already in
-        ' one. The table stays in this local DataSet after the call, so passing the same table
-        ' again also throws.
-        adataset.Tables.Add(adatatable)
+        ' A DataTable can belong to only one DataSet, so a copy is added. The caller's table may
+        ' already be in a DataSet, or be passed again.
+        adataset.Tables.Add(adatatable.Copy())
 
         Dim adirectoryname As String
         Dim afilenamereading As String
@@ -141,9 +140,8 @@ Partial Public Class MapIO
         Dim success As Boolean
 
         Dim adataset As New System.Data.DataSet
-        ' The same one-DataSet rule applies here: a table already in a DataSet, or passed a second
-        ' time, makes Add throw.
-        adataset.Tables.Add(adatatable)
+        ' The same one-DataSet rule applies here, so a copy is added.
+        adataset.Tables.Add(adatatable.Copy())
 
 
         Dim adirectoryname As String = IO.Path.GetDirectoryName(afilename)
@@ -259,7 +257,9 @@ Partial Public Class MapIO
                 adapter.Fill(copyds)
             Next Rowindex
             ' The copy runs only after every insert has succeeded. An exception during the inserts
-            ' leaves the temporary file in place and no target file.
+            ' leaves the temporary file in place and no target file. The connection is closed
+            ' first, so that the temporary file is free to copy and delete.
+            aconnection.Close()
             System.IO.File.Copy(atempfullpathname, afilename)
             System.IO.File.Delete(atempfullpathname)
             success = True
@@ -274,7 +274,7 @@ Partial Public Class MapIO
         'Outputs:    True if successful, otherwise False.
 
         Dim adataset As New System.Data.DataSet
-        adataset.Tables.Add(adatatable)
+        adataset.Tables.Add(adatatable.Copy())
 
 
         Dim adirectoryname As String = IO.Path.GetDirectoryName(afilename)

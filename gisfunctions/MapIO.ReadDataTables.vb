@@ -257,15 +257,15 @@ After_Read:
             Dim filepath As String = System.IO.Path.GetDirectoryName(csvFilename)
             Dim filename As String = System.IO.Path.GetFileNameWithoutExtension(csvFilename)
             Dim flen As Integer = Len(filename)
-            ' Excel 8.0 selects the older workbook format. HDR=Yes takes column names from the
-            ' first row.
-            connectionstring = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & filepath & ";Extended Properties=""Excel 8.0;HDR=Yes;"";"
+            ' Excel 8.0 selects the older workbook format, and the workbook itself is the data
+            ' source. HDR=Yes takes column names from the first row.
+            connectionstring = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & csvFilename & ";Extended Properties=""Excel 8.0;HDR=Yes;"";"
             Dim objCnx As New System.Data.OleDb.OleDbConnection(connectionstring)
             Try
             objCnx.Open()
-            ' The table name is the file name without its extension, with closing brackets
-            ' removed.
-            Dim objCmd As New System.Data.OleDb.OleDbCommand("SELECT * FROM [" & filename.Replace("]", "") & "]", objCnx)
+            ' The table is the first sheet that the provider lists.
+            Dim sheetname As String = objCnx.GetOleDbSchemaTable(System.Data.OleDb.OleDbSchemaGuid.Tables, Nothing).Rows(0)("TABLE_NAME").ToString()
+            Dim objCmd As New System.Data.OleDb.OleDbCommand("SELECT * FROM [" & sheetname & "]", objCnx)
             Dim dr As System.Data.OleDb.OleDbDataReader = objCmd.ExecuteReader(CommandBehavior.SequentialAccess)
             Dim numCols As Integer = dr.FieldCount
             dt.Clear()
