@@ -38,9 +38,9 @@ Partial Public Class MapIO
         Dim success As Boolean
 
         Dim adataset As New System.Data.DataSet
-        ' A DataTable can belong to only one DataSet, so a copy is added. The caller's table may
-        ' already be in a DataSet, or be passed again.
-        adataset.Tables.Add(adatatable.Copy())
+        ' A DataTable can belong to only one DataSet, so Merge adds a copy of it. The caller's
+        ' table may already be in a DataSet, or be passed again.
+        adataset.Merge(adatatable)
 
         Dim adirectoryname As String
         Dim afilenamereading As String
@@ -140,8 +140,8 @@ Partial Public Class MapIO
         Dim success As Boolean
 
         Dim adataset As New System.Data.DataSet
-        ' The same one-DataSet rule applies here, so a copy is added.
-        adataset.Tables.Add(adatatable.Copy())
+        ' The same one-DataSet rule applies here, so a copy is merged in.
+        adataset.Merge(adatatable)
 
 
         Dim adirectoryname As String = IO.Path.GetDirectoryName(afilename)
@@ -274,7 +274,7 @@ Partial Public Class MapIO
         'Outputs:    True if successful, otherwise False.
 
         Dim adataset As New System.Data.DataSet
-        adataset.Tables.Add(adatatable.Copy())
+        adataset.Merge(adatatable)
 
 
         Dim adirectoryname As String = IO.Path.GetDirectoryName(afilename)
@@ -479,6 +479,7 @@ Partial Public Class MapIO
                         TempLoc = aFileStream.Position
                         'save this value and then seek to value:
                         SeekVal = System.BitConverter.ToUInt32(ByteAry, 0)
+                        If ImageFileHeader = "MM" Then SeekVal = aUtilities.Big2LitlEndian(SeekVal)
                         'seek to the new location:
                         aFileStream.Position = SeekVal
                         'load the values in the array:
@@ -503,6 +504,7 @@ Partial Public Class MapIO
                         TempLoc = aFileStream.Position
                         'save this value and then seek to value:
                         SeekVal = System.BitConverter.ToUInt32(ByteAry, 0)
+                        If ImageFileHeader = "MM" Then SeekVal = aUtilities.Big2LitlEndian(SeekVal)
                         'seek to the new location:
                         aFileStream.Position = SeekVal
                         'load the values in the array:
@@ -535,6 +537,7 @@ Partial Public Class MapIO
                         TempLoc = aFileStream.Position
                         'save this value and then seek to value:
                         SeekVal = System.BitConverter.ToUInt32(ByteAry, 0)
+                        If ImageFileHeader = "MM" Then SeekVal = aUtilities.Big2LitlEndian(SeekVal)
                         'seek to the new location:
                         aFileStream.Position = SeekVal
                         'load the values in the array:
@@ -574,12 +577,13 @@ Partial Public Class MapIO
                         TempLoc = aFileStream.Position
                         'save this value and then seek to value:
                         SeekVal = System.BitConverter.ToUInt32(ByteAry, 0)
+                        If ImageFileHeader = "MM" Then SeekVal = aUtilities.Big2LitlEndian(SeekVal)
                         'seek to the new location:
                         aFileStream.Position = SeekVal
                         'load the values in the array:
                         For j = 1 To IFD(i).CountNumValues
                             ByteAry = aBinaryReader.ReadBytes(4)
-                            IFD(i).ValueOffset(j) = System.BitConverter.ToUInt32(ByteAry, 0)
+                            IFD(i).ValueOffset(j) = System.BitConverter.ToInt32(ByteAry, 0)
                             If ImageFileHeader = "MM" Then
                                 IFD(i).ValueOffset(j) = aUtilities.Big2LitlEndian(IFD(i).ValueOffset(j))
                             End If
@@ -587,7 +591,7 @@ Partial Public Class MapIO
                         'now return to our old file position:
                         aFileStream.Position = TempLoc
                     Else
-                        IFD(i).ValueOffset(1) = System.BitConverter.ToUInt32(ByteAry, 0)
+                        IFD(i).ValueOffset(1) = System.BitConverter.ToInt32(ByteAry, 0)
                         If ImageFileHeader = "MM" Then
                             IFD(i).ValueOffset(1) = aUtilities.Big2LitlEndian(IFD(i).ValueOffset(1))
                         End If
@@ -608,6 +612,7 @@ Partial Public Class MapIO
                     TempLoc = aFileStream.Position
                     'save this value and then seek to value:
                     SeekVal = System.BitConverter.ToUInt32(ByteAry, 0)
+                    If ImageFileHeader = "MM" Then SeekVal = aUtilities.Big2LitlEndian(SeekVal)
                     'seek to the new location:
                     aFileStream.Position = SeekVal
                     'load the values in the array:

@@ -1067,6 +1067,48 @@ Public Class ProgrammingUtilities
 
     End Function
 
+    Public Function Big2LitlEndian(ByVal aBigEndian As UShort) As UShort
+
+        Dim num As UShort = aBigEndian
+        ' Conver to bytes
+        Dim numonsreversed As Byte() = BitConverter.GetBytes(num)
+        ' reverse the order of the bytes (assuming a little-endian machine), this gives the network order - big endian.
+        Array.Reverse(numonsreversed)
+        ' Convert to unsigned short
+        Dim numnets As UShort = BitConverter.ToUInt16(numonsreversed, 0)
+
+        Return numnets
+
+    End Function
+
+    Public Function Big2LitlEndian(ByVal aBigEndian As UInteger) As UInteger
+
+        Dim num As UInteger = aBigEndian
+        ' Conver to bytes
+        Dim numonsreversed As Byte() = BitConverter.GetBytes(num)
+        ' reverse the order of the bytes (assuming a little-endian machine), this gives the network order - big endian.
+        Array.Reverse(numonsreversed)
+        ' Convert to unsigned int
+        Dim numnets As UInteger = BitConverter.ToUInt32(numonsreversed, 0)
+
+        Return numnets
+
+    End Function
+
+    Public Function Big2LitlEndian(ByVal aBigEndian As ULong) As ULong
+
+        Dim num As ULong = aBigEndian
+        ' Conver to bytes
+        Dim numonsreversed As Byte() = BitConverter.GetBytes(num)
+        ' reverse the order of the bytes (assuming a little-endian machine), this gives the network order - big endian.
+        Array.Reverse(numonsreversed)
+        ' Convert to unsigned long
+        Dim numnets As ULong = BitConverter.ToUInt64(numonsreversed, 0)
+
+        Return numnets
+
+    End Function
+
     Public Function Big2LitlEndian(ByVal aBigEndian As Long) As Long
 
         Dim num As Long = aBigEndian

@@ -198,6 +198,21 @@ Public Class MapIOTests
                      New Object() {h.byteorder, h.layout, h.nbits, h.ncols, h.nrows, h.nbands, h.ulxmap, h.ulymap, h.xdim, h.ydim, h.missingvalue})
     End Sub
 
+    ' Big-endian unsigned cells of 2, 4 and 8 bytes (data types 12, 13 and 15) are swapped as such.
+    <Theory>
+    <InlineData(12, New Byte() {1, 2})>
+    <InlineData(13, New Byte() {0, 0, 1, 2})>
+    <InlineData(15, New Byte() {0, 0, 0, 0, 0, 0, 1, 2})>
+    Public Sub BigEndianUnsignedEnviCellsAreSwapped(ByVal dataType As Integer, ByVal data As Byte())
+        Dim dir As String = NewTempDir()
+        File.WriteAllBytes(Path.Combine(dir, "u.img"), data)
+        File.WriteAllLines(Path.Combine(dir, "u.hdr"), {"ENVI", "samples = 1", "lines = 1", "bands = 1", "header offset = 0",
+            "data type = " & dataType, "interleave = bsq", "byte order = 1"})
+        Dim img As gisTypes.ArraySet, kind As gisTypes.ImageDataType, eh As gisTypes.ENVIheader
+        MapIO.ReadENVIdata(Path.Combine(dir, "u.img"), img, kind, eh)
+        Assert.Equal(258D, If(dataType = 12, img.aUShort(0), If(dataType = 13, img.aUInt(0), CDec(img.aULong(0)))))
+    End Sub
+
     <Fact>
     Public Sub HeaderThatIsNotEnviIsClosedAndCanBeReadAgain()
         Dim f As String = Path.Combine(NewTempDir(), "scene.img")
@@ -458,6 +473,26 @@ Public Class MapIOTests
         Dim xy As Double(,), z As Double(,), nz As Integer
         Assert.Equal(1, MapIO.read_xy_multi_z(xy, z, f, nz, ",", -9999))
         Assert.Equal(New Double() {3, 4, 5, -9999}, New Double() {xy(1, 1), xy(1, 2), z(1, 1), z(1, 2)})
+    End Sub
+
+    ' A big-endian TIFF whose BYTE, ASCII, SHORT, LONG and RATIONAL entries are too long for their
+    ' field, so each field holds the offset of its values, which follow the directory at 8.
+    <Fact>
+    Public Sub BigEndianTiffDirectoryIsRead()
+        Dim b As New List(Of Byte)(New Byte() {77, 77, 0, 42, 0, 0, 0, 8, 0, 6})
+        Dim be = Function(v As Long, n As Integer) Enumerable.Range(0, n).Select(Function(k) CByte((v >> (8 * (n - 1 - k))) And 255))
+        For Each e In {({256, 3, 1, 5 << 16}), ({258, 3, 3, 92}), ({270, 2, 6, 86}), ({273, 4, 2, 98}), ({282, 5, 1, 106}), ({700, 1, 5, 114})}
+            b.AddRange(be(e(0), 2)) : b.AddRange(be(e(1), 2)) : b.AddRange(be(e(2), 4)) : b.AddRange(be(e(3), 4))
+        Next
+        b.AddRange(be(0, 4))
+        b.AddRange(Text.Encoding.ASCII.GetBytes("hello" & vbNullChar))
+        For Each v In {8, 8, 8} : b.AddRange(be(v, 2)) : Next
+        For Each v In {200, 300, 72, 1} : b.AddRange(be(v, 4)) : Next
+        b.AddRange({1, 2, 3, 4, 5})
+        Dim f As String = Path.Combine(NewTempDir(), "be.tif")
+        File.WriteAllBytes(f, b.ToArray())
+        Dim m As gisTypes.RasterMapSet
+        MapIO.ReadTiff(m, f)
     End Sub
 
 End Class
