@@ -736,8 +736,10 @@ ErrOut:
             ' This call sets TimeName, the coordinate names and the time base, all of which the
             ' code below depends on.
             Dim theheader As String = ReadHeader(SelectedNetCDFfile)
-            ' varnames is Nothing if the file could not be read. The loops below then throw.
+            ' varnames is Nothing if the file could not be read, which GetVariableNames has
+            ' already reported.
             Dim varnames() As String = GetVariableNames(SelectedNetCDFfile)
+            If IsNothing(varnames) Then Exit Sub
             For varindex As Integer = 0 To varnames.GetUpperBound(0)
                 lstVars.Items.Add(varnames(varindex))
             Next varindex

@@ -297,6 +297,19 @@ data: time = 0, 30 ; lat = 1, 0 ; lon = 30, 32 ; rain = 1, 2, 3, 4, 5, 32767, -3
         Assert.Equal(New Single() {7, 22, 23, 24, 25, 26}, Singles(Path.Combine(outdir, "tmp199003.bil")))
     End Sub
 
+    ' A file that isn't netCDF is reported when the lists are updated, and they stay empty.
+    <Fact>
+    Public Sub OneToManyReportsAFileThatIsNotNetCDF()
+        File.WriteAllText(Path.Combine(dir, "x.nc"), "not netCDF")
+        FromMainWindow("btnnetcdf2bil",
+            Sub(f)
+                Ctl(f, "txtNetCDF").Text = Path.Combine(dir, "x.nc")
+                Ctl(f, "cmbTimeType").SelectedItem = "Month"
+                Assert.NotEmpty(Click(f, "btnUpdateTimeList"))
+                Assert.Empty(Items(Ctl(f, "lstVars").Items))
+            End Sub)
+    End Sub
+
     <Fact>
     Public Sub OneToManyHourOutputAddsDaysSinceValuesAsDays()
         Dim nc = MakeNc("a.nc", FloatCdl)
