@@ -83,7 +83,8 @@ Partial Public Class MapIO
             Dim arr(TempBillFileHeader.nrows * TempBillFileHeader.ncols - 1) As Byte
             ReadBilImageTo1Darray(afilename, arr, True)
             For celly = 0 To (TempBillFileHeader.nrows * TempBillFileHeader.ncols) - 1
-                aDataArray(celly) = arr(celly) * -1
+                ' A Byte can't hold -1, so set cells stay 1, as in the 2-D Byte read.
+                aDataArray(celly) = arr(celly)
             Next
         ElseIf TempBillFileHeader.nbits = 16 Then
             Dim arr(TempBillFileHeader.nrows * TempBillFileHeader.ncols - 1) As Short

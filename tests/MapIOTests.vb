@@ -69,6 +69,11 @@ Public Class MapIOTests
         Dim b As Byte()
         MapIO.ReadAnyBilImageTo1D_ByteArray(Path.Combine(dir, "f.bil"), b)
         Assert.Equal(New Byte() {0, 255, 254}, b)
+        ' 1-bit rows of one byte each: 101 and 011.
+        File.WriteAllBytes(Path.Combine(dir, "bits.bil"), {&HA0, &H60})
+        File.WriteAllLines(Path.Combine(dir, "bits.hdr"), {"nbits 1", "ncols 3", "nrows 2", "bandrowbytes 1", "xdim 1", "ydim 1"})
+        MapIO.ReadAnyBilImageTo1D_ByteArray(Path.Combine(dir, "bits.bil"), b)
+        Assert.Equal(New Byte() {1, 0, 1, 0, 1, 1}, b)
     End Sub
 
     ' Big-endian cells: 01 02 is 258 and FF FE is -2 as 16 bits; 3F C0 00 00 is 1.5 as a float.
