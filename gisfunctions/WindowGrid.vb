@@ -1996,7 +1996,7 @@ Public Class WindowGrid
                             Else
                                 Dim lat1jl1k As Integer = 0
                                 lat1jl1k = lat1j * fullhdr2.ncols + lon1
-                                If lat1jl1k > 0 Then
+                                If lat1jl1k >= 0 And lat1jl1k <= fullhdr2.ncols * fullhdr2.nrows - 1 And lon1 >= 0 And lon1 < fullhdr2.ncols Then
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = fullimg(lat1j * fullhdr2.ncols + lon1)
                                 End If
                             End If
@@ -2141,9 +2141,9 @@ Public Class WindowGrid
                                 End If
                             Else
                                 Dim lat1jl1k As Integer = lat1j * fullhdr2.ncols + lon1
-                                ' The flat index must fall inside fullimg. Otherwise the cell gets
+                                ' The cell must fall inside fullimg, in its row. Otherwise it gets
                                 ' missingvaluefrom, not missingvalueout.
-                                If lat1jl1k >= 0 And lat1jl1k <= fullhdr2.ncols * fullhdr2.nrows - 1 Then
+                                If lat1jl1k >= 0 And lat1jl1k <= fullhdr2.ncols * fullhdr2.nrows - 1 And lon1 >= 0 And lon1 < fullhdr2.ncols Then
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = fullimg(lat1j * fullhdr2.ncols + lon1)
                                 Else
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = missingvaluefrom
@@ -2281,8 +2281,8 @@ Public Class WindowGrid
                                 End If
                             Else
                                 Dim lat1jl1k As Integer = lat1j * fullhdr2.ncols + lon1
-                                ' An out-of-range flat index gives missingvaluefrom.
-                                If lat1jl1k >= 0 And lat1jl1k <= fullhdr2.ncols * fullhdr2.nrows - 1 Then
+                                ' A cell outside the source grid gives missingvaluefrom.
+                                If lat1jl1k >= 0 And lat1jl1k <= fullhdr2.ncols * fullhdr2.nrows - 1 And lon1 >= 0 And lon1 < fullhdr2.ncols Then
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = fullimg(lat1j * fullhdr2.ncols + lon1)
                                 Else
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = missingvaluefrom
@@ -2421,7 +2421,12 @@ Public Class WindowGrid
                                     outarray((j - minx2), (i - miny2)) = missingvalueout
                                 End If
                             Else
-                                outarray((j - minx2), (i - miny2)) = fullimg(lat1j * fullhdr2.ncols + lon1)
+                                Dim lat1jl1k As Integer = lat1j * fullhdr2.ncols + lon1
+                                If lat1jl1k >= 0 And lat1jl1k <= fullhdr2.ncols * fullhdr2.nrows - 1 And lon1 >= 0 And lon1 < fullhdr2.ncols Then
+                                    outarray((j - minx2), (i - miny2)) = fullimg(lat1jl1k)
+                                Else
+                                    outarray((j - minx2), (i - miny2)) = missingvaluefrom
+                                End If
                             End If
                         Next
                     Next
@@ -2553,7 +2558,12 @@ Public Class WindowGrid
                                     outarray((j - minx2), (i - miny2)) = missingvalueout
                                 End If
                             Else
-                                outarray((j - minx2), (i - miny2)) = fullimg(lat1j * fullhdr2.ncols + lon1)
+                                Dim lat1jl1k As Integer = lat1j * fullhdr2.ncols + lon1
+                                If lat1jl1k >= 0 And lat1jl1k <= fullhdr2.ncols * fullhdr2.nrows - 1 And lon1 >= 0 And lon1 < fullhdr2.ncols Then
+                                    outarray((j - minx2), (i - miny2)) = fullimg(lat1jl1k)
+                                Else
+                                    outarray((j - minx2), (i - miny2)) = missingvaluefrom
+                                End If
                             End If
                         Next
                     Next
@@ -2594,7 +2604,7 @@ Public Class WindowGrid
         CalcNewWindowCoords(inpfilename, CorrectSpatialOverflow, minlon, maxlon, minlat, maxlat, minx, miny, maxx, maxy, fullhdr, newhdr4calc)
         fullhdr.nbits = 33 'Set float to account for nodata values
         'Sanity
-        If minx >= 0 And miny >= 0 And maxx <= fullhdr.ncols And maxy <= fullhdr.nrows Then
+        If minx >= 0 And miny >= 0 And maxx < fullhdr.ncols And maxy < fullhdr.nrows Then
             MapIO.ReadAnyBilImageTo1D_FloatArray(inpfilename, fullimg)
             Console.WriteLine("Byte image " & inpfilename & " read")
             If Resample = False Then
@@ -2690,8 +2700,8 @@ Public Class WindowGrid
                                 End If
                             Else
                                 Dim lat1jl1k As Integer = lat1j * fullhdr2.ncols + lon1
-                                ' An out-of-range flat index gives missingvaluefrom.
-                                If lat1jl1k >= 0 And lat1jl1k <= fullhdr2.ncols * fullhdr2.nrows - 1 Then
+                                ' A cell outside the source grid gives missingvaluefrom.
+                                If lat1jl1k >= 0 And lat1jl1k <= fullhdr2.ncols * fullhdr2.nrows - 1 And lon1 >= 0 And lon1 < fullhdr2.ncols Then
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = fullimg(lat1j * fullhdr2.ncols + lon1)
                                 Else
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = missingvaluefrom
@@ -2736,7 +2746,7 @@ Public Class WindowGrid
         CalcNewWindowCoords(inpfilename, CorrectSpatialOverflow, minlon, maxlon, minlat, maxlat, minx, miny, maxx, maxy, fullhdr, newhdr4calc)
         fullhdr.nbits = 33 'Set float to account for nodata values
         'Sanity
-        If minx >= 0 And miny >= 0 And maxx <= fullhdr.ncols And maxy <= fullhdr.nrows Then
+        If minx >= 0 And miny >= 0 And maxx < fullhdr.ncols And maxy < fullhdr.nrows Then
             MapIO.ReadAnyBilImageTo1D_FloatArray(inpfilename, fullimg)
             Console.WriteLine("Byte image " & inpfilename & " read")
             If Resample = False Then
@@ -2831,8 +2841,8 @@ Public Class WindowGrid
                                 End If
                             Else
                                 Dim lat1jl1k As Integer = lat1j * fullhdr2.ncols + lon1
-                                ' An out-of-range flat index gives missingvaluefrom.
-                                If lat1jl1k >= 0 And lat1jl1k <= fullhdr2.ncols * fullhdr2.nrows - 1 Then
+                                ' A cell outside the source grid gives missingvaluefrom.
+                                If lat1jl1k >= 0 And lat1jl1k <= fullhdr2.ncols * fullhdr2.nrows - 1 And lon1 >= 0 And lon1 < fullhdr2.ncols Then
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = fullimg(lat1j * fullhdr2.ncols + lon1)
                                 Else
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = missingvaluefrom

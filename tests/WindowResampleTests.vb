@@ -133,6 +133,34 @@ Public Class WindowResampleTests
         Dim newhdr As gisTypes.BilHeader
         WindowGrid.ReadSubWindowGeoCoords(src, out, False, newhdr, True, 1, 1, 2, 2)
         Assert.Equal(New Short() {11, 12, 21, 22}, out)
+        ' A window past the right edge is cut one column past the grid, and every form refuses it.
+        Dim outs() As Single = Nothing, outb() As Byte = Nothing
+        WindowGrid.ReadSubWindowGeoCoords(src, outs, False, newhdr, True, 1, 1, 10, 2)
+        WindowGrid.ReadSubWindowGeoCoords(src, outb, False, newhdr, True, 1, 1, 10, 2)
+        Assert.Null(outs) : Assert.Null(outb)
+    End Sub
+
+    ' Target grids 0.5 cell right of and below, or 0.9 left of and 0.9 above, a 4 x 4 source of
+    ' 10 * r + c + 1. Cells whose centres lie outside the source take the missing value (the older
+    ' Byte form leaves them 0); none wraps into the next row. The 2-D forms list column by column,
+    ' the 1-D forms row by row.
+    <Theory>
+    <InlineData(0.5, 3.5, 0, 0.6, 3.4, 3.5, "12 22 32 M 13 23 33 M 14 24 34 M M M M M", "12 13 14 0 22 23 24 0 32 33 34 0 0 0 0 0")>
+    <InlineData(-0.9, 4.9, -0.4, 1.5, 3.0, 4.4, "M M M M M 1 11 21 M 2 12 22 M 3 13 23", "0 0 0 0 0 1 2 3 0 11 12 13 0 21 22 23")>
+    Public Sub ReadSubWindowResampledMarksTargetCellsOutsideTheSource(ulx As Double, uly As Double, minlon As Double, minlat As Double, maxlon As Double, maxlat As Double, columns As String, old As String)
+        Dim src = WriteGrid("src", 16, 4, 4, Values(4, 4, Function(r, c) 10 * r + c + 1))
+        Dim target = Hdr(4, 4)
+        target.ulxmap = ulx : target.ulymap = uly
+        Dim s2(,) As Short = Nothing, b2(,) As Byte = Nothing, b1() As Byte = Nothing
+        WindowGrid.ReadSubWindowGeoCoords(src, s2, True, target, True, minlon, minlat, maxlon, maxlat)
+        WindowGrid.ReadSubWindowGeoCoords(src, b2, True, target, True, minlon, minlat, maxlon, maxlat, 255, 255, 255)
+        WindowGrid.ReadSubWindowGeoCoords_old(src, b1, True, target, True, minlon, minlat, maxlon, maxlat, 255, 255, 255)
+        Dim s1() As Short = Nothing
+        WindowGrid.ReadSubWindowGeoCoords(src, s1, True, target, True, minlon, minlat, maxlon, maxlat)
+        Assert.Equal(columns.Replace("M", "-9999"), String.Join(" ", s2.Cast(Of Short)()))
+        Assert.Equal(columns.Replace("M", "255"), String.Join(" ", b2.Cast(Of Byte)()))
+        Assert.Equal(old, String.Join(" ", b1))
+        Assert.Equal(old.Split(" "c).Select(Function(t) If(t = "0", "-9999", t)), s1.Select(Function(v) CStr(v)))
     End Sub
 
     ' 8 x 4 grid of 10 * r + 2 * c onto 4-wide cells, 4 or 2 high. A target cell averages the
