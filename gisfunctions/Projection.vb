@@ -1520,7 +1520,7 @@ Public Class Projection
                 wind_row = CType(frow, Int32)
 
                 'test the albers result record to see if it makes sense
-                If (wind_col > albers_width) Or (wind_col < 0) Or (wind_row > albers_height) Or (wind_row < 0) Then
+                If (wind_col >= albers_width) Or (wind_col < 0) Or (wind_row >= albers_height) Or (wind_row < 0) Then
                     outarray(outidx + j) = fill_value
                 Else
                     outarray(outidx + j) = inputArray((wind_row * albers_width) + wind_col)
