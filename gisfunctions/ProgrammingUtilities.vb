@@ -54,8 +54,9 @@ Public Class ProgrammingUtilities
     End Function
 
     ''' <summary>
-    ''' The sign is carried on Degree only; Minute and Second are always non-negative. Example:
-    ''' -12.5 gives Degree -12, Minute 30, Second 0. Second is rounded to 4 decimal places.
+    ''' The sign is carried on Degree; Minute and Second are non-negative, unless Degree is 0, when
+    ''' the first non-zero of them carries it. Example: -12.5 gives Degree -12, Minute 30, Second 0,
+    ''' and -0.5 gives Degree 0, Minute -30. Second is rounded to 4 decimal places.
     ''' </summary>
     Shared Function DDD2DMS(ByVal addd As Double) As gisTypes.DMS
 
@@ -76,25 +77,28 @@ Public Class ProgrammingUtilities
         aDMS.Second = Math.Round(atmp, 4)
 
         aDMS.Degree = aDMS.Degree * sgn
+        If aDMS.Degree = 0 Then
+            If aDMS.Minute <> 0 Then aDMS.Minute = aDMS.Minute * sgn Else aDMS.Second = aDMS.Second * sgn
+        End If
 
         Return aDMS
 
     End Function
 
     ''' <summary>
-    ''' The sign is taken from Degree alone, and minutes and seconds add to its magnitude. Example:
-    ''' -12, 30, 0 gives -12.5.
+    ''' The sign is taken from Degree, or from Minute or Second when Degree is 0, and minutes and
+    ''' seconds add to its magnitude. Example: -12, 30, 0 gives -12.5 and 0, -30, 0 gives -0.5.
     ''' </summary>
     Shared Function DMS2DDD(ByVal adms As gisTypes.DMS) As Double
 
         Dim sgn As Integer
 
-        If adms.Degree < 0 Then
+        If adms.Degree < 0 Or (adms.Degree = 0 And (adms.Minute < 0 Or adms.Second < 0)) Then
             sgn = -1
         Else
             sgn = 1
         End If
-        DMS2DDD = Math.Abs(adms.Degree) + adms.Minute / 60.0 + adms.Second / 3600.0
+        DMS2DDD = Math.Abs(adms.Degree) + Math.Abs(adms.Minute) / 60.0 + Math.Abs(adms.Second) / 3600.0
         If sgn = -1 Then DMS2DDD = DMS2DDD * -1
 
     End Function

@@ -164,4 +164,15 @@ Public Class ProjectionTests
         Assert.Equal(-10, back.MapLR.Y, 0.000000001)
     End Sub
 
+    ' Degrees, minutes and seconds keep the sign of a value between -1 and 0 and give it back.
+    <Theory>
+    <InlineData(-12.5, -12, 30, 0)>
+    <InlineData(-0.5, 0, -30, 0)>
+    <InlineData(-0.005, 0, 0, -18)>
+    Public Sub DegreesMinutesSecondsKeepTheSign(ByVal ddd As Double, ByVal d As Integer, ByVal m As Integer, ByVal sec As Double)
+        Dim dms = ProgrammingUtilities.DDD2DMS(ddd)
+        Assert.Equal(New Double() {d, m, sec}, New Double() {dms.Degree, dms.Minute, dms.Second})
+        Assert.Equal(ddd, ProgrammingUtilities.DMS2DDD(dms), 9)
+    End Sub
+
 End Class
