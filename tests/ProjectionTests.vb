@@ -144,6 +144,25 @@ Public Class ProjectionTests
         Assert.Equal(New Short() {11, 12, 255, 21, 22, 255, 255, 255, 255}, data)
     End Sub
 
+    ' A 2 x 2 windisp image, values 11 12 / 21 22, in Albers (code 8: parallels -19 and 21, centre
+    ' 0E 0N, Clarke 1866 as no spheroid is given) with 100 km pixels, the centre in pixel (0, 0).
+    ' Cell (row i, col j) of the output has corner (j E, i S): x = 104.7 j km, y = 0, -117.6 or
+    ' -235.1 km, so pixel column j and row i. Column 2 and row 2 equal the input width and height
+    ' and get 255, not the next row's pixel or an index past the end.
+    <Fact>
+    Public Sub WindispAlbersImageReprojectedToGeographicFillsCellsJustPastTheInput()
+        Dim img = Path.Combine(dir, "alb.img")
+        Call New MapIO().WriteWindispheader(img, New gisTypes.WindispHeader With {.Title = "", .Projection = 8, .Height = 2, .Width = 2,
+                                            .DX = 100000, .DY = 100000, .Parallel1 = -19, .Parallel2 = 21})
+        Using w As New FileStream(img, FileMode.Open)
+            w.Position = 512 : w.Write({11, 12, 21, 22}, 0, 4)
+        End Using
+        Dim outf = Path.Combine(dir, "geo.bil")
+        Dim h As New gisTypes.BilHeader With {.ncols = 3, .nrows = 3, .xdim = 1, .ydim = 1, .layout = "bil", .nbands = 1}
+        Call New Projection().reproject_image_inverse_original_albers_for_windisp(img, "windisp", outf, h, "")
+        Assert.Equal(New Byte() {11, 12, 255, 21, 22, 255, 255, 255, 255}, File.ReadAllBytes(outf))
+    End Sub
+
     <Fact>
     Public Sub VectorMapForwardThenInverseMovesEveryVertexAndBack()
         Dim bna = WriteFile("tri.bna", String.Join(vbLf, """T"",""One"",3", "20,-10", "25,1", "30,-10"))
