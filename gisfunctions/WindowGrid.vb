@@ -1994,9 +1994,7 @@ Public Class WindowGrid
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = missingvalueout
                                 End If
                             Else
-                                Dim lat1jl1k As Integer = 0
-                                lat1jl1k = lat1j * fullhdr2.ncols + lon1
-                                If lat1jl1k >= 0 And lat1jl1k <= fullhdr2.ncols * fullhdr2.nrows - 1 And lon1 >= 0 And lon1 < fullhdr2.ncols Then
+                                If lat1j >= 0 And lat1j < fullhdr2.nrows And lon1 >= 0 And lon1 < fullhdr2.ncols Then
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = fullimg(lat1j * fullhdr2.ncols + lon1)
                                 End If
                             End If
@@ -2140,10 +2138,9 @@ Public Class WindowGrid
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = missingvalueout
                                 End If
                             Else
-                                Dim lat1jl1k As Integer = lat1j * fullhdr2.ncols + lon1
-                                ' The cell must fall inside fullimg, in its row. Otherwise it gets
+                                ' The cell must fall inside the source grid. Otherwise it gets
                                 ' missingvaluefrom, not missingvalueout.
-                                If lat1jl1k >= 0 And lat1jl1k <= fullhdr2.ncols * fullhdr2.nrows - 1 And lon1 >= 0 And lon1 < fullhdr2.ncols Then
+                                If lat1j >= 0 And lat1j < fullhdr2.nrows And lon1 >= 0 And lon1 < fullhdr2.ncols Then
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = fullimg(lat1j * fullhdr2.ncols + lon1)
                                 Else
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = missingvaluefrom
@@ -2280,9 +2277,8 @@ Public Class WindowGrid
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = missingvalueout
                                 End If
                             Else
-                                Dim lat1jl1k As Integer = lat1j * fullhdr2.ncols + lon1
                                 ' A cell outside the source grid gives missingvaluefrom.
-                                If lat1jl1k >= 0 And lat1jl1k <= fullhdr2.ncols * fullhdr2.nrows - 1 And lon1 >= 0 And lon1 < fullhdr2.ncols Then
+                                If lat1j >= 0 And lat1j < fullhdr2.nrows And lon1 >= 0 And lon1 < fullhdr2.ncols Then
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = fullimg(lat1j * fullhdr2.ncols + lon1)
                                 Else
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = missingvaluefrom
@@ -2421,9 +2417,8 @@ Public Class WindowGrid
                                     outarray((j - minx2), (i - miny2)) = missingvalueout
                                 End If
                             Else
-                                Dim lat1jl1k As Integer = lat1j * fullhdr2.ncols + lon1
-                                If lat1jl1k >= 0 And lat1jl1k <= fullhdr2.ncols * fullhdr2.nrows - 1 And lon1 >= 0 And lon1 < fullhdr2.ncols Then
-                                    outarray((j - minx2), (i - miny2)) = fullimg(lat1jl1k)
+                                If lat1j >= 0 And lat1j < fullhdr2.nrows And lon1 >= 0 And lon1 < fullhdr2.ncols Then
+                                    outarray((j - minx2), (i - miny2)) = fullimg(lat1j * fullhdr2.ncols + lon1)
                                 Else
                                     outarray((j - minx2), (i - miny2)) = missingvaluefrom
                                 End If
@@ -2558,9 +2553,8 @@ Public Class WindowGrid
                                     outarray((j - minx2), (i - miny2)) = missingvalueout
                                 End If
                             Else
-                                Dim lat1jl1k As Integer = lat1j * fullhdr2.ncols + lon1
-                                If lat1jl1k >= 0 And lat1jl1k <= fullhdr2.ncols * fullhdr2.nrows - 1 And lon1 >= 0 And lon1 < fullhdr2.ncols Then
-                                    outarray((j - minx2), (i - miny2)) = fullimg(lat1jl1k)
+                                If lat1j >= 0 And lat1j < fullhdr2.nrows And lon1 >= 0 And lon1 < fullhdr2.ncols Then
+                                    outarray((j - minx2), (i - miny2)) = fullimg(lat1j * fullhdr2.ncols + lon1)
                                 Else
                                     outarray((j - minx2), (i - miny2)) = missingvaluefrom
                                 End If
@@ -2699,9 +2693,8 @@ Public Class WindowGrid
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = missingvalueout
                                 End If
                             Else
-                                Dim lat1jl1k As Integer = lat1j * fullhdr2.ncols + lon1
                                 ' A cell outside the source grid gives missingvaluefrom.
-                                If lat1jl1k >= 0 And lat1jl1k <= fullhdr2.ncols * fullhdr2.nrows - 1 And lon1 >= 0 And lon1 < fullhdr2.ncols Then
+                                If lat1j >= 0 And lat1j < fullhdr2.nrows And lon1 >= 0 And lon1 < fullhdr2.ncols Then
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = fullimg(lat1j * fullhdr2.ncols + lon1)
                                 Else
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = missingvaluefrom
@@ -2840,9 +2833,8 @@ Public Class WindowGrid
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = missingvalueout
                                 End If
                             Else
-                                Dim lat1jl1k As Integer = lat1j * fullhdr2.ncols + lon1
                                 ' A cell outside the source grid gives missingvaluefrom.
-                                If lat1jl1k >= 0 And lat1jl1k <= fullhdr2.ncols * fullhdr2.nrows - 1 And lon1 >= 0 And lon1 < fullhdr2.ncols Then
+                                If lat1j >= 0 And lat1j < fullhdr2.nrows And lon1 >= 0 And lon1 < fullhdr2.ncols Then
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = fullimg(lat1j * fullhdr2.ncols + lon1)
                                 Else
                                     outarray((i - miny2) * newhdr.ncols + (j - minx2)) = missingvaluefrom
