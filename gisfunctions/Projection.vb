@@ -728,9 +728,8 @@ Public Class Projection
 
     Public Function Read_prj_paramsFrom_prj_file(ByVal aprjfile As String) As gisTypes.ProjCS
         Dim aprojcs As New gisTypes.ProjCS
-        ' Tokens are split on the regional list separator, so parsing depends on that character
-        ' matching the separator used between WKT values.
-        Dim delimiter As String = ProgrammingUtilities.GetRegionListSeparator
+        ' WKT separates its values with commas in every region.
+        Dim delimiter As String = ","
         Dim projcsstringarray() As String
 
         If IO.File.Exists(aprjfile) Then
@@ -771,20 +770,20 @@ Public Class Projection
                         Case "spheroid"
                             .Datum_.Spheroid_Name = parmset(j).strings(1)
                             ' A value never shares a token with its keyword. The numbers of a
-                            ' spheroid are strings(0) of the next two tokens, and they are
-                            ' converted to Double implicitly.
-                            .Datum_.Spheroid_Major = parmset(j + 1).strings(0)
-                            .Datum_.Spheroid_ivf = parmset(j + 2).strings(0)
+                            ' spheroid are strings(0) of the next two tokens. WKT writes them with
+                            ' a decimal point in every region.
+                            .Datum_.Spheroid_Major = Double.Parse(parmset(j + 1).strings(0), Globalization.CultureInfo.InvariantCulture)
+                            .Datum_.Spheroid_ivf = Double.Parse(parmset(j + 2).strings(0), Globalization.CultureInfo.InvariantCulture)
                             ' Minor axis = a - a/ivf. Example: 6378137 and 298.257222101 give
                             ' 6356752.314. An inverse flattening of 0, which is a sphere, leaves
                             ' Spheroid_Minor unset.
                             If .Datum_.Spheroid_ivf <> 0 Then .Datum_.Spheroid_Minor = .Datum_.Spheroid_Major - (.Datum_.Spheroid_Major / .Datum_.Spheroid_ivf)
                         Case "primem"
                             .PrimeM_Name = parmset(j).strings(1)
-                            .PrimeM_Value = parmset(j + 1).strings(0)
+                            .PrimeM_Value = Double.Parse(parmset(j + 1).strings(0), Globalization.CultureInfo.InvariantCulture)
                         Case "unit"
                             .Unit_Name = parmset(j).strings(1)
-                            .Unit_Value = parmset(j + 1).strings(0)
+                            .Unit_Value = Double.Parse(parmset(j + 1).strings(0), Globalization.CultureInfo.InvariantCulture)
                     End Select
                 Next
             End With
@@ -800,19 +799,19 @@ Public Class Projection
                             ' the following token.
                             Dim thiscase As String = parmset2(j).strings(1)
                             Select Case thiscase
-                                Case "scale_factor" : .Scale_Factor = parmset2(j + 1).strings(0)
-                                Case "longitude_of_center" : .Longitude_Of_Center = parmset2(j + 1).strings(0)
-                                Case "latitude_of_center" : .Latitude_Of_Center = parmset2(j + 1).strings(0)
-                                Case "false_easting" : .False_Easting = parmset2(j + 1).strings(0)
-                                Case "false_northing" : .False_Northing = parmset2(j + 1).strings(0)
-                                Case "central_meridian" : .Central_Meridian = parmset2(j + 1).strings(0)
-                                Case "standard_parallel_1" : .Standard_Parallel_1 = parmset2(j + 1).strings(0)
-                                Case "standard_parallel_2" : .Standard_Parallel_2 = parmset2(j + 1).strings(0)
-                                Case "latitude_of_origin" : .Latitude_Of_Origin = parmset2(j + 1).strings(0)
+                                Case "scale_factor" : .Scale_Factor = Double.Parse(parmset2(j + 1).strings(0), Globalization.CultureInfo.InvariantCulture)
+                                Case "longitude_of_center" : .Longitude_Of_Center = Double.Parse(parmset2(j + 1).strings(0), Globalization.CultureInfo.InvariantCulture)
+                                Case "latitude_of_center" : .Latitude_Of_Center = Double.Parse(parmset2(j + 1).strings(0), Globalization.CultureInfo.InvariantCulture)
+                                Case "false_easting" : .False_Easting = Double.Parse(parmset2(j + 1).strings(0), Globalization.CultureInfo.InvariantCulture)
+                                Case "false_northing" : .False_Northing = Double.Parse(parmset2(j + 1).strings(0), Globalization.CultureInfo.InvariantCulture)
+                                Case "central_meridian" : .Central_Meridian = Double.Parse(parmset2(j + 1).strings(0), Globalization.CultureInfo.InvariantCulture)
+                                Case "standard_parallel_1" : .Standard_Parallel_1 = Double.Parse(parmset2(j + 1).strings(0), Globalization.CultureInfo.InvariantCulture)
+                                Case "standard_parallel_2" : .Standard_Parallel_2 = Double.Parse(parmset2(j + 1).strings(0), Globalization.CultureInfo.InvariantCulture)
+                                Case "latitude_of_origin" : .Latitude_Of_Origin = Double.Parse(parmset2(j + 1).strings(0), Globalization.CultureInfo.InvariantCulture)
                             End Select
                         Case "unit"
                             .Unit_Name = parmset2(j).strings(1)
-                            .Unit_Value = parmset2(j + 1).strings(0)
+                            .Unit_Value = Double.Parse(parmset2(j + 1).strings(0), Globalization.CultureInfo.InvariantCulture)
                     End Select
                 Next
             End With

@@ -227,7 +227,7 @@ Public Class MapIOTests
     End Sub
 
     ''' <summary>Runs work in the de-DE region, whose decimal mark is a comma and whose lists are split at semicolons.</summary>
-    Private Shared Sub InGermanRegion(ByVal work As Action)
+    Friend Shared Sub InGermanRegion(ByVal work As Action)
         Dim culture = Threading.Thread.CurrentThread.CurrentCulture
         Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
         Try

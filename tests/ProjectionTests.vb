@@ -46,6 +46,10 @@ Public Class ProjectionTests
         Dim p() As Double = Nothing
         Call New Projection().GetProjParamsFromFile(prj, p)
         Assert.Equal(New Double() {6378137, 298.257223563, 20, -23, 25, 0, 500000, 1000000, 0, 0, 0, 0, 0, -1, 1, 0}, p)
+        ' A region that splits lists at semicolons and writes a decimal comma reads the same.
+        Dim pde() As Double = Nothing
+        MapIOTests.InGermanRegion(Sub() Call New Projection().GetProjParamsFromFile(prj, pde))
+        Assert.Equal(p, pde)
         ' Spheroid -1: the axes are the .prj's major axis and inverse flattening.
         Dim x, y As Double
         Call New Projection().reproject_point_forward(20, -10, x, y, p)
