@@ -18,7 +18,8 @@ Public Class WindowGrid
     ''' Writes the part of inpfilename that lies inside the window to outfilename, together with the
     ''' window's header. The whole image is read into memory first. nbits selects the element type:
     ''' 8 or 1 is Byte, 16 is Short, 32 is Integer, and 33 is Single. Any other nbits writes no file
-    ''' and prints nothing. The window must lie entirely inside the image. Otherwise nothing is
+    ''' and prints nothing. With CorrectSpatialOverflow on, a window that overlaps the image is cut
+    ''' at its edges. Otherwise the window must lie entirely inside the image, or nothing is
     ''' written and console text is the only report. Pass -9999 for a bound to use the image's edge
     ''' on that side.
     ''' </summary>
@@ -31,9 +32,8 @@ Public Class WindowGrid
         CalcNewWindowCoords(inpfilename, CorrectSpatialOverflow, minlon, maxlon, minlat, maxlat, minx, miny, maxx, maxy, fullhdr, newhdr)
         Dim utils As New ProgrammingUtilities()
         Dim bytefullimg() As Byte, shortfullImg() As Short, integerfullImg() As Integer, floatfullImg() As Single
-        ' Only clamping on the low side, where the index goes to 0, lets a window pass this test.
-        ' A window clamped by CorrectSpatialOverflow to maxx = ncols or maxy = nrows still fails
-        ' here.
+        ' A window that CorrectSpatialOverflow has cut at the image's edges passes this test. One
+        ' that misses the image, or runs past an edge with clamping off, fails here.
         If minx >= 0 And miny >= 0 And maxx < fullhdr.ncols And maxy < fullhdr.nrows Then
             If fullhdr.nbits = 8 Or fullhdr.nbits = 1 Then
                 Dim bytenewimg() As Byte
@@ -239,8 +239,8 @@ Public Class WindowGrid
     ''' <summary>
     ''' Returns the header of the window that minlon..maxlat cuts from the grid described by
     ''' fullhdr, without reading any pixel data. The function sets ulxmap, ulymap, ncols and nrows;
-    ''' every other field comes from fullhdr. The -9999 defaults here run to the far edge of the
-    ''' last cell (ulxmap + xdim * ncols), not to its start as in CalcNewWindowCoords.
+    ''' every other field comes from fullhdr. The -9999 defaults stop at the origin of the last row
+    ''' and column, as in CalcNewWindowCoords, so a fully defaulted window is the whole image.
     ''' </summary>
     Public Shared Function GetNewHeader(ByVal fullhdr As gisTypes.BilHeader, ByVal CorrectSpatialOverflow As Boolean, ByVal minlon As Double, ByVal maxlon As Double, ByVal minlat As Double, ByVal maxlat As Double) As gisTypes.BilHeader
 
@@ -251,8 +251,8 @@ Public Class WindowGrid
 
         ' A bound of -9999 means "use the image's edge on that side".
         If minlon = -9999 Then minlon = fullhdr.ulxmap
-        If minlat = -9999 Then minlat = fullhdr.ulymap - fullhdr.ydim * fullhdr.nrows
-        If maxlon = -9999 Then maxlon = fullhdr.ulxmap + fullhdr.xdim * fullhdr.ncols
+        If minlat = -9999 Then minlat = fullhdr.ulymap - fullhdr.ydim * (fullhdr.nrows - 1)
+        If maxlon = -9999 Then maxlon = fullhdr.ulxmap + fullhdr.xdim * (fullhdr.ncols - 1)
         If maxlat = -9999 Then maxlat = fullhdr.ulymap
 
         ' Each index is a cell offset from the origin, rounded to nearest with halves to even.
@@ -263,9 +263,12 @@ Public Class WindowGrid
         Dim maxy As Integer = (fullhdr.ulymap - minlat) / fullhdr.ydim
         Dim miny As Integer = (maxy - (maxlat - minlat) / fullhdr.ydim)
 
-        ' Out-of-range indices snap to 0 or to ncols (nrows). An index equal to ncols or nrows
-        ' passes unchanged.
+        ' A window that overlaps the image but runs past its east or south edge ends at the last
+        ' column or row. Other out-of-range indices snap to 0 or to ncols (nrows), so a window
+        ' that misses the image is still refused.
         If CorrectSpatialOverflow = True Then
+            If maxx >= fullhdr.ncols And minx < fullhdr.ncols Then maxx = fullhdr.ncols - 1
+            If maxy >= fullhdr.nrows And miny < fullhdr.nrows Then maxy = fullhdr.nrows - 1
             If minx < 0 Or minx > fullhdr.ncols Then minx = 0
             If maxx < 0 Or maxx > fullhdr.ncols Then maxx = fullhdr.ncols
             If miny < 0 Or miny > fullhdr.nrows Then miny = 0
@@ -365,10 +368,12 @@ Public Class WindowGrid
         maxy = (fullhdr.ulymap - minlat) / fullhdr.ydim
         miny = (maxy - (maxlat - minlat) / fullhdr.ydim)
 
-        ' Clamping only replaces an index that is below 0 or above ncols (or nrows). Low indices
-        ' go to 0. High ones go to ncols (nrows), one past the last valid index. An index exactly
-        ' equal to ncols or nrows is left as it is.
+        ' A window that overlaps the image but runs past its east or south edge ends at the last
+        ' column or row. Other out-of-range indices go to 0 or to ncols (nrows), one past the last
+        ' valid index, so a window that misses the image is still refused.
         If CorrectSpatialOverflow = True Then
+            If maxx >= fullhdr.ncols And minx < fullhdr.ncols Then maxx = fullhdr.ncols - 1
+            If maxy >= fullhdr.nrows And miny < fullhdr.nrows Then maxy = fullhdr.nrows - 1
             If minx < 0 Or minx > fullhdr.ncols Then minx = 0
             If maxx < 0 Or maxx > fullhdr.ncols Then maxx = fullhdr.ncols
             If miny < 0 Or miny > fullhdr.nrows Then miny = 0
@@ -399,8 +404,7 @@ Public Class WindowGrid
         newhdr.ulxmap = utils.RoundToSignificant(newhdr.ulxmap, 5)
         newhdr.ulymap = utils.RoundToSignificant(newhdr.ulymap, 5)
 
-        ' Inclusive bounds, hence the + 1. After clamping, maxx can equal ncols, which makes the
-        ' window one column wider than the image.
+        ' Inclusive bounds, hence the + 1.
         newhdr.ncols = maxx - minx + 1
         newhdr.nrows = maxy - miny + 1
     End Sub
@@ -428,9 +432,10 @@ Public Class WindowGrid
         maxy = (inputimg_hdr.ulymap - minlat) / inputimg_hdr.ydim
         miny = (maxy - (maxlat - minlat) / inputimg_hdr.ydim)
 
-        ' Indices below 0 or above ncols (nrows) are replaced. The replacement for a high index is
-        ' ncols (nrows), not the last valid index.
+        ' Clamped as in the file-based form: an overlapping window is cut at the image's edges.
         If CorrectSpatialOverflow = True Then
+            If maxx >= inputimg_hdr.ncols And minx < inputimg_hdr.ncols Then maxx = inputimg_hdr.ncols - 1
+            If maxy >= inputimg_hdr.nrows And miny < inputimg_hdr.nrows Then maxy = inputimg_hdr.nrows - 1
             If minx < 0 Or minx > inputimg_hdr.ncols Then minx = 0
             If maxx < 0 Or maxx > inputimg_hdr.ncols Then maxx = inputimg_hdr.ncols
             If miny < 0 Or miny > inputimg_hdr.nrows Then miny = 0
@@ -491,6 +496,8 @@ Public Class WindowGrid
         miny = (maxy - (maxlat - minlat) / fullhdr.ydim)
 
         If CorrectSpatialOverflow = True Then
+            If maxx >= fullhdr.ncols And minx < fullhdr.ncols Then maxx = fullhdr.ncols - 1
+            If maxy >= fullhdr.nrows And miny < fullhdr.nrows Then maxy = fullhdr.nrows - 1
             If minx < 0 Or minx > fullhdr.ncols Then minx = 0
             If maxx < 0 Or maxx > fullhdr.ncols Then maxx = fullhdr.ncols
             If miny < 0 Or miny > fullhdr.nrows Then miny = 0
@@ -548,6 +555,8 @@ Public Class WindowGrid
         ' The in-memory readers pass CorrectSpatialOverflow False whenever FillSpatialGaps is
         ' True. With gap filling, these indices can therefore be negative or lie past the edge.
         If CorrectSpatialOverflow = True Then
+            If maxx >= inputimg_hdr.ncols And minx < inputimg_hdr.ncols Then maxx = inputimg_hdr.ncols - 1
+            If maxy >= inputimg_hdr.nrows And miny < inputimg_hdr.nrows Then maxy = inputimg_hdr.nrows - 1
             If minx < 0 Or minx > inputimg_hdr.ncols Then minx = 0
             If maxx < 0 Or maxx > inputimg_hdr.ncols Then maxx = inputimg_hdr.ncols
             If miny < 0 Or miny > inputimg_hdr.nrows Then miny = 0
@@ -2874,8 +2883,7 @@ Public Class WindowGrid
         Dim rc As Integer
         CalcNewWindowCoords(inpfilename, CorrectSpatialOverflow, minlon, maxlon, minlat, maxlat, minx, miny, maxx, maxy, fullhdr, newhdr)
         Dim bytefullimg() As Byte
-        ' Low-side clamping to 0 can pass this test. A window clamped to maxx = ncols or maxy =
-        ' nrows cannot.
+        ' A window cut at the image's edges by CorrectSpatialOverflow passes this test.
         If minx >= 0 And miny >= 0 And maxx < fullhdr.ncols And maxy < fullhdr.nrows Then
             MapIO.ReadAnyBilImageTo1D_ByteArray(inpfilename, bytefullimg)
             Console.WriteLine("Byte image " & inpfilename & " read")

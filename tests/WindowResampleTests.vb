@@ -63,12 +63,20 @@ Public Class WindowResampleTests
     End Sub
 
     <Fact>
-    Public Sub WindowGeoCoordsPastImageEdgeWritesNothing()
+    Public Sub WindowGeoCoordsPastImageEdgeIsCutAtTheEdge()
         Dim src = WriteGrid("src", 16, 4, 3, Values(4, 3))
         Dim outf = Path.Combine(dir, "win.bil")
-        ' maxlon 5 gives column 5 of a 4-column grid, clamped to 4, still past the last column.
-        Call New WindowGrid().WindowGeoCoords(src, outf, 1, 1, 5, 2)
-        Assert.False(File.Exists(outf))
+        ' maxlon 5 and minlat -1 give column 5 and row 4 of a 4 x 3 grid: the window ends at
+        ' column 3 and row 2.
+        Call New WindowGrid().WindowGeoCoords(src, outf, 1, -1, 5, 2)
+        Dim h = MapIO.ReadBil_HeaderFile(outf)
+        Assert.Equal({3, 2, 1.0, 2.0}, {h.ncols, h.nrows, h.ulxmap, h.ulymap})
+        Assert.Equal({11.0, 12, 13, 21, 22, 23}, ReadGrid(outf, 16))
+        ' A window east of the image, or one past its edge with clamping off, writes nothing.
+        Dim east = Path.Combine(dir, "east.bil"), unclamped = Path.Combine(dir, "unclamped.bil")
+        Call New WindowGrid().WindowGeoCoords(src, east, 5, 1, 6, 2)
+        Call New WindowGrid().WindowGeoCoords(src, unclamped, 1, 1, 5, 2, False)
+        Assert.False(File.Exists(east) Or File.Exists(unclamped))
     End Sub
 
     <Fact>
@@ -77,6 +85,9 @@ Public Class WindowResampleTests
         ' 1-cell height above it to row 1, so the origin snaps to (1, 2).
         Dim h = WindowGrid.GetNewHeader(Hdr(4, 3), True, 1.2, 2.2, 0.8, 1.8)
         Assert.Equal({2, 2, 1.0, 2.0}, {h.ncols, h.nrows, h.ulxmap, h.ulymap})
+        ' The -9999 defaults give the whole image.
+        h = WindowGrid.GetNewHeader(Hdr(4, 3), False, -9999, -9999, -9999, -9999)
+        Assert.Equal({4, 3, 0.0, 3.0}, {h.ncols, h.nrows, h.ulxmap, h.ulymap})
     End Sub
 
     <Fact>
@@ -87,6 +98,10 @@ Public Class WindowResampleTests
         Dim out1() As Short = Nothing
         Assert.True(WindowGrid.ReadSubWindowGeoCoords(Values(4, 3).Select(Function(x) CShort(x)).ToArray(), inp, out1, newhdr, err, True, False, 255, 1, 1, 2, 2))
         Assert.Equal(New Short() {11, 12, 21, 22}, out1)
+        ' A window past the east edge is cut at it, header and cells alike.
+        Dim cut = WindowGrid.GetNewHeader(inp, True, 1, 10, 1, 2)
+        Assert.True(WindowGrid.ReadSubWindowGeoCoords(Values(4, 3).Select(Function(x) CShort(x)).ToArray(), inp, out1, cut, err, True, False, 255, 1, 1, 10, 2))
+        Assert.Equal(New Short() {11, 12, 13, 21, 22, 23}, out1)
         ' Two-dimensional arrays are indexed (column, row).
         Dim in2(3, 2) As Byte
         For r = 0 To 2 : For c = 0 To 3 : in2(c, r) = CByte(10 * r + c) : Next : Next
@@ -133,10 +148,10 @@ Public Class WindowResampleTests
         Dim newhdr As gisTypes.BilHeader
         WindowGrid.ReadSubWindowGeoCoords(src, out, False, newhdr, True, 1, 1, 2, 2)
         Assert.Equal(New Short() {11, 12, 21, 22}, out)
-        ' A window past the right edge is cut one column past the grid, and every form refuses it.
+        ' A window that ends one column past the grid, with clamping off, is refused by every form.
         Dim outs() As Single = Nothing, outb() As Byte = Nothing
-        WindowGrid.ReadSubWindowGeoCoords(src, outs, False, newhdr, True, 1, 1, 10, 2)
-        WindowGrid.ReadSubWindowGeoCoords(src, outb, False, newhdr, True, 1, 1, 10, 2)
+        WindowGrid.ReadSubWindowGeoCoords(src, outs, False, newhdr, False, 1, 1, 4, 2)
+        WindowGrid.ReadSubWindowGeoCoords(src, outb, False, newhdr, False, 1, 1, 4, 2)
         Assert.Null(outs) : Assert.Null(outb)
     End Sub
 
@@ -233,8 +248,11 @@ Public Class WindowResampleTests
         For c = 0 To 3 : For r = 0 To 2 : a(c, r) = CShort(10 * r + c) : Next : Next
         Dim newhdr = Hdr(3, 3)
         newhdr.ulxmap = 2 : newhdr.ulymap = 1
-        Assert.False(Interpolate.Resample(a, Hdr(4, 3), out, newhdr, err, minlon:=2, minlat:=-1, maxlon:=4, maxlat:=1))
+        Assert.False(Interpolate.Resample(a, Hdr(4, 3), out, newhdr, err, CorrectSpatialOverflow:=False, minlon:=2, minlat:=-1, maxlon:=4, maxlat:=1))
         Assert.Contains("outside the limits", err)
+        ' With CorrectSpatialOverflow, the window is cut at the grid's edges and its part inside is copied.
+        Assert.True(Interpolate.Resample(a, Hdr(4, 3), out, newhdr, err, minlon:=2, minlat:=-1, maxlon:=4, maxlat:=1))
+        Assert.Equal(New Short() {22, 23}, New Short() {out(0, 0), out(1, 0)})
         Assert.True(Interpolate.Resample(a, Hdr(4, 3), out, newhdr, err, FillSpatialGaps:=True, SpatialGapFillValue:=99, minlon:=2, minlat:=-1, maxlon:=4, maxlat:=1))
         Assert.Equal(New Short() {22, 23, 99, 99}, New Short() {out(0, 0), out(1, 0), out(2, 0), out(0, 1)})
     End Sub
